@@ -1,6 +1,6 @@
 Imports System
 
-Namespace Beldavia.CabDotNet
+Namespace Global.Beldavia.CabDotNet
 	''' <summary>
 	'''	Specifies the type of compression for CAB files.
 	''' </summary>

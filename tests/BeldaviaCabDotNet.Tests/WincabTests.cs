@@ -1,0 +1,30 @@
+using System.Collections.Generic;
+using System.IO;
+using Beldavia.CabDotNet;
+using Xunit;
+
+namespace BeldaviaCabDotNet.Tests {
+    public class WincabTests {
+        [Fact]
+        public void UnlicensedWrapperRefusesEveryCabinetJob() {
+            string dir = Path.Combine(Path.GetTempPath(), "beldavia_" + Path.GetRandomFileName());
+            Directory.CreateDirectory(dir);
+            try {
+                string source = Path.Combine(dir, "a.txt");
+                File.WriteAllText(source, "answer");
+                string cab = Path.Combine(dir, "answers.cab");
+                wincab cab1 = new wincab("YOUR_WINCAB_CODE");
+
+                Assert.Equal(-1, cab1.cab_compressor(dir, cab));
+                Assert.False(cab1.doFciTest(new List<cabfileclass> { new cabfileclass { filename = source } }, "answers.cab"));
+                Assert.False(File.Exists(cab));
+
+                File.WriteAllText(cab, "not extracted");
+                Assert.Equal(-1, cab1.cab_decompressor(cab, dir));
+                Assert.False(cab1.doFdiTest(cab));
+            } finally {
+                Directory.Delete(dir, true);
+            }
+        }
+    }
+}
