@@ -677,7 +677,7 @@ namespace BrabeRix
             if (!dir.Exists)
                 create_dir(dir.FullName);
 
-            FileInfo[] fileInfos = dir.GetFiles(ext);
+            FileInfo[] fileInfos = dir.GetFiles("*" + ext);
             int maxnum = 0;
             foreach (var item in fileInfos)
             {
@@ -1083,7 +1083,7 @@ namespace BrabeRix
             encrStream.FlushFinalBlock();
 
             //重新写入加密后的文件
-            fs = File.OpenWrite(savePath);
+            fs = File.Create(savePath);
             foreach (byte b in memStream.ToArray())
             {
                 fs.WriteByte(b);
@@ -1133,7 +1133,7 @@ namespace BrabeRix
                 encrStream.FlushFinalBlock();
 
                 //重新写入解密后的文件
-                fs = File.OpenWrite(savePath);
+                fs = File.Create(savePath);
                 foreach (byte b in memStream.ToArray())
                 {
                     fs.WriteByte(b);
@@ -1310,7 +1310,7 @@ namespace BrabeRix
                 encrStream.Close();
                 memStream.Close();
 
-                return memStream;
+                return new MemoryStream(memStream.ToArray());
             }
             catch
             {

@@ -327,7 +327,7 @@ namespace BrabeRix.Common
             string sContents = "";
             try
             {
-                sContents = Common.IO.readfile(xmlfile, encode);
+                sContents = IO.readfile(xmlfile, encode);
                 return sContents;
             }
             catch

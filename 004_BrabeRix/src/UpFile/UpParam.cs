@@ -1,6 +1,7 @@
 using System;
 using System.Web;
 using BrabeRix.Common;
+using BrabeRix.Const;
 
 namespace BrabeRix.UpFile
 {
