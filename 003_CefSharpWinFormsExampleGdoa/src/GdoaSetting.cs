@@ -133,7 +133,7 @@ namespace CefSharp.WinForms.Example.Gdoa
           
           public static string getSiteSetUrl(string apppath,string url)
           {
-	      if(url.ToLower()=="http://5Y.Study.home"){
+	      if(url.ToLower()=="http://5y.study.home"){
 	          string filehome=System.IO.Path.Combine(apppath,"lanleRia/file/home/index.html");
                   if(File.Exists(filehome))
                   {

@@ -87,7 +87,7 @@ namespace CefSharp.WinForms.Example.Gdoa
                     }
                     //加载MyUpdate.exe
                     Thread.Sleep(1000);
-                    string myupdate = Path.Combine(apppath, "MyUpdate.exe");
+                    string myupdate = Path.Combine(dir1, "MyUpdate.exe");
                    if(!File.Exists(myupdate)) throw (new Exception("缺少自动更新器MyUpdate.exe,请选菜单：“下载并安装”"));
                     OpenFile(myupdate, new string[]{apppath,new1});
                     return true;
