@@ -71,7 +71,7 @@ Public Class fileoperate
     Protected Sub clearfiledir(ByVal dir As String, Optional ByVal filter As String = "*.*")
         Try
             Dim curdirs As String() = IO.Directory.GetDirectories(dir, filter)
-            For Each curdir In curdirs
+            For Each curdir As String In curdirs
                 Try
                     clearfiledir(curdir, filter)
 

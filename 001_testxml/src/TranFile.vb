@@ -5,7 +5,7 @@ Partial Public Class TranFile
     ''' Uploads the file to url + "/receivefile.ashx" in up to three attempts, reporting each
     ''' through displaymessage. A missing file or any other exception returns False.
     ''' </summary>
-    Public Shared Function aq(url As String, filepath As String, param3 As String,
+    Public Shared Function UploadFile(url As String, filepath As String, param3 As String,
                               TransCode As String, ByRef extendstring As String) As Boolean
 
         Try

@@ -51,7 +51,7 @@ Public Class _chkfen_web
             Dim myxml As New myxml(encryption.sjdetailnode, sql)
 
             If myxml.listcount() = 0 Then Exit Sub
-            ComPort.GetAvailablePort("portlist")
+            ComPort.GetAvailablePort("127.0.0.1")
 
 
             k = 0 '表示还没有启动http服务
@@ -81,11 +81,11 @@ Public Class _chkfen_web
                                 Exit Sub
                             End Try
 
-                            ' The FTP root is tempspecialdir\<question id>.
-                            Dim ftppath As String = alsanix.mykaoshi.tempspecialdir & "\" & qid
+                            ' The FTP root is tempspecialdir\FtpDirtemp\<question id>, where _initi puts the file.
+                            Dim ftppath As String = alsanix.mykaoshi.tempspecialdir & "\FtpDirtemp\" & qid
 
 
-                            Fserver = New SharpFtpServer.FtpServer(ftppath, ComPort.getfreeport("ftp")("port"), ComPort.getfreeport("ftp")("box"))
+                            Fserver = New SharpFtpServer.FtpServer(ftppath, ComPort.getfreeport("ftp")("box"), ComPort.getfreeport("ftp")("port"))
                             Fserver.userName = username
                             Fserver.passWord = password
                             Fserver.ThreadStart()
@@ -99,7 +99,7 @@ Public Class _chkfen_web
                                 If k = 1 Then Continue Do '只会启动一个web的检查程序
                                 k = 1 '表示已经检查过http了
                                 Thread.Sleep(1000)
-                                WServer = New wServer(path, ComPort.getfreeport("http")("port"), ComPort.getfreeport("http")("box"))
+                                WServer = New wServer(path, ComPort.getfreeport("http")("box"), ComPort.getfreeport("http")("port"))
                                 Dim name As String = myxml.getnodevalue("uname").ToString
                                 Dim pass As String = myxml.getnodevalue("upass").ToString
                                 Dim sid As String = myxml.getnodevalue("sid").ToString
@@ -267,7 +267,7 @@ Public Class _chkfen_web
                     ' itemcount comes back ByRef as the number of check points used (1–3), so rf /
                     ' itemcount is the fraction earned. Example: file present, content found, size
                     ' off gives rf = 2, itemcount = 3, so the share is oldfen * 2 / 3.
-                    Dim rf As Integer = checkfilecontextandlength(rootstring, strarr(2), strarr(3), False, CLng(strarr(4)), itemcount)
+                    Dim rf As Integer = checkfilecontextandlength(rootstring, strarr(2), strarr(3), "all", CLng(strarr(4)), itemcount)
                     singlefen = oldfen * (rf / itemcount)
                 Case "startwebsserver"
                     itemcount = 1 '检测1个点

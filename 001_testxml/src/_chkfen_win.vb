@@ -24,7 +24,7 @@ Public Class _chkfen_win
             End If
             ' Cleared so repeated calls do not add the same entries twice.
             winarray.Clear()
-            Dim mt As String = String.Format("kaoshi[@pid="":@ks_id""]/tones/sjdetail/sj[@pid="":@kstm""]")
+            Dim mt As String = String.Format("kaoshi[@pid='{0}']/tones/sjdetail/sj", ks_id)
             kk = New myxml(sjdetailnode, mt)
             While kk.read()
                 Try
@@ -32,7 +32,7 @@ Public Class _chkfen_win
                     ' threelevel, 3 checkisupdate, 4 operatefile, 5 isfwhm, 6 type. No field may
                     ' contain the ▲ separator.
                     Dim cc As String = kk.getAttributes("pid").ToString() & "▲" & kk.getnodevalue("ks_id").ToString() & "▲" & kk.getnodevalue("threelevel").ToString() & "▲" & kk.getnodevalue("checkisupdate").ToString() & "▲" & kk.getnodevalue("operatefile").ToString() & "▲" & kk.getnodevalue("isfwhm").ToString() & "▲" & kk.getAttributes("type").ToString()
-                    winarray.Add(cc.ToLower.Replace("$root/", alsanix.MyApp.driverpath & "\winpage"))
+                    winarray.Add(cc.ToLower.Replace("$root/", alsanix.MyApp.driverpath & "\winpage\"))
                 Catch ex As Exception
 
                 End Try
@@ -496,9 +496,9 @@ Public Class _chkfen_win
 
             If createdir(dirstring) = False Then Return False
             Dim windowspath As String = alsanix.MyApp.driverpath & "\winpage"
-            ' Keeps the path from character 19 onward, the same cut createdir makes, so the file
+            ' Keeps the path after driverpath\winpage\, the same cut createdir makes, so the file
             ' is created in the folder just built.
-            Dim sss As String = windowspath & "\" & Mid(dirstring, 19)
+            Dim sss As String = windowspath & "\" & Mid(dirstring, windowspath.Length + 2)
             Dim fs As FileStream = IO.File.Create(sss & "\" & filestring)
             fs.Flush()
             fs.Close()

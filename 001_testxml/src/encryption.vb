@@ -13,6 +13,7 @@ Module encryption
     Private keyname1 As String = "YOURKEY1"
     Public urltextkey As String = "YOUR_URL_TEXT_KEY"
     Public textkey As String = "YOUR_TEXT_KEY"
+    Public aes_header_text As String = "aes:"
     Public value As String
     Public winarray As New ArrayList
     Public webarray As New ArrayList

@@ -91,6 +91,8 @@ Public Class frmtest
             End If
             testxml._chkfen_web.closewebThread(0)
 
+        ElseIf windowstatus = 1 Then
+            testxml._chkfen_web.closewebThread(0)
         ElseIf windowstatus = 3 Then
             e.Cancel = True
         End If
@@ -210,6 +212,8 @@ Public Class frmtest
 
             fm.Hide()
             UsingFileSystemWatcher(alsanix.mykaoshi.studnetfolder)
+            StartTimer()
+            Timer1.Enabled = True
             Dim filepostfix As String = "_upload.xml"
             If alsanix.mykaoshi.continuedkaoshi Then
                 oldDate = System.DateTime.Now.Date.AddMinutes(-1)
@@ -378,7 +382,7 @@ Public Class frmtest
                                 Dim daidx, daflag As Byte
                                 Dim dafile, dacontent As String
                                 Dim dascore As Double
-                                Dim mydaan As alsanix.da_tbl
+                                Dim mydaan As alsanix.Answer
                                 While daxml.read
                                     dascore = 0
                                     dafile = handinpaper_fail_0
@@ -388,7 +392,7 @@ Public Class frmtest
                                     daidx = CByte(Val(daxml.getAttributes("").ToString))
                                     dafile = daxml.getAttributes("").ToString
                                     dacontent = Trim(encryption.DecryptTextFromtext(daxml.getnodevalue(""), encryption.textkey).ToString)
-                                    mydaan = New alsanix.da_tbl(daflag, daidx, dascore, dacontent, dafile)
+                                    mydaan = New alsanix.Answer(daflag, daidx, dascore, dacontent, dafile)
                                     myshiti.daanarray.Add(mydaan)
                                 End While
                         End Select
@@ -751,7 +755,7 @@ Public Class frmtest
 
             For Each _shiti As alsanix.shiti In mymsub.starray
                 Dim myshiti As alsanix.shiti = _shiti
-                Dim _qid As String = myshiti.qid
+                Dim _qid As String = myshiti.QuestionId
                 Dim _path As String = String.Format("self::*[@qid='{0}']", _qid)
                 Dim myxml As myxml = New myxml(encryption.sjdetailnode, _path)
                 Try
@@ -759,10 +763,10 @@ Public Class frmtest
 
 
                         If TiQid <> "" And TiQid = _qid Then
-                            Return myshiti.st_fs * CSng(myxml.getnodevalue("user_score")) / 100
+                            Return myshiti.Score * CSng(myxml.getnodevalue("user_score")) / 100
 
                         Else
-                            _pf1 = _pf1 + myshiti.st_fs * CSng(myxml.getnodevalue("user_score")) / 100
+                            _pf1 = _pf1 + myshiti.Score * CSng(myxml.getnodevalue("user_score")) / 100
 
                         End If
 
@@ -968,7 +972,7 @@ Public Class frmtest
         End Select
         Dim tiajxfile As Byte = 0
         If typename_del <> "" Then
-            Dim tistring As String = String.Format("self::*[@qid='{0}' and @type_name='{1}']", typename_del, qid)
+            Dim tistring As String = String.Format("self::*[@qid='{0}' and @type_name='{1}']", qid, typename_del)
             Dim myxml As myxml = New myxml(encryption.sjdetailnode, tistring)
             If myxml.read() = False Then
                 MsgBox("Can't find the score of question qid=" & qid)
@@ -1094,8 +1098,8 @@ Public Class frmtest
 
             If Directory.Exists(temppath) And Directory.Exists(autosavepath) Then
 
-                Select Case Convert.ToByte(TypeNamevalue)
-                    Case 7, 8, 9, 10
+                Select Case TypeNamevalue.ToLower
+                    Case "select_sort", "select", "fen_fib", "feng_object"
                         For Each sFile As String In Directory.GetFiles(temppath, "*" & qid & "*", SearchOption.TopDirectoryOnly)
                             Dim fi As New FileInfo(sFile)
                             Try
@@ -1106,7 +1110,7 @@ Public Class frmtest
                             End Try
 
                         Next
-                    Case 12
+                    Case "subjective_question"
                         Try
                             autosavepath = autosavepath & "\" & qid
                             If Not Directory.Exists(autosavepath) Then
@@ -1184,7 +1188,7 @@ Public Class frmtest
 
         oldDate = Now
         fswWatcher.EnableRaisingEvents = False
-        fswWatcher.Path = path
+        fswWatcher.Path = path.Replace("\", IO.Path.DirectorySeparatorChar)
         fswWatcher.NotifyFilter = IO.NotifyFilters.LastWrite
         fswWatcher.Filter = ""
         fswWatcher.IncludeSubdirectories = True
@@ -1200,7 +1204,7 @@ Public Class frmtest
     Private Sub f_changed(ByVal FullPath As String, ByVal Name As String)
         If Directory.Exists(FullPath) Then Exit Sub
 
-        Dim tistring() As String = Split(Name, "\", -1, CompareMethod.Text)
+        Dim tistring() As String = Split(Name.Replace(IO.Path.DirectorySeparatorChar, "\"), "\", -1, CompareMethod.Text)
         Dim tiystring As String = tistring(0)
         Dim timer As DateTime = DateTime.Now
         Dim sec As Double = CLng((timer - oldDate).TotalSeconds)

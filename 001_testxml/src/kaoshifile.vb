@@ -18,11 +18,11 @@ Partial Public Class kaoshifile
         mykaoshidetail.StuFileName = Path.Combine(Path.Combine(mykaoshi.studnetfolder, dirname), filename)
         Dim finfo As New FileInfo(mykaoshidetail.BpFileName)
         Try
-            mykaoshidetail.FileAtt.Add("学生LastWriteTime", finfo.LastWriteTime.ToString)
-            mykaoshidetail.FileAtt.Add("bp图片LastWriteTime", finfo.LastWriteTime.ToString)
+            mykaoshidetail.FileAtt.Add("_lastwd", finfo.LastWriteTime.ToString("yyyy-MM-dd HH:mm:ss.fff"))
+            mykaoshidetail.FileAtt.Add("_lastwd2", finfo.LastWriteTime.ToString("yyyy-MM-dd HH:mm:ss.fff"))
             ' If reading Length throws, the exception is swallowed and the detail is still
             ' returned with the attributes added so far.
-            mykaoshidetail.FileAtt.Add("bp图片Length", finfo.Length)
+            mykaoshidetail.FileAtt.Add("Size", finfo.Length)
         Catch ex As Exception
         End Try
         Return mykaoshidetail
@@ -127,7 +127,7 @@ Partial Public Class kaoshifile
 
     End Sub
 
-    Public Function checkfile(dirname As String) As Boolean
+    Public Function checkfile(dirname As String) As Boolean Implements Inkaoshifile.checkfile
 
     End Function
     ''' <summary>
@@ -142,15 +142,15 @@ Partial Public Class kaoshifile
         Select Case filetype
             Case 8, 9, 10, 15, 16, 17
                 subdir = getsubdir(filetype)
-                sourcenamepath = String.Format("{0}\studnet\{1}", mykaoshi.studnetfolder, subdir)
+                sourcenamepath = String.Format("{0}\{1}", mykaoshi.studnetfolder, subdir)
                 For Each kaoshidetail As KeyValuePair(Of String, testxml.kaoshidetail) In KeyValue.Value
                     filename = getwholefile(filetype, kaoshidetail.Value.Qid)
-                    copyfile(sourcenamepath, Path.Combine(cabtempfolder, subdir), filename, Nothing)
+                    fileoperate.copyfile(sourcenamepath, Path.Combine(cabtempfolder, subdir), filename, Nothing)
                 Next
             Case 7, 11
                 subdir = getsubdir(filetype)
-                sourcenamepath = String.Format("{0}\studnet\{1}", mykaoshi.studnetfolder, subdir)
-                copydirectories(sourcenamepath, Path.Combine(cabtempfolder, subdir), Nothing)
+                sourcenamepath = String.Format("{0}\{1}", mykaoshi.studnetfolder, subdir)
+                fileoperate.copydirectories(sourcenamepath, Path.Combine(cabtempfolder, subdir), Nothing)
             ' Entries for 12 and 21 are not copied into the archive.
             Case 12
             Case 21
@@ -180,7 +180,7 @@ Partial Public Class kaoshifile
         ' This is called after packing and before archiving, so anything it writes into the
         ' folder goes into the cab.
         makeanyfiletocab(destinationfolder)
-        If cabfile(destinationfolder, cabfilename) Then
+        If CabTools.cabfile(destinationfolder, cabfilename) Then
             str = "打包完毕"
             Return True
 
@@ -241,6 +241,7 @@ Public Class Watcher
     End Sub
     <System.Security.Permissions.PermissionSet(System.Security.Permissions.SecurityAction.Demand, Name:="FullTrust")>
     Private Shared Sub stopw()
+        fsWatcher.EnableRaisingEvents = False
     End Sub
     Private Shared Sub OnChanged(source As Object, e As FileSystemEventArgs)
         MsgBox("File: " & e.FullPath & " " & e.ChangeType)

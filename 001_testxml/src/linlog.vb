@@ -75,7 +75,7 @@ Public Class linlog
 
     Protected kspath As String
     ''' <summary>
-    ''' The decrypted record holds fields separated by "||": id, name, title and log path, in that
+    ''' The decrypted record holds fields separated by "|": id, name, title and log path, in that
     ''' order. The ByRef outputs are filled whenever at least three fields exist, even if the result
     ''' is False.
     ''' </summary>
@@ -83,9 +83,9 @@ Public Class linlog
 
         Dim temp As String = ""
         Try
-            If File.Exists(mykaoshi.tempspecialdir & "test") Then
-                encryption.DecryptText(mykaoshi.tempspecialdir & "test", temp)
-                Dim _array() As String = Split(temp, "||")
+            If File.Exists(mykaoshi.tempspecialdir & "\" & mypsw) Then
+                encryption.DecryptText(mykaoshi.tempspecialdir & "\" & mypsw, temp)
+                Dim _array() As String = Split(temp, "|")
 
                 If _array.Length > 2 Then
                     
@@ -133,8 +133,8 @@ End Function
         Me.New()
         logpath = dllpath & "\log"
         kspath = logpath & "\" & kaoshilogpath
-        DaLogpath = logpath & "\DaLog"
-        MyTimeLogpath = logpath & "\TimeLog"
+        DaLogpath = mykaoshi.tempspecialdir & "\stake.temp"
+        MyTimeLogpath = mykaoshi.tempspecialdir & "\takebreak.temp"
         kaoshilogpath = logpath & "\" & _student_name & "\" & _ks_id & "\" & Now.ToFileTime
         Try
             CreatDir(kaoshilogpath)

@@ -14,6 +14,7 @@ Public Class wServer
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                Me.disposedValue = True
                 myListener.Stop()
 
                 myListener = Nothing
@@ -58,6 +59,7 @@ Public Class wServer
 
             Console.WriteLine("Web服务器接口开始于:" + myListener.LocalEndpoint.ToString())
             Dim looptid As New System.Threading.Thread(AddressOf StartListen)
+            looptid.IsBackground = True
             looptid.Start()
         Catch ex As Exception
             alsanix.myLog.savelog("WebServer 函数模块 new" + ex.ToString(), linlog.lintype.web)
@@ -141,13 +143,13 @@ Public Class wServer
                             If ((sReceive.IndexOf("password:" + _password)) > -1 And sReceive.IndexOf("name:" + _name) > -1 And sReceive.IndexOf("sid:" + _sid) > -1) Then
                                 ''''写文件
                                 alsanix.myLog.savelog("done邮箱确认成功....", linlog.lintype.web)
-                                System.IO.File.WriteAllText(IO.Path.Combine(_confrimfilepath, _tiqid + "checkeamil.txt"), _sid, System.Text.Encoding.Default)
+                                System.IO.File.WriteAllText(IO.Path.Combine(_confrimfilepath, _tiqid + ".txt"), _sid, System.Text.Encoding.Default)
                                 _checkeamil = True
-                                sReceive = sReceive.Replace("password:YOUR_PASSWORD", "GET /index.html HTTP/1.1")
+                                sReceive = sReceive.Replace("password:" + _password, "GET /index.html HTTP/1.1")
 
-                            ElseIf sReceive.IndexOf("password:YOUR_PASSWORD") > -1 Then
+                            ElseIf sReceive.IndexOf("password:" + _password) > -1 Then
                                 alsanix.myLog.savelog(sReceive.ToString(), linlog.lintype.web)
-                                sReceive = sReceive.Replace("password:YOUR_PASSWORD", "GET /errotorefresh.html HTTP/1.1")
+                                sReceive = sReceive.Replace("password:" + _password, "GET /errotorefresh.html HTTP/1.1")
                             End If
                         Catch exindex As Exception
 
@@ -156,7 +158,7 @@ Public Class wServer
 
                     ''''''''解析出html请求文件 /abch3/chu.hetm http/1.1
 
-                    iRecCount = sReceive.IndexOf(" ", 1)
+                    iRecCount = sReceive.IndexOf("HTTP", 1)
                     Dim sPhysicalFilePath2 As String = sReceive.Substring(iRecCount, 8)
                     sHttpVersion = sReceive.Substring(0, iRecCount - 1)
                     sHttpVersion = sHttpVersion.Replace("\", "/")
@@ -201,7 +203,7 @@ Public Class wServer
                         ''''获取全部主机目录
                         '''''''/abc/def/index.htm
 
-                        Dim lspath2 As String = sMimeType + lspath + sfilename
+                        Dim lspath2 As String = Path.Combine(sMimeType, lspath + sfilename)
                         alsanix.myLog.savelog("filename" + lspath2, linlog.lintype.web)
                         If (Not IsUnderRoot(sMimeType, lspath2) OrElse System.IO.File.Exists(lspath2) = False) Then
                             ''''''不存在
@@ -239,7 +241,7 @@ Public Class wServer
 
             End While
         Catch ex As Exception
-            MsgBox("Web服务器监听发生异常！")
+            If Not Me.disposedValue Then MsgBox("Web服务器监听发生异常！")
             Try
                 Thread.CurrentThread.Abort()
             Catch ex1 As Exception

@@ -33,6 +33,7 @@ Partial Public Class kaoshiparamaters
     Public kaoshifile As New kaoshifile
     Private _continuedkaoshi As Boolean
     Public sxth As showxmltohtml
+    Public Const odfjgfsecond As String = "|"
     '和继续考试相关的
     ''' <summary>
     ''' 是否继续考试，修改时候载入答案的时候该设置有效
@@ -52,7 +53,7 @@ Partial Public Class kaoshiparamaters
     ''' checkers with True. A resumed exam keeps the student's existing files and starts them with
     ''' False.
     ''' </summary>
-    Public Sub IniKaoshiLoadStFile()
+    Public Sub IniKaoshiLoadStFile() Implements InterfaceKaoshi.IniKaoshiLoadStFile
         If EncryStFile = True Then
             setvaluetofile(tempStuSpecialdir)
         End If
@@ -178,7 +179,7 @@ Partial Public Class kaoshiparamaters
     ''' its path lacks ks_id and contains "temptb" at a position after 0. Delete failures are
     ''' ignored so that one locked entry does not stop the rest.
     ''' </summary>
-    Public Sub IniKaoshiENV()
+    Public Sub IniKaoshiENV() Implements InterfaceKaoshi.IniKaoshiENV
 
 
         studnetfolder = alsanix.MyApp.driverpath & "\studentpp"
@@ -333,13 +334,13 @@ Partial Public Class kaoshiparamaters
                 fname = st.files(i2).ToString
                 qid = st.qid
                 i3 = st.tino
-                tmpname = String.Format("{0}studentpp\{1}\{2}", alsanix.mykaoshi.studnetfolder, qid, fname)
+                tmpname = String.Format("{0}\{3}\{1}\{2}", alsanix.mykaoshi.studnetfolder, qid, fname, subjective_question_path)
                 If IO.File.Exists(tmpname) Then
                     Try
                         Dim objfile As New IO.FileInfo(tmpname)
                         ' A file whose last write was four or more calendar days ago is reported.
                         If DateDiff(DateInterval.Day, objfile.LastWriteTime, Now) < 4 Then
-                            Select Case objfile.Extension.ToLower.ToString
+                            Select Case objfile.Extension.ToLower.TrimStart(".")
                                 Case "picgif"
                                     If objfile.Length > 2 * 1024 * 1024 Then
                                         _str1 &= String.Format("第{0}题大于2M图片:{1}，", i3, fname)
@@ -381,6 +382,7 @@ Partial Public Class kaoshiparamaters
             Dim hasfiles As Boolean = False
             answerstr = xm.getAttributes("tihao")
             st.qid = answerstr
+            i += 1
             st.tino = i
             st.newfile()
             Dim xmfile As New myxml(xm.getelement, "postfile")
@@ -472,6 +474,7 @@ Partial Public Class kaoshiparamaters
     ''' reads from there.
     ''' </summary>
     Public Sub copytempfile(ByVal ks_id As String)
+        Me.ks_id = ks_id
         tempStuSpecialdir = tempspecialdir & "\" & ks_id
         If IO.Directory.Exists(tempStuSpecialdir) Then
             IO.Directory.Delete(tempStuSpecialdir, True)

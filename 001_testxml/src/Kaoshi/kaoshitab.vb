@@ -34,6 +34,13 @@ Public Class kaoshitab
         ' New rows get 0 for both scores unless a value is given.
         shititab.Columns("fs").DefaultValue = 0
         shititab.Columns("fsstandard").DefaultValue = 0
+        ' The result page (frmtest.mbp) sums the marked rows under these names.
+        shititab.Columns.Add("module_idx", GetType(String), "lin_id")
+        shititab.Columns.Add("multi_idx", GetType(String), "qid")
+        shititab.Columns.Add("title", GetType(String), "tino")
+        shititab.Columns.Add("title_idx", GetType(String), "Type")
+        shititab.Columns.Add("full_mark", GetType(Single), "fs")
+        shititab.Columns.Add("st_fs", GetType(Single), "fsstandard")
         ksDataSet.Tables.Add(shititab)
 
         '学生记录表
@@ -51,11 +58,12 @@ Public Class kaoshitab
     Public Sub add_shiti(model As Byte, msub As Byte, no As Byte, tino As String, type_id As Byte, qid As String, lin_id As String, answer As String, fs As Single)
         ' Values are placed by column position, not by parameter name. The tenth value fills fs,
         ' and fsstandard keeps its default 0.
-        ksDataSet.Tables("student").Rows.Add(New Object() {model, msub, no, lin_id, type_id, qid, lin_id, answer, "", fs})
+        ksDataSet.Tables("student").Rows.Add(New Object() {model, msub, no, tino, type_id, qid, lin_id, answer, "", fs})
     End Sub
     Public Sub setfs(type_id As String, qid As String, rec As Single, answer As String, stuanswer As String)
         Dim rows As DataRow()
-        Dim strExpr As String = "type_id=" + type_id + " and qid='" + Replace(qid, "'", "''") + "'"
+        ' add_shiti places type_id in the column Model and qid in the column Type.
+        Dim strExpr As String = "Model=" + type_id + " and Type='" + Replace(qid, "'", "''") + "'"
         rows = ksDataSet.Tables("student").Select(strExpr)
         If rows.Length > 0 Then
             rows(0)("fsstandard") = rec
@@ -209,7 +217,7 @@ Public Class kaoshitab
 
         Dim rows As DataRow()
 
-        Dim strExpr As String = "type_id=" + type_id + " and qid='" + Replace(qid, "'", "''") + "'"
+        Dim strExpr As String = "Model=" + type_id + " and Type='" + Replace(qid, "'", "''") + "'"
 
         rows = ksDataSet.Tables("student").Select(strExpr)
 
@@ -228,7 +236,8 @@ Public Class kaoshitab
 
         Dim rows As DataRow()
 
-        Dim strExpr As String = "lin_id='" + Replace(lin_id, "'", "''") + "'"
+        ' add_shiti places lin_id in the column index.
+        Dim strExpr As String = "index='" + Replace(lin_id, "'", "''") + "'"
 
         rows = ksDataSet.Tables("student").Select(strExpr)
 

@@ -82,7 +82,8 @@ Public Class ComPort
 
     ''' <summary>
     ''' IPAddress.Parse sits outside the try blocks, so a malformed address throws to the caller.
-    ''' UdpClient.Connect only sets a default remote endpoint and sends nothing.
+    ''' A port that takes a TCP connection is in use (False); otherwise UdpClient.Connect, which
+    ''' only sets a default remote endpoint and sends nothing, makes it free (True).
     ''' </summary>
     Private Shared Function getport(ByVal IpAddress As String, port As Long) As Boolean
 
@@ -100,7 +101,7 @@ Public Class ComPort
             tcp.Connect(point)
             istcpopen = True
             tcp.Close()
-            Return True
+            Return False
         Catch ex As Exception
         End Try
 

@@ -3,7 +3,7 @@ Imports System.Net
 Imports System.Threading
 Imports System.Security.Cryptography
 
-Namespace SharpFtpServer
+Namespace Global.SharpFtpServer
 
 Public Class FtpServer
     Implements IDisposable

@@ -2,7 +2,7 @@ Option Explicit On
 
 Imports System.Text
 
-Namespace dortato
+Namespace Global.dortato
 Public Class lyyfilesystem
     ''' <summary>
     ''' 复制文件
@@ -294,7 +294,7 @@ Public Class lyyfilesystem
 End Class
 End Namespace
 
-Namespace dortato
+Namespace Global.dortato
 Public Class lyystring
     ''' <summary>
     ''' 将一个List(Of int32)型转换为一个字符串,使用尺码表针
@@ -468,7 +468,7 @@ End Class
 End Namespace
 
 
-Namespace dortato
+Namespace Global.dortato
 ''' <summary>
 '''  使用WINDOWS API函数进行操作的方式 
 '''  只能用于字符串（无论是数字还是汉字）格式

@@ -1,6 +1,6 @@
 Option Compare Text
 Imports System.IO
-Namespace testxml
+Namespace Global.testxml
 ''' <summary>
 ''' Settings read from the file "set" in the directory held by MyApp.str_dlldir.
 ''' </summary>

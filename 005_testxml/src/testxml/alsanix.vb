@@ -4,7 +4,7 @@ Imports System.IO
 Imports System.Xml
 Imports System.Text
 
-Namespace testxml
+Namespace Global.testxml
 Module alsanix
     Public webipaddress As String
     Public OutParam As String
@@ -16,16 +16,17 @@ Module alsanix
     Private outputstr As String
     Private outputfile As String
     Private mytiarray As ArrayList = New ArrayList
-    Public ExamParams As Kaoshi.kaoshiparamaters
+    Public mykaoshi As Kaoshi.kaoshiparamaters
     Public _CabFileModel As Kaoshi.CabFileModel
     Public MyApp As AppModel
     Public myLog As linlog
     Public st2010typenamexmldoc As New XmlDocument
     Public st2010stelment As XmlElement
+    Public Const xmldatasetfile As String = "答案.xml"
     ''' <summary>
     ''' This holds one sub-module of a paper. starray always starts as an empty list.
     ''' </summary>
-    Public Structure SubModule
+    Public Structure msub
         Public idx As Byte '子目录序号
         Public title As String '子目录标题
         Public desc As String '子目录描述
@@ -325,7 +326,7 @@ Module alsanix
                         ' through Replace.
                         _fendebug = Replace(Replace(_fendebug, "计算题按键", ""), "新守分方式", "")
                         myti.setti(st.PaperId, tiinfo(1), tfen, tiinfo(2), _fendebug)
-                        ExamParams.clskstab.setfs(st.PaperId, qid, tfen, errcode, errmsg)
+                        mykaoshi.clskstab.setfs(st.PaperId, qid, tfen, errcode, errmsg)
                         ' Nothing in this module clears mytiarray, so each batch run appends after
                         ' the results of earlier runs.
                         mytiarray.Add(myti)
@@ -468,12 +469,12 @@ Module alsanix
         Dim strStuDir As String
         Dim sampledirrlation As String
         Dim tmppath As String
-        strStuDir = IO.Path.Combine(ExamParams.tempStuSpecialdir, "项目档案\" & s_curqid)
+        strStuDir = IO.Path.Combine(mykaoshi.tempStuSpecialdir, "项目档案\" & s_curqid)
         ' The full mark is saved in _fen before fen is cleared, so any failure below leaves an
         ' earned score of 0.
         _fen = CType(fen, Single)
         fen = 0
-        tmppath = IO.Path.Combine(ExamParams.tempStuSpecialdir, "图片")
+        tmppath = IO.Path.Combine(mykaoshi.tempStuSpecialdir, "图片")
         Try
             ' A missing student project folder throws to the outer catch. The score then stays 0,
             ' and the message is reported only when displayresult is 1.
@@ -686,7 +687,7 @@ Module alsanix
                 Case 15, 16, 17
                     samplepublicdir = _ext & ".doc"
             End Select
-            filepath_Integrity = ExamParams.tempStuSpecialdir & "\" & _ext & "\" & qid & "\" & samplepublicdir
+            filepath_Integrity = mykaoshi.tempStuSpecialdir & "\" & _ext & "\" & qid & "\" & samplepublicdir
             filepath_Coherence = filepath & "\" & qid & "\" & samplepublicdir
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -765,7 +766,7 @@ Module alsanix
             navstring = ""
             ' tp_idx is 700 for full-window modules and 220 otherwise.
             cnttablestring = String.Format("<table id='allst{0}'  tp_idx='{1}' class='' >", idx, IIf(isfullwin = 1, 700, 220))
-            Dim m_msub As SubModule
+            Dim m_msub As msub
             Dim st_lin_string As String = ""
             Dim mshiti As Byte
             Dim ti_idx As Integer
@@ -780,7 +781,7 @@ Module alsanix
 
             Dim sptarry() As String = Split(MyApp.xz_dacourseid, ",")
             For _idx = 0 To ti_count - 1
-                m_msub = CType(msubarray.Item(_idx), SubModule)
+                m_msub = CType(msubarray.Item(_idx), msub)
                 st_lin_string = st_lin_string & vbCrLf & String.Format("<navno tpidx='{0}' rootidx='{1}'>{2}</navno>", idx, m_msub.idx, m_msub.title)
                 mshiti = m_msub.type_id
                 Select Case mshiti
@@ -808,7 +809,7 @@ Module alsanix
 
                                 ' The file is read as GB2312 text and is named after the
                                 ' QuestionId.
-                                ssjcontent = IO.File.ReadAllText(IO.Path.Combine(ExamParams.tempStuSpecialdir,
+                                ssjcontent = IO.File.ReadAllText(IO.Path.Combine(mykaoshi.tempStuSpecialdir,
                                                            "时间控件\") & _lwhich & ".txt", Encoding.GetEncoding("GB2312"))
                                 Dim ssjsstart As Integer = ssjcontent.IndexOf("[")
                                 Dim ssjend As Integer = ssjcontent.IndexOf("]")
@@ -874,7 +875,7 @@ Module alsanix
                                         & "tilx='{2}' lin_id='{0}' st_debug='{3}' " _
                                         & " clstr='' " _
                                         & ">" _
-                                        & "{1}</div></td></tr>", st_lin_id, replacestr(m_shiti.st_text) & IIf(ExamParams.global_pretest = 1 OrElse MyApp.zhtest = 255, "<a class='danxuan_pretest' tpidx='" & st_lin_id & "' qid='" & st_lin_id &
+                                        & "{1}</div></td></tr>", st_lin_id, replacestr(m_shiti.st_text) & IIf(mykaoshi.global_pretest = 1 OrElse MyApp.zhtest = 255, "<a class='danxuan_pretest' tpidx='" & st_lin_id & "' qid='" & st_lin_id &
                                         "'>请选择他们选择的结果</a>", ""), mshiti, no)
 
                                     Dim daan_idx As Integer
@@ -1000,7 +1001,7 @@ Module alsanix
                                         Else
                                             imgtype = mshiti
                                         End If
-                                        Dim imgpath As String = Path.Combine(ExamParams.tempKs_idPicDir, String.Format("{0}-{1}.jpg", imgtype, m_shiti.QuestionId))
+                                        Dim imgpath As String = Path.Combine(mykaoshi.tempKs_idPicDir, String.Format("{0}-{1}.jpg", imgtype, m_shiti.QuestionId))
                                         ' A local image is used only for imagetype 0 or 1 when the
                                         ' file exists and is a JPEG. 1 embeds it as base64 and 0
                                         ' links the path. Everything else falls back to the server
@@ -1011,16 +1012,16 @@ Module alsanix
                                             Else
                                                 imgstr = String.Format("<img src='{0}' />", imgpath)
                                             End If
-                                            ExamParams.writelog(imgstr)
+                                            mykaoshi.writelog(imgstr)
                                         Else
                                             ' The random r value makes each URL differ, so a
                                             ' cached copy of an earlier image is not reused.
-                                            imgstr = String.Format("<img src='{0}/{1}-{2}.jpg?r={3}' />", ExamParams.Url, imgtype, m_shiti.QuestionId, Int(Rnd() * 10000))
+                                            imgstr = String.Format("<img src='{0}/{1}-{2}.jpg?r={3}' />", mykaoshi.Url, imgtype, m_shiti.QuestionId, Int(Rnd() * 10000))
                                         End If
                                     End If
                                     tistr = tistr & imgstr & extstring
                                     tistr = tistr & vbCrLf & String.Format("<div class='cz_btn' lin_id='{0}' tp_type='{1}' qid='{2}'></div>", st_lin_id, mshiti, m_shiti.QuestionId)
-                                    If ExamParams.global_pretest = 1 OrElse MyApp.zhtest = 255 Then
+                                    If mykaoshi.global_pretest = 1 OrElse MyApp.zhtest = 255 Then
                                         tistr &= String.Format("<a class='danxuan_pretest' tpidx='{0}' tp_type='{1}' qid='{2}' fs='{3}'>请输入结果</a>", st_lin_id, mshiti, m_shiti.QuestionId, m_shiti.Score)
                                     End If
                                     tmpobjstr = "<tr><td></td><td>{0}</td></tr>"
@@ -1032,7 +1033,7 @@ Module alsanix
                             ' Every question is registered with its expected answer in tempnos and
                             ' its score rounded to 2 decimals. tempnos is empty for calculation
                             ' questions.
-                            ExamParams.clskstab.add_shiti(idx, _idx + 1, no, st_lin_id,
+                            mykaoshi.clskstab.add_shiti(idx, _idx + 1, no, st_lin_id,
                                            m_msub.type_id,
                                            m_shiti.QuestionId,
                                            st_lin_id, tempnos, (Math.Round(m_shiti.Score, 2)))
@@ -1068,7 +1069,7 @@ Module alsanix
                                 ' Each blank gets an equal share of the question score, rounded to
                                 ' 2 decimals. 6 points over 4 blanks gives 1.5, and 10 over 3
                                 ' gives 3.33. A question with no answers registers nothing.
-                                ExamParams.clskstab.add_shiti(idx, _idx + 1, no, LError_format, m_msub.type_id, m_shiti.QuestionId, st_lin_id, tempnos, (Math.Round(m_shiti.Score / da_count, 2)))
+                                mykaoshi.clskstab.add_shiti(idx, _idx + 1, no, LError_format, m_msub.type_id, m_shiti.QuestionId, st_lin_id, tempnos, (Math.Round(m_shiti.Score / da_count, 2)))
                             Next
                             cnttablestring = cnttablestring & String.Format("<tr  tp_index='{0}'><td></td><td class='ti_con' name='{1}'>{1}</td></tr>",
                                                                             st_lin_id, t)

@@ -1,7 +1,7 @@
 Option Compare Text
 Imports System.IO
 
-Namespace testxml
+Namespace Global.testxml
 Public Class kaoshidetail
     Public Qid As String
     Public HtmlId As String

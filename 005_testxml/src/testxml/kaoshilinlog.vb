@@ -1,4 +1,4 @@
-Namespace testxml
+Namespace Global.testxml
 Public Class kaoshiLinlog : Inherits linlog
     Sub New()
     End Sub

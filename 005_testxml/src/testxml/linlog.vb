@@ -4,7 +4,7 @@ Imports System.IO
 Imports System.Data.SqlClient
 Imports Microsoft.Win32
 Imports System.Runtime.InteropServices
-Namespace testxml
+Namespace Global.testxml
 Public Class linlog : Inherits fileoperate
     Public Enum lintype As Integer  '日志等级
         debug = 1

@@ -1,4 +1,4 @@
-Namespace testxml
+Namespace Global.testxml
 Public Class officeFilexmlService
 
     Public Shared Sub saveofficexmlsize(ByVal datpath As String)

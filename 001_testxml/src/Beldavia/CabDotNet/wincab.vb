@@ -2,6 +2,7 @@ Imports testxml
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports Microsoft.Win32.SafeHandles
+Imports DES = BrabeRix.Encode.Des
 
 
 Namespace Global.Beldavia.CabDotNet

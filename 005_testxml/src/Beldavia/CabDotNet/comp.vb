@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Beldavia.CabDotNet
 
-Namespace Beldavia.CabDotNet
+Namespace Global.Beldavia.CabDotNet
 Public NotInheritable Class wincab
     Dim OK As Boolean
     Dim code As String = ""

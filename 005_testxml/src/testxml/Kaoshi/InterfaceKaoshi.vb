@@ -1,4 +1,4 @@
-Namespace testxml.Kaoshi
+Namespace Global.testxml.Kaoshi
 ''' <summary>
 ''' Neither member takes arguments or returns a value.
 ''' </summary>

@@ -2,7 +2,7 @@ Option Compare Text
 Imports System.Xml
 Imports System.Web
 
-Namespace testxml.Kaoshi
+Namespace Global.testxml.Kaoshi
     Public Class kaoshitab
         Public ksDataSet As Data.DataSet
         Public Sub New()

@@ -4,7 +4,7 @@ Imports System.Web.Services.Protocols
 Imports System.Xml
 Imports System.Xml.Serialization
 
-Namespace testxml.examser
+Namespace Global.testxml.examser
     
     ''' <summary>
     ''' SOAP client for the exam service. Each operation has a blocking call and an event-based
