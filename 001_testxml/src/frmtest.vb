@@ -26,7 +26,7 @@ Public Class frmtest
                                                       setpanel("")
                                                       cabfilename = CStr(System.DateTime.Now.ToFileTime())
                                                       If alsanix.mykaoshi.kaoshifile.makecab(cabfilename, Makeanyfiletocab) Then
-                                                          alsanix.mykaoshi.kaoshifile.cabtempfile = alsanix.mykaoshi.tempStuSpecialdir & "\" & cabfilename & ""
+                                                          alsanix.mykaoshi.kaoshifile.cabtempfile = alsanix.mykaoshi.tempStuSpecialdir & "\" & cabfilename & ".cab"
                                                           cabdone = True
                                                           Exit While
                                                       End If
@@ -535,7 +535,7 @@ Public Class frmtest
             Dim tidatasetname As String = "titlename"
             Dim filedatasetname As String = "filename"
 
-            Dim dss As DataTable = alsanix.mykaoshi.clskstab.ksDataSet.Tables("Score_list")
+            Dim dss As DataTable = alsanix.mykaoshi.clskstab.ksDataSet.Tables("student")
             If alsanix.mykaoshi.sj_type = 1 Then
                 _datasourcearray.Add("<table ID='Table1' width='1100px'>" & tidatasetname & vbCrLf & filedatasetname & "<TR class='title'><TD colspan='4'><table width='100%'><TR><TD class='title' >{0}</TD><TD class='file'>{1}</TD></TR></table><TD></TR>")
                 _datasourcearray.Add(String.Format("<TR class='all'><TD style='width:200px;' class='title' >{0}</TD><TD style='width:150px;' class='fenshustr'>/{1}</TD><TD style='width:300px;' class='file'>Click to Read</TD></TR></table>", "Total"))
@@ -571,7 +571,7 @@ Public Class frmtest
                     End If
 
                     If tmodule.msubarray.Count > 1 Then
-                        _datasourcearray.Add(String.Format("<TR class='title'><TD style='width:200px;' class='title'>{0}->{4}/{1}</TD> <TD colspan='3'> <table width='100' >{3}</table></TD></TR>", New Object() {tmodule.title, zffs, FormatNumber(zf, 1), nodeidx}))
+                        _datasourcearray.Add(String.Format("<TR class='title'><TD style='width:200px;' class='title'>{0}->{2}/{1}</TD> <TD colspan='3'> <table width='100' >{3}</table></TD></TR>", New Object() {tmodule.title, zffs, FormatNumber(zf, 1), nodeidx}))
                         _datasourcearray.Add(String.Format("<TR  class='all'><TD width='70' class='all'>Score/Full Marks</TD><TD width='30' class='all'><table width='100%' class='title'>" & "{0}" & "</table></TD></TR>", nodeidx))
 
                         For index As Integer = 0 To tmodule.msubarray.Count - 1
@@ -581,7 +581,7 @@ Public Class frmtest
                             Dim zf_fs As Single = dss.Compute("Sum(st_fs)", "module_idx=" & nodeidx & " AND multi_idx=" & multi_idx)
                             Dim zffs_fs As Single = dss.Compute("Sum(full_mark)", "module_idx=" & nodeidx & " AND multi_idx=" & multi_idx)
                             Dim pf As Double = Math.Round(getpaperallfs(mymsub, ""), 1)
-                            _datasourcearray.Add(String.Format("<TR class='msubtitle'><TD class='title'>{0}->{4}/{1}</TD> <TD width='70' class='all' >{2}</TD><TD  class='file' width='120'>{3}</TD></TR>", New Object() {mymsub.title, Math.Round(zffs_fs, 1), FormatNumber(zf_fs, 1), IIf(pf > 0, " Score:" & pf, "")}))
+                            _datasourcearray.Add(String.Format("<TR class='msubtitle'><TD class='title'>{0}->{2}/{1}</TD> <TD width='70' class='all' >{2}</TD><TD  class='file' width='120'>{3}</TD></TR>", New Object() {mymsub.title, Math.Round(zffs_fs, 1), FormatNumber(zf_fs, 1), IIf(pf > 0, " Score:" & pf, "")}))
                         Next
 
                         _datasourcearray.Add("</Table>")
@@ -590,7 +590,7 @@ Public Class frmtest
                         Dim mymsub As alsanix.msub = tmodule.msubarray(0)
 
                         Dim _pf As Double = Math.Round(getpaperallfs(mymsub, ""), 1)
-                        _datasourcearray.Add(String.Format("<TR class='title'><TD style='width:200px;' class='title' >{0}->{4}/{1}</TD> <TD colspan='3'> <table width='100' ><PF>{3}</table></TD></TR>", New Object() {tmodule.title, zffs, FormatNumber(zf, 1), IIf(_pf > 0, " Score:" & _pf, ""), nodeidx}))
+                        _datasourcearray.Add(String.Format("<TR class='title'><TD style='width:200px;' class='title' >{0}->{2}/{1}</TD> <TD colspan='3'> <table width='100' ><PF>{3}</table></TD></TR>", New Object() {tmodule.title, zffs, FormatNumber(zf, 1), IIf(_pf > 0, " Score:" & _pf, ""), nodeidx}))
 
                         Dim rows(), row As DataRow
 
