@@ -513,7 +513,7 @@ Public Class _chkfen_win
         If _directorystring.Length < 10 Then Return False
         Dim windowspath As String = alsanix.MyApp.driverpath & "\winpage"
 
-        Dim sss As String = Mid(_directorystring, 19)
+        Dim sss As String = Mid(_directorystring, windowspath.Length + 2)
 
 
         Return createdir(windowspath, sss)
