@@ -17,11 +17,10 @@ namespace ExamService
     /// for an empty name or no data); checkpower(_info) answers a DataSet holding the rows of
     /// Powers whose first column equals _info.
     /// </summary>
-    public class LyywService : IDisposable
+    public class LyywService : LocalServer
     {
         const string Tns = "http://tempuri.org/";
         const string SoapNs = "http://schemas.xmlsoap.org/soap/envelope/";
-        readonly HttpListener _listener = new HttpListener();
         public string Folder { get; }
         public DataSet Powers { get; set; } = new DataSet();
 
@@ -31,27 +30,7 @@ namespace ExamService
             Directory.CreateDirectory(folder);
         }
 
-        /// <summary>Listens at url's host and port (a 127.0.0.1 address).</summary>
-        public void Start(string url)
-        {
-            var uri = new Uri(url);
-            _listener.Prefixes.Add(string.Format("http://{0}:{1}/", uri.Host, uri.Port));
-            _listener.Start();
-            new Thread(Serve) { IsBackground = true }.Start();
-        }
-
-        void Serve()
-        {
-            while (_listener.IsListening)
-            {
-                HttpListenerContext ctx;
-                try { ctx = _listener.GetContext(); } catch { return; }
-                try { Answer(ctx); }
-                catch (Exception ex) { Fault(ctx, ex.Message); }
-            }
-        }
-
-        void Answer(HttpListenerContext ctx)
+        protected override void Answer(HttpListenerContext ctx)
         {
             var doc = new XmlDocument();
             doc.Load(ctx.Request.InputStream);
@@ -115,26 +94,16 @@ namespace ExamService
             Send(ctx, 200, sb.ToString());
         }
 
-        static void Fault(HttpListenerContext ctx, string message)
+        protected override void Fail(HttpListenerContext ctx, string message)
         {
             string body = "<soap:Envelope xmlns:soap='" + SoapNs + "'><soap:Body><soap:Fault><faultcode>soap:Server</faultcode><faultstring>"
                 + System.Security.SecurityElement.Escape(message ?? "") + "</faultstring></soap:Fault></soap:Body></soap:Envelope>";
-            try { Send(ctx, 500, body); } catch { }
+            Send(ctx, 500, body);
         }
 
         static void Send(HttpListenerContext ctx, int status, string xml)
         {
-            byte[] bytes = Encoding.UTF8.GetBytes("<?xml version=\"1.0\" encoding=\"utf-8\"?>" + xml);
-            ctx.Response.StatusCode = status;
-            ctx.Response.ContentType = "text/xml; charset=utf-8";
-            ctx.Response.ContentLength64 = bytes.Length;
-            ctx.Response.OutputStream.Write(bytes, 0, bytes.Length);
-            ctx.Response.Close();
-        }
-
-        public void Dispose()
-        {
-            try { _listener.Stop(); _listener.Close(); } catch { }
+            Send(ctx, status, "text/xml; charset=utf-8", "<?xml version=\"1.0\" encoding=\"utf-8\"?>" + xml);
         }
     }
 }

@@ -26,7 +26,7 @@ Public Class SubmitTests
     Private Const Answers As String = "3;2|L4.1;2|L4.2;5"
     Private ReadOnly fx As New ExamFixture(LibWord)
     Private ReadOnly url As String = "http://127.0.0.1:" & FreePort()
-    Private ReadOnly receiver As New UploadReceiver.ReceiveFile(Path.Combine(fx.Root, "received"))
+    Private ReadOnly receiver As New ExamService.ReceiveFile(Path.Combine(fx.Root, "received"))
     Private page As String
 
     Public Sub New()

@@ -9,7 +9,7 @@ using System.Net;
 using System.Text;
 using System.Threading;
 
-namespace UploadReceiver
+namespace ExamService
 {
     /// <summary>
     /// Stores each uploaded file under its name (without folders) in Folder. Chunk index 0 starts
@@ -18,9 +18,8 @@ namespace UploadReceiver
     /// "index/count". A chunk out of turn, a missing field or an incomplete file is answered with
     /// status 400 and nothing is stored. The query fields of the last request are in Last.
     /// </summary>
-    public class ReceiveFile : IDisposable
+    public class ReceiveFile : LocalServer
     {
-        readonly HttpListener _listener = new HttpListener();
         readonly object _lock = new object();
         public string Folder { get; }
         public NameValueCollection Last { get; private set; }
@@ -31,30 +30,17 @@ namespace UploadReceiver
             Directory.CreateDirectory(folder);
         }
 
-        /// <summary>Listens at url's host and port (a 127.0.0.1 address).</summary>
-        public void Start(string url)
+        protected override void Answer(HttpListenerContext ctx)
         {
-            var uri = new Uri(url);
-            _listener.Prefixes.Add(string.Format("http://{0}:{1}/", uri.Host, uri.Port));
-            _listener.Start();
-            new Thread(Serve) { IsBackground = true }.Start();
+            if (ctx.Request.HttpMethod != "POST" || !ctx.Request.Url.AbsolutePath.EndsWith("/receivefile.ashx", StringComparison.OrdinalIgnoreCase))
+                Send(ctx, 404, "not found");
+            else
+                lock (_lock) Receive(ctx);
         }
 
-        void Serve()
+        protected override void Fail(HttpListenerContext ctx, string message)
         {
-            while (_listener.IsListening)
-            {
-                HttpListenerContext ctx;
-                try { ctx = _listener.GetContext(); } catch { return; }
-                try
-                {
-                    if (ctx.Request.HttpMethod != "POST" || !ctx.Request.Url.AbsolutePath.EndsWith("/receivefile.ashx", StringComparison.OrdinalIgnoreCase))
-                        Send(ctx, 404, "not found");
-                    else
-                        lock (_lock) Receive(ctx);
-                }
-                catch (Exception ex) { try { Send(ctx, 400, ex.Message); } catch { } }
-            }
+            Send(ctx, 400, message);
         }
 
         void Receive(HttpListenerContext ctx)
@@ -90,17 +76,7 @@ namespace UploadReceiver
 
         static void Send(HttpListenerContext ctx, int status, string text)
         {
-            byte[] bytes = Encoding.UTF8.GetBytes(text);
-            ctx.Response.StatusCode = status;
-            ctx.Response.ContentType = "text/plain; charset=utf-8";
-            ctx.Response.ContentLength64 = bytes.Length;
-            ctx.Response.OutputStream.Write(bytes, 0, bytes.Length);
-            ctx.Response.Close();
-        }
-
-        public void Dispose()
-        {
-            try { _listener.Stop(); _listener.Close(); } catch { }
+            Send(ctx, status, "text/plain; charset=utf-8", text);
         }
     }
 }
