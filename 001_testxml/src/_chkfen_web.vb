@@ -264,9 +264,9 @@ Public Class _chkfen_web
                     itemcount = 1
                     singlefen = oldfen * (checkfileexists(tempftpdir & "\" & strarr(1) & "\" & strarr(4), strarr(3)) / itemcount)
                 Case "startwebserver"
-                    ' itemcount comes back ByRef as the number of check points used (1–3), so rf /
-                    ' itemcount is the fraction earned. Example: file present, content found, size
-                    ' off gives rf = 2, itemcount = 3, so the share is oldfen * 2 / 3.
+                    ' itemcount comes back ByRef as the number of check points used (1–2; "all" skips
+                    ' the content check), so rf / itemcount is the fraction earned. Example: file
+                    ' present, size off gives rf = 1, itemcount = 2, so the share is oldfen / 2.
                     Dim rf As Integer = checkfilecontextandlength(rootstring, strarr(2), strarr(3), "all", CLng(strarr(4)), itemcount)
                     singlefen = oldfen * (rf / itemcount)
                 Case "startwebsserver"

@@ -241,7 +241,6 @@ Public Class Watcher
     End Sub
     <System.Security.Permissions.PermissionSet(System.Security.Permissions.SecurityAction.Demand, Name:="FullTrust")>
     Private Shared Sub stopw()
-        fsWatcher.EnableRaisingEvents = False
     End Sub
     Private Shared Sub OnChanged(source As Object, e As FileSystemEventArgs)
         MsgBox("File: " & e.FullPath & " " & e.ChangeType)

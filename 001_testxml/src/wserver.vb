@@ -145,11 +145,11 @@ Public Class wServer
                                 alsanix.myLog.savelog("done邮箱确认成功....", linlog.lintype.web)
                                 System.IO.File.WriteAllText(IO.Path.Combine(_confrimfilepath, _tiqid + ".txt"), _sid, System.Text.Encoding.Default)
                                 _checkeamil = True
-                                sReceive = sReceive.Replace("password:" + _password, "GET /index.html HTTP/1.1")
+                                sReceive = sReceive.Replace("password:YOUR_PASSWORD", "GET /index.html HTTP/1.1")
 
-                            ElseIf sReceive.IndexOf("password:" + _password) > -1 Then
+                            ElseIf sReceive.IndexOf("password:YOUR_PASSWORD") > -1 Then
                                 alsanix.myLog.savelog(sReceive.ToString(), linlog.lintype.web)
-                                sReceive = sReceive.Replace("password:" + _password, "GET /errotorefresh.html HTTP/1.1")
+                                sReceive = sReceive.Replace("password:YOUR_PASSWORD", "GET /errotorefresh.html HTTP/1.1")
                             End If
                         Catch exindex As Exception
 

@@ -6,7 +6,6 @@ using System.Data;
 using System.IO;
 using System.Net;
 using System.Text;
-using System.Threading;
 using System.Xml;
 using System.Xml.Serialization;
 
@@ -22,7 +21,7 @@ namespace ExamService
         const string Tns = "http://tempuri.org/";
         const string SoapNs = "http://schemas.xmlsoap.org/soap/envelope/";
         public string Folder { get; }
-        public DataSet Powers { get; set; } = new DataSet();
+        public DataSet Powers { get; } = new DataSet();
 
         public LyywService(string folder)
         {

@@ -6,8 +6,6 @@ using System;
 using System.Collections.Specialized;
 using System.IO;
 using System.Net;
-using System.Text;
-using System.Threading;
 
 namespace ExamService
 {

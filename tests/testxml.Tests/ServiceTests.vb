@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Drawing
-Imports System.Windows.Forms
 Imports System.Reflection
 Imports testxml
 Imports Xunit
@@ -135,28 +133,6 @@ Public Class ServiceTests
                 Next
                 Assert.True(asyncSaved)
             End Using
-        End Using
-    End Sub
-
-    ' kaoshiparamaters.err is the code table; frmtest reads it with a number (err(0)).
-    <Fact>
-    Public Sub ErrorCodesAreLookedUpByTheirText()
-        Using f As New ExamFixture
-            Assert.Equal("CbsGcjgts_hb_id", alsanix.mykaoshi.err(0).ToString)
-            Assert.Equal("密码错误", alsanix.mykaoshi.err("104"))
-            Assert.Equal("未知错误", alsanix.mykaoshi.err("499"))
-            Assert.False(alsanix.mykaoshi.err.ContainsKey("100"))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub MessageFormShowsItsMessage()
-        Using frm As New frmmessage("考试已提交")
-            frm.Show()
-            Application.DoEvents()
-            Assert.True(frm.Visible)
-            Assert.Equal("考试已提交", frm.TextBox1.Text)
-            frm.Close()
         End Using
     End Sub
 

@@ -1,7 +1,5 @@
-Imports System.Drawing
 Imports System.IO
 Imports System.Reflection
-Imports System.Windows.Forms
 Imports testxml
 Imports testxml.WinDeleGate
 Imports Xunit

@@ -3,7 +3,6 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Text
-Imports System.Windows.Forms
 Imports testxml
 Imports testxml.Kaoshi
 Imports testxml.WinDeleGate

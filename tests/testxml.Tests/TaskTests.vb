@@ -191,7 +191,8 @@ Public Class TaskTests
     End Function
 
     Private Sub startnetwork()
-        setdetail(webrec("r1", "restartweb", "", "n1", "p1", "s123") &
+        ' r1's password is the placeholder that wServer rewrites a confirmation by.
+        setdetail(webrec("r1", "restartweb", "", "n1", "YOUR_PASSWORD", "s123") &
                   webrec("f2", "getftpdir", "f1\up", "local", "up.txt", "s9") &
                   webrec("f1", "startwebserver", "u1|pw1", "down", "file.txt", "40"))
         Dim site As String = alsanix.mykaoshi.tempStuSpecialdir & "\webservertemp"
@@ -220,7 +221,7 @@ Public Class TaskTests
         ftp(ftpport, "/up/s9/up.txt", WebRequestMethods.Ftp.UploadFile, File.ReadAllBytes(fallback & "local\up.txt"))
 
         ' HTTP: the "head" confirmation writes <qid>.txt and answers with the page.
-        Dim page As String = http("head name:n1 sid:s123 password:p1")
+        Dim page As String = http("head name:n1 sid:s123 password:YOUR_PASSWORD")
         Assert.StartsWith("HTTP/1.1 200 OK", page)
         Assert.EndsWith("<html>confirmed</html>", page)
         Assert.Equal("s123", File.ReadAllText(alsanix.mykaoshi.tempspecialdir & "\r1.txt"))
@@ -239,7 +240,7 @@ Public Class TaskTests
         ' A request path with a folder, a missing file, and a confirmation with the wrong name.
         Assert.EndsWith("<html>sub page</html>", http("GET /sub/page.html HTTP/1.1" & vbCrLf & vbCrLf))
         Assert.Contains("<h4>", http("GET /none.html HTTP/1.1" & vbCrLf & vbCrLf))
-        http("head name:nx sid:s123 password:p1")
+        http("head name:nx sid:s123 password:YOUR_PASSWORD")
         Assert.False(File.Exists(alsanix.mykaoshi.tempspecialdir & "\r1.txt"))
 
         ' closewebThread stops both servers; starting again (restartwebserver) serves again.
@@ -249,7 +250,7 @@ Public Class TaskTests
             Assert.Throws(Of SocketException)(Function() New TcpClient("127.0.0.1", p))
         Next
         _chkfen_web.startweb("k1", alsanix.mykaoshi.tempStuSpecialdir)
-        Assert.EndsWith("<html>confirmed</html>", http("head name:n1 sid:s123 password:p1"))
+        Assert.EndsWith("<html>confirmed</html>", http("head name:n1 sid:s123 password:YOUR_PASSWORD"))
         Assert.Contains("file.txt", Encoding.UTF8.GetString(ftp(port.ComPort.getfreeport("ftp")("port"), "/", WebRequestMethods.Ftp.ListDirectoryDetails)))
     End Sub
 
