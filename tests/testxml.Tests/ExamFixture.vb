@@ -85,4 +85,20 @@ Public Class ExamFixture
         Catch ex As Exception
         End Try
     End Sub
+    ''' <summary>A module as showxmltohtml builds it: a single choice (Blue is right) and a fill-in with two blanks.</summary>
+    Friend Shared Function TheoryModule(ByVal choiceQid As String, ByVal fillQid As String) As alsanix.modules
+        Dim choice As New alsanix.msub(1, "Single choice", "1 question", 0, 1, "", 1, 2, 1)
+        Dim q As New alsanix.shiti(0, 1, choiceQid, "i_3", 0, 2, "Which colour?", 0, 0, Nothing)
+        q.daanarray.Add(New alsanix.Answer(0, 1, 0, "Red", "0"))
+        q.daanarray.Add(New alsanix.Answer(0, 2, 0, "Blue", "1"))
+        choice.starray.Add(q)
+        Dim fill As New alsanix.msub(2, "Fill in", "", 0, 4, "", 1, 3, 1)
+        Dim b As New alsanix.shiti(0, 1, fillQid, "L4", 0, 3, "1+1=[1], 2+2=[2]", 0, 0, Nothing)
+        b.daanarray.Add(New alsanix.Answer(0, 1, 0, "", "2"))
+        b.daanarray.Add(New alsanix.Answer(0, 2, 0, "", "4"))
+        fill.starray.Add(b)
+        Dim m As New alsanix.modules(1, 0, "Theory", "2 questions", 2)
+        m.msubarray.AddRange({choice, fill})
+        Return m
+    End Function
 End Class

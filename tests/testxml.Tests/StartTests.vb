@@ -67,19 +67,7 @@ Public Class StartTests
         Using fx As New ExamFixture
             alsanix.mykaoshi.clskstab = New kaoshitab
             alsanix.mykaoshi.clskstab.createtable()
-            Dim choice As New alsanix.msub(1, "Single choice", "1 question", 0, 1, "", 1, 2, 1)
-            Dim q As New alsanix.shiti(0, 1, "q3", "i_3", 0, 2, "Which colour?", 0, 0, Nothing)
-            q.daanarray.Add(New alsanix.Answer(0, 1, 0, "Red", "0"))
-            q.daanarray.Add(New alsanix.Answer(0, 2, 0, "Blue", "1"))
-            choice.starray.Add(q)
-            Dim fill As New alsanix.msub(2, "Fill in", "", 0, 4, "", 1, 3, 1)
-            Dim b As New alsanix.shiti(0, 1, "q4", "L4", 0, 3, "1+1=[1], 2+2=[2]", 0, 0, Nothing)
-            b.daanarray.Add(New alsanix.Answer(0, 1, 0, "", "2"))
-            b.daanarray.Add(New alsanix.Answer(0, 2, 0, "", "4"))
-            fill.starray.Add(b)
-            Dim m As New alsanix.modules(1, 0, "Theory", "2 questions", 2)
-            m.msubarray.Add(choice)
-            m.msubarray.Add(fill)
+            Dim m As alsanix.modules = ExamFixture.TheoryModule("q3", "q4")
             Dim nav As String = m.getnavstring(), lft As String = "", cnt As String = ""
             m.getlftstring(lft, cnt)
             m.Dispose()
