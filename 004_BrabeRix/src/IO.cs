@@ -538,6 +538,7 @@ namespace BrabeRix
             {
                 if (!Directory.Exists(spath))
                     throw (new Exception("文件夹不存在"));
+                create_dir(dpath);
                 DirectoryInfo dirInfo = new DirectoryInfo(spath);
                 DirectoryInfo[] subdir = dirInfo.GetDirectories();
                 foreach (DirectoryInfo subDirectory in subdir)

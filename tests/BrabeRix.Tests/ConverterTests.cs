@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 using System.Collections.Generic;
 using System.Data;
 using System.Linq;
@@ -113,6 +114,10 @@ namespace BrabeRix.Tests
             Assert.Equal(1, Converter.getschtermweek(start, new DateTime(2024, 9, 7)));
             Assert.Equal(2, Converter.getschtermweek(start, new DateTime(2024, 9, 9)));
             Assert.Equal(0, Converter.getschtermweek(start, new DateTime(2023, 9, 9)));
+            for (var d = new DateTime(2021, 1, 1); d.Year < 2025; d = d.AddDays(1))
+                Assert.Equal(CultureInfo.InvariantCulture.Calendar.GetWeekOfYear(d, CalendarWeekRule.FirstDay, DayOfWeek.Sunday), Converter.getweekofyear(d));
+            Assert.Equal(20, Converter.getschtermweek(new DateTime(2020, 9, 1), new DateTime(2021, 1, 10)));
+            Assert.Equal(19, Converter.getschtermweek(new DateTime(2022, 9, 1), new DateTime(2023, 1, 1)));
             var t = new DateTime(2024, 5, 6, 7, 8, 9, 123);
             Assert.Equal(t, Converter.ConvertStringToDateTime(Converter.ConvertDateTimeToInt(t).ToString()));
         }

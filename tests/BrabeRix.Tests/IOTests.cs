@@ -111,6 +111,8 @@ namespace BrabeRix.Tests
                 File.WriteAllText(d.F("src", "sub", "f.txt"), "old content");
                 IO.create_file(d.F("src", "sub", "f.txt"));
                 Assert.Equal(0, new FileInfo(d.F("src", "sub", "f.txt")).Length);
+                IO.copy_dir(d.F("src", "sub"), d.F("new"));
+                Assert.True(File.Exists(d.F("new", "f.txt")));
                 File.WriteAllText(d.F("src", "a.txt"), "A");
                 IO.create_dir(d.F("dst"));
                 IO.copy_dir(d.F("src"), d.F("dst"));

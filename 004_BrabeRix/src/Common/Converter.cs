@@ -51,8 +51,8 @@ namespace BrabeRix.Common
 
             DateTime fdateofyear = new DateTime(dt.Year, 1, 1);  //声明为一级周的开始时间
             //算出当前时间和和开始时间共过了几天
-            //再算一级周的开始时间为星期几,加上当前时间为星期几:共过了几周，加2是因为 弹性时间为第一周： 
-            int yweek = ((dayofyear - (int)fdateofyear.DayOfWeek - (int)dt.DayOfWeek) / 7) + 2;
+            //再加上一级周的开始时间为星期几,减去当前时间为星期几:共过了几周，加1是因为 弹性时间为第一周： 
+            int yweek = ((dayofyear + (int)fdateofyear.DayOfWeek - (int)dt.DayOfWeek) / 7) + 1;
 
             return yweek;
         }
@@ -82,7 +82,7 @@ namespace BrabeRix.Common
                 int ndweek = getweekofyear(dnow);
 
                 int dif = edweek - syweek + 1+ndweek;
-                if (ndweek != 0)
+                if (ndate.DayOfWeek != DayOfWeek.Saturday)
                 {
                     dif = dif - 1;
                 }
