@@ -19,12 +19,14 @@ Public Class clstestform
         If alsanix.mykaoshi.checkexpired() = False Then Return CStr(False)
         alsanix.mykaoshi.tempcabpath = v("cabpath")
         alsanix.mykaoshi.Url = If(v("remoteaddr2") <> "", v("remoteaddr2"), v("adr2"))
-        alsanix.mykaoshi.continuedkaoshi = (v("continued") = "1")
         ' param(1) and param(2) are read by IniPropertyfromstring, param(10) by frmtest.
         Dim param() As String = {ks_id, v("params"), v("version"), "", "", "", "", "", "", "", v("prerec")}
         alsanix.mykaoshi.IniPropertyfromstring(param)
         ' The student's name comes from the parameters, so the logs start after them.
         alsanix.myLog = New linlog(alsanix.MyApp.str_dlldir, ks_id, alsanix.mykaoshi.student_name)
+        ' A resume record that frmtest_Load left for this student and this exam resumes it.
+        Dim record_ks_id As String = "", record_student As String = ""
+        alsanix.mykaoshi.continuedkaoshi = alsanix.myLog.checkerrortest(record_ks_id, record_student) AndAlso record_ks_id = ks_id
         alsanix.mykaoshi.ini(alsanix.myLog.kaoshilogpath)
         alsanix._CabFileModel = New Kaoshi.CabFileModel
         Try

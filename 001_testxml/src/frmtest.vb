@@ -213,7 +213,9 @@ Public Class frmtest
             fm.Hide()
             UsingFileSystemWatcher(alsanix.mykaoshi.studnetfolder)
             StartTimer()
-            Timer1.Enabled = True
+            Dim hasbqfiles As Boolean
+            alsanix.mykaoshi.GetStuFilesChange(hasbqfiles, "")
+            Timer1.Enabled = hasbqfiles
             Dim filepostfix As String = "_upload.xml"
             If alsanix.mykaoshi.continuedkaoshi Then
                 oldDate = System.DateTime.Now.Date.AddMinutes(-1)
@@ -756,7 +758,7 @@ Public Class frmtest
             For Each _shiti As alsanix.shiti In mymsub.starray
                 Dim myshiti As alsanix.shiti = _shiti
                 Dim _qid As String = myshiti.QuestionId
-                Dim _path As String = String.Format("self::*[@qid='{0}']", _qid)
+                Dim _path As String = String.Format("*[@qid='{0}']", _qid)
                 Dim myxml As myxml = New myxml(encryption.sjdetailnode, _path)
                 Try
                     If myxml.read Then
@@ -972,7 +974,7 @@ Public Class frmtest
         End Select
         Dim tiajxfile As Byte = 0
         If typename_del <> "" Then
-            Dim tistring As String = String.Format("self::*[@qid='{0}' and @type_name='{1}']", qid, typename_del)
+            Dim tistring As String = String.Format("*[@qid='{0}' and @type_name='{1}']", qid, typename_del)
             Dim myxml As myxml = New myxml(encryption.sjdetailnode, tistring)
             If myxml.read() = False Then
                 MsgBox("Can't find the score of question qid=" & qid)

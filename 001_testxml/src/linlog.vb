@@ -182,7 +182,7 @@ End Function
             Dim _logstr As String = lintypetable(_type)
             Dim _fullfilename As String = kaoshilogpath & "\" & _logstr
             Dim sw As New StreamWriter(_fullfilename, True, Text.Encoding.GetEncoding("GB2312"))
-            sw.WriteLine(IIf(_bool, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.ms") & " ", "") & _string)
+            sw.WriteLine(IIf(_bool, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & " ", "") & _string)
             sw.Flush()
             sw.Close()
         Catch ex As Exception

@@ -88,15 +88,19 @@ Public Class StartTests
         End Using
     End Sub
 
-    ' The start: the request decoded, the exam set up from it, then the package extraction, which
-    ' the cabinet wrapper's licence check refuses; the failure is the result and is logged.
+    ' The start: the request decoded, the exam set up from it (resumed, as the resume record that
+    ' frmtest_Load leaves names this student and exam), then the package extraction, which the
+    ' cabinet wrapper's licence check refuses; the failure is the result and is logged.
     <Fact>
     Public Sub ShowtestformReturnsThePackageRefusal()
         If Today > New Date(2027, 8, 31) Then Return ' checkexpired would show its MsgBox
         Dim cab As String = Path.GetTempFileName()
         File.WriteAllText(cab, "package")
+        alsanix.MyApp = New AppModel
+        Dim record As String = Path.Combine(fileoperate.gettempdir(), appcom.mypsw)
+        encryption.EncryptText(record, "k777|s77|Mid-term|log")
         Dim request As String = "<ks><ks_id>k777</ks_id><cabpath>" & cab & "</cabpath><params>s77|x,0,1,1,Mid-term</params>" &
-            "<version>2.1</version><prerec>60|1</prerec><continued>1</continued>" &
+            "<version>2.1</version><prerec>60|1</prerec>" &
             "<adr2><![CDATA[http://127.0.0.1:3/adr]]></adr2><remoteaddr2><![CDATA[http://127.0.0.1:2/remote]]></remoteaddr2></ks>"
         Dim result As String = New clstestform().showtestform(Global.BrabeRix.Common.Converter.to_str_encode_lin(request), "getobjectxmlForm")
         Try
@@ -105,9 +109,11 @@ Public Class StartTests
                 Assert.Equal("k777|" & cab & "|http://127.0.0.1:2/remote|True|s77|Mid-term|2.1|0|1|1",
                              String.Join("|", .ks_id, .tempcabpath, .Url, .continuedkaoshi, .student_name, .kaoshititle, .version, .global_pretest, .display_result, .isupsj))
             End With
-            Assert.Contains(result, File.ReadAllText(Path.Combine(alsanix.myLog.kaoshilogpath, "debug.log"), Text.Encoding.GetEncoding("GB2312")))
+            Dim log As String = File.ReadAllText(Path.Combine(alsanix.myLog.kaoshilogpath, "debug.log"), Text.Encoding.GetEncoding("GB2312"))
+            Assert.Matches("\d\d:\d\d:\d\d\.\d{3} " & Text.RegularExpressions.Regex.Escape(result), log)
         Finally
             File.Delete(cab)
+            File.Delete(record)
             For Each d In Directory.GetDirectories(alsanix.mykaoshi.tempspecialdir, "k777*")
                 Directory.Delete(d, True)
             Next

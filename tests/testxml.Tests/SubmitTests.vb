@@ -126,6 +126,37 @@ Public Class SubmitTests
         End Using
     End Sub
 
+    ' A subjective question (type 12) shows on the result page its share of the full mark that its
+    ' record in the question details gives (user_score, a percentage): q7's 50 of 4.
+    <Fact>
+    Public Sub ResultPageShowsTheSubjectiveScoreFromTheDetails()
+        Using frm As frmtest = Exam(1)
+            Dim essay As New alsanix.msub(1, "Essay", "", 0, 12, "", 1, 4, 1)
+            essay.starray.Add(New alsanix.shiti(0, 1, "q7", "i_9", 0, 4, "Describe the network", 0, 0, Nothing))
+            Dim m3 As New alsanix.modules(3, 0, "Subjective", "", 1)
+            m3.msubarray.Add(essay)
+            m3.getlftstring("", "")
+            CType(GetType(frmtest).GetField("modulesarraylist", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(frm), ArrayList).Add(m3)
+            Submit(frm)
+            Assert.Contains("Subjective->0.0/4</TD> <TD colspan='3'> <table width='100' ><PF> Score:2</table>", page)
+        End Using
+    End Sub
+
+    ' The page re-grades one question through recheckti, which hands markingpaper the name of the
+    ' question's paper type; the score goes back to the page through WebBrowser1.Document, which
+    ' Mono lacks, so the test stops short of recheckti and shows that each name it passes is graded
+    ' by markingpaper: "select" (papers 8 and 15) as batch paper 8 is, against the Word reference.
+    <Fact>
+    Public Sub EachNameRecheckPassesIsGradedByMarkingpaper()
+        Using frm As frmtest = Exam(1)
+            Dim fen As Single = 10
+            Assert.Equal("理论分:10 实得分:10" & vbCrLf, alsanix.markingpaper("select", "108", alsanix.mykaoshi.studnetfolder, fen))
+            For Each name As String In {"fen_fib", "feng_object", "select_sort", "fenshuict", "subjective_question"}
+                Assert.NotEqual("", alsanix.markingpaper(name, "108", alsanix.mykaoshi.studnetfolder, fen))
+            Next
+        End Using
+    End Sub
+
     ' Without the result shown: the backup (_fen.txt and the .out.xml copy) holds each question's
     ' score with its key and answer in base64; the copy is uploaded, and encryption.value hands back
     ' the encrypted answers plus the receiver's reply. Closing then goes through and stops the task
@@ -234,6 +265,25 @@ Public Class SubmitTests
         Assert.Equal("3:key:done", rec & ":" & answer & ":" & stuanswer)
         tab.gettablevalue("e", rec, answer, stuanswer)
         Assert.Equal("7.6:ABCD:ABXD", rec & ":" & answer & ":" & stuanswer)
+    End Sub
+
+    ' The page builder registers a multiple choice with the key that checkanswer marks: the right
+    ' options chosen, in any order, earn the full mark.
+    <Fact>
+    Public Sub MultipleChoiceIsMarkedOnTheRegisteredKey()
+        alsanix.mykaoshi.clskstab = New kaoshitab
+        alsanix.mykaoshi.clskstab.createtable()
+        Dim multi As New alsanix.msub(1, "Multiple choice", "", 0, 2, "", 1, 4, 1)
+        Dim q As New alsanix.shiti(0, 1, "105", "i_5", 0, 4, "Which are even?", 0, 0, Nothing)
+        q.daanarray.AddRange({New alsanix.Answer(0, 1, 0, "Two", "1"), New alsanix.Answer(0, 2, 0, "Three", "0"), New alsanix.Answer(0, 3, 0, "Four", "1")})
+        multi.starray.Add(q)
+        Dim m As New alsanix.modules(1, 0, "Theory", "", 1)
+        m.msubarray.Add(multi)
+        m.getlftstring("", "")
+        m.Dispose()
+        Dim explain As String = ""
+        alsanix.mykaoshi.clskstab.checkanswer("5", "3△1", explain)
+        Assert.Equal(4.0F, alsanix.mykaoshi.clskstab.ksDataSet.Tables("student").Select("tino='5'")(0)("fsstandard"))
     End Sub
 
     ' The batch marking first checks the office XML files against their sizes at load: a changed

@@ -228,10 +228,9 @@ Public Class TaskTests
 
         Assert.Equal(10.0F, webgrade("r1"))
         Assert.Equal(10.0F, webgrade("f2"))
-        ' startwebserver: present, and the size near sid (the file holds 40 characters, whose bytes
-        ' depend on the default code page).
-        Dim size As Long = New FileInfo(served).Length
-        Assert.Equal(If(size > 38 And size < 42, 10.0F, 5.0F), webgrade("f1"))
+        ' startwebserver: the file is present, but its size is not near sid (40): it holds 40
+        ' characters, 29 of them Chinese, more than a byte each in any code page. Half the mark.
+        Assert.Equal(5.0F, webgrade("f1"))
     End Sub
 
     <Fact>

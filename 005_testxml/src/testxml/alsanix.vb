@@ -345,25 +345,26 @@ Module alsanix
         Dim i As Long
         Dim _fendebug As String = "" '输出操作题错误信息
         Dim st_folder, st_tesfilename As String
-        ' Type names match regardless of case. "iv" maps to the scorer name that batch paper 7
-        ' uses directly. Unknown types return "" without scoring.
+        ' Type names match regardless of case. Each case also takes the name that
+        ' frmtest.recheckti passes for the same papers. "iv" maps to the scorer name that batch
+        ' paper 7 uses directly. Unknown types return "" without scoring.
         Select Case type.ToLower
-            Case "i"
+            Case "i", "select"
                 st_folder = "R200"
                 st_tesfilename = "II"
-            Case "ii"
+            Case "ii", "fen_fib"
                 st_folder = "R201"
                 st_tesfilename = "III"
-            Case "iii"
+            Case "iii", "feng_object"
                 st_folder = "R203"
                 st_tesfilename = "R203"
-            Case "iv"
+            Case "iv", "select_sort"
                 st_folder = "R006"
                 st_tesfilename = "IIII"
-            Case "全"
+            Case "全", "fenshuict"
                 st_folder = "R006"
                 st_tesfilename = "全"
-            Case "七"
+            Case "七", "subjective_question"
                 st_folder = "R008"
                 st_tesfilename = "七"
 
@@ -905,10 +906,11 @@ Module alsanix
                                             If m_da_tbl.st_result = 1 Then
                                                 If tempnos <> "" Then
                                                     ' For multiple choice, correct AnswerNos are
-                                                    ' prepended in display order. Correct options 2 then
-                                                    ' 4 give "4,2", and ti_fen lists their display
-                                                    ' letters, e.g. "结果: B D".
-                                                    tempnos = m_da_tbl.AnswerNo & "," & tempnos
+                                                    ' prepended in display order, joined by "△" as
+                                                    ' kaoshitab.checkanswer splits them. Correct
+                                                    ' options 2 then 4 give "4△2", and ti_fen lists
+                                                    ' their display letters, e.g. "结果: B D".
+                                                    tempnos = m_da_tbl.AnswerNo & "△" & tempnos
                                                 Else
                                                     ti_fen = "<a class='yuanti_fenshu yuanti_fenshu' >结果:</a>"
                                                     tempnos = m_da_tbl.AnswerNo
