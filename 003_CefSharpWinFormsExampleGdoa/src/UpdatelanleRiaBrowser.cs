@@ -17,13 +17,14 @@ namespace CefSharp.WinForms.Example.Gdoa
             try
             {
                 process.StartInfo.FileName = fileName;
-                process.StartInfo.Arguments = string.Join(" ", arguments);
+                process.StartInfo.Arguments = "\"" + string.Join("\" \"", Array.ConvertAll(arguments, a => a.EndsWith("\\") ? a + "\\" : a)) + "\"";
                 process.StartInfo.Verb = "RunAs"; //以管理员身份运行
                 process.StartInfo.CreateNoWindow = false; //可以创建新窗口
                 process.Start();
             }
             catch
             {
+                throw;
             }
         }
         public bool UpdatelanleRia(string apppath, string siteurl)

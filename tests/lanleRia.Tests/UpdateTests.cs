@@ -45,7 +45,7 @@ namespace lanleRia.Tests
         [Fact]
         public void DownloadsComparesAndStartsTheUpdater()
         {
-            string app = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+            string app = Path.Combine(Path.GetTempPath(), "lanleRia " + Path.GetRandomFileName());
             Directory.CreateDirectory(app);
             File.WriteAllText(Path.Combine(app, "lanleRia_v.txt"), "1.2.0");
             //更新器:把参数写到自己旁边的ran.txt后退出
