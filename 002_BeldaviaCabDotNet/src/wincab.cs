@@ -37,8 +37,8 @@ namespace Beldavia.CabDotNet {
         }
 
         /// <summary>
-        /// Returns -1 when unlicensed, 0 when an exception reaches this method, and 1 otherwise.
-        /// The boolean from doFciTest is not checked.
+        /// Returns -1 when unlicensed, 0 when an exception reaches this method or the cabinet
+        /// could not be written, and 1 otherwise.
         /// </summary>
         public int cab_compressor(string comp_path, string save_filename) {
             if (!isLicensed) {
@@ -55,7 +55,9 @@ namespace Beldavia.CabDotNet {
                 }
                 // This must be set before doFciTest, because SetCabInfo copies it into CabPath.
                 destinationDirectory = directory;
-                doFciTest(files, saveFile.Name);
+                if (!doFciTest(files, saveFile.Name)) {
+                    return 0;
+                }
                 return 1;
             } catch {
                 return 0;
@@ -64,7 +66,7 @@ namespace Beldavia.CabDotNet {
 
         /// <summary>
         /// Returns -1 when unlicensed, -2 when the cabinet or target folder is missing, 0 on an
-        /// exception, and 1 otherwise. The target folder is never created.
+        /// exception or a failed extraction, and 1 otherwise. The target folder is never created.
         /// </summary>
         public int cab_decompressor(string cab_fullname, string savepath) {
             try {
@@ -84,7 +86,9 @@ namespace Beldavia.CabDotNet {
                 if (!destinationDirectory.EndsWith(StringTable.Get(2322))) {
                     destinationDirectory += StringTable.Get(2322);
                 }
-                doFdiTest(cabFile.FullName);
+                if (!doFdiTest(cabFile.FullName)) {
+                    return 0;
+                }
                 return 1;
             } catch {
                 return 0;
@@ -104,7 +108,7 @@ namespace Beldavia.CabDotNet {
                 foreach (FileInfo file in files) {
                     entry = new cabfileclass();
                     entry.filename = file.FullName;
-                    entry.pathname = file.FullName.ToLower().Replace(sourcepath.ToLower(), "").Replace(file.Name.ToLower(), "");
+                    entry.pathname = file.FullName.Substring(0, file.FullName.Length - file.Name.Length).ToLower().Replace(sourcepath.ToLower(), "");
                     if (entry.pathname.StartsWith(StringTable.Get(2322))) {
                         entry.pathname = entry.pathname.Substring(1, entry.pathname.Length - 1);
                     }
@@ -391,6 +395,8 @@ namespace Beldavia.CabDotNet {
                 e.Result = 0;
                 return;
             }
+            // An entry stored with its folder needs that folder under the target.
+            Directory.CreateDirectory(Path.GetDirectoryName(destinationFile));
             IntPtr handle = CabIO.FileOpen(destinationFile, FileAccess.Write, FileShare.ReadWrite, FileMode.Create, ref error);
             e.Result = (int)handle;
         }

@@ -54,7 +54,7 @@ Public Class SubmitTests
     ''' and whose student file matches the reference. Returns the exam window over it.
     ''' </summary>
     Private Function Exam(ByVal display As SByte) As frmtest
-        fx.WriteDat(Path.Combine("officexml", "st3.dat"), "<试卷><试题><试题><题库><子节点 st_pretest='整体性' pre_type='15' /></题库></试题></试题></试卷>")
+        fx.WriteDat(Path.Combine("officexml", "st3.dat"), "<试卷><试题><试题><题库><子节点 st_pretest='整体性' pre_type='15' qid='108' /></题库></试题></试题></试卷>")
         File.WriteAllText(Path.Combine(fx.Folder, "aaaaaaaa.xml"), Options)
         Dim reference As String = Path.Combine(fx.Folder, "项目档案", "108", "108.doc")
         Directory.CreateDirectory(Path.GetDirectoryName(reference))
@@ -157,6 +157,19 @@ Public Class SubmitTests
         End Using
     End Sub
 
+    ' Each Office question is marked by its own rule: 107's Excel rule, listed first, leaves 108
+    ' to the Word scorer that its rule names.
+    <Fact>
+    Public Sub OfficeQuestionIsMarkedByItsOwnRule()
+        Using frm As frmtest = Exam(1)
+            Dim doc As New Xml.XmlDocument
+            doc.LoadXml("<sj><试卷><试题><试题><题库><子节点 st_pretest='整体性' pre_type='16' qid='107' /><子节点 st_pretest='整体性' pre_type='15' qid='108' /></题库></试题></试题></试卷></sj>")
+            encryption.sjdetailnode = doc.DocumentElement
+            Dim fen As Single = 10
+            Assert.Equal("理论分:10 实得分:10" & vbCrLf, alsanix.markingpaper("select", "108", alsanix.mykaoshi.studnetfolder, fen))
+        End Using
+    End Sub
+
     ' Without the result shown: the backup (_fen.txt and the .out.xml copy) holds each question's
     ' score with its key and answer in base64; the copy is uploaded, and encryption.value hands back
     ' the encrypted answers plus the receiver's reply. Closing then goes through and stops the task
@@ -226,6 +239,19 @@ Public Class SubmitTests
             alsanix._CabFileModel.backupcab(cab)
         Next
         Assert.Equal("cab4 cab2 cab3", String.Join(" ", {1, 2, 3}.Select(Function(n) File.ReadAllText(Path.Combine(fx.Root, "bak", n & ".rar")))))
+    End Sub
+
+    ' The cabinet wrapper's file list names each file's folder relative to the packed folder, also
+    ' where the file's name occurs in its folder's name ("a" in "data").
+    <Fact>
+    Public Sub CabinetFileListKeepsEachFilesFolder()
+        Dim dir As String = Path.Combine(fx.Root, "pack")
+        Directory.CreateDirectory(Path.Combine(dir, "data"))
+        File.WriteAllText(Path.Combine(dir, "b.txt"), "b")
+        File.WriteAllText(Path.Combine(dir, "data", "a"), "a")
+        Dim list As New List(Of Beldavia.CabDotNet.cabfileclass)
+        Call New Beldavia.CabDotNet.wincab("YOUR_WINCAB_CODE").get_filelist(dir, dir, list)
+        Assert.Equal({"", "data"}, list.Select(Function(c) c.pathname.Trim(Path.DirectorySeparatorChar)))
     End Sub
 
     ' checkanswer by model: 1 exact, 2 every chosen option among the right ones, 4 ignoring case,

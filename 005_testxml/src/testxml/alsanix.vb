@@ -421,7 +421,7 @@ Module alsanix
             web = Nothing
             Return CType(True, String)
         End If
-        Dim tistrsql As String = String.Format("试卷/试题/试题/题库/子节点[@st_pretest='{0}']", filepath_Integrity, qid)
+        Dim tistrsql As String = String.Format("试卷/试题/试题/题库/子节点[@st_pretest='{0}' and @qid='{1}']", filepath_Integrity, qid)
         xmlobj = New myxml(encryption.sjdetailnode, tistrsql)
 
         Dim xmltype As Byte = 0
@@ -560,7 +560,8 @@ Module alsanix
                 End Select
 
             Catch ex As Exception
-
+                ' A copy that fails goes to the outer catch: no score from missing or stale files.
+                Throw
             End Try
             Dim isaccesserr As Boolean = False
             Select Case type_id
@@ -830,7 +831,7 @@ Module alsanix
                                 pan_shuoming = "<a>请在后面栏目点选正确或错误，此栏目无结果</a>"
                             End If
                             cnttablestring = cnttablestring & String.Format("<tr class='text_content' {0}><td></td><td>{1}</td></tr>",
-                                                                            IIf(ti_idx = 0, "style=''>", ">"),
+                                                                            IIf(ti_idx = 0, "style=''", ""),
                                                                             pan_shuoming)
                         Next
                         cnttablestring = cnttablestring & "</table>"

@@ -46,8 +46,8 @@ Namespace Global.Beldavia.CabDotNet
         End Function
 
         ''' <summary>
-        ''' Returns -1 when the code did not check out, 0 when an exception is caught here, and 1
-        ''' otherwise.
+        ''' Returns -1 when the code did not check out, 0 when an exception is caught here or the
+        ''' cabinet could not be written, and 1 otherwise.
         ''' </summary>
         Public Function cab_compressor(ByVal comp_path As String, ByVal save_filename As String) As Integer
             If OK = False Then
@@ -69,7 +69,9 @@ Namespace Global.Beldavia.CabDotNet
                 ' folder, so it must be set before doFciTest runs. Every instance uses the same
                 ' value.
                 destinationDirectory = path
-                doFciTest(filelist, fi.Name)
+                If doFciTest(filelist, fi.Name) = False Then
+                    Return 0
+                End If
 
                 Return 1
             Catch ex As Exception
@@ -78,7 +80,7 @@ Namespace Global.Beldavia.CabDotNet
         End Function
         ''' <summary>
         ''' Returns -1 when the code did not check out, -2 when the cabinet or the target folder
-        ''' does not exist, 0 on a caught exception, and 1 otherwise.
+        ''' does not exist, 0 on a caught exception or a failed extraction, and 1 otherwise.
         ''' </summary>
         Public Function cab_decompressor(ByVal cab_fullname As String, ByVal savepath As String) As Integer
             Try
@@ -96,7 +98,9 @@ Namespace Global.Beldavia.CabDotNet
                 If destinationDirectory.EndsWith("\") = False Then
                     destinationDirectory = destinationDirectory + "\"
                 End If
-                doFdiTest(fi.FullName)
+                If doFdiTest(fi.FullName) = False Then
+                    Return 0
+                End If
 
                 Return 1
             Catch ex As Exception
@@ -117,7 +121,7 @@ Namespace Global.Beldavia.CabDotNet
                     ' example, with source "C:\Data" and file "C:\Data\Sub\A.txt", the value
                     ' becomes "\sub\" and is trimmed below to "sub". A file directly in the root
                     ' gets "".
-                    cflass.pathname = fi.FullName.ToLower.Replace(sourcepath.ToLower, "").Replace(fi.Name.ToLower, "")
+                    cflass.pathname = fi.FullName.Substring(0, fi.FullName.Length - fi.Name.Length).ToLower.Replace(sourcepath.ToLower, "")
                     If cflass.pathname.StartsWith("\") = True Then
                         cflass.pathname = cflass.pathname.Substring(1, cflass.pathname.Length - 1)
                     End If
@@ -421,6 +425,8 @@ Namespace Global.Beldavia.CabDotNet
                         e.Result = 0 ' skip this file.
                         Return
                     End If
+                    ' An entry stored with its folder ("sub\A.txt") needs that folder under the target.
+                    IO.Directory.CreateDirectory(Path.GetDirectoryName(Fcabname))
                     Dim pfileHandle As IntPtr = CabIO.FileOpen(Fcabname, FileAccess.Write, FileShare.ReadWrite, FileMode.Create, err)
                     ' A nonzero handle makes the library write this entry into the new file.
                     ' Returning 0 skips the entry.

@@ -32,8 +32,8 @@ Public NotInheritable Class wincab
         End Try
     End Function
     ''' <summary>
-    ''' Returns -1 when the activation code was rejected, 0 when building the output path throws,
-    ''' and 1 otherwise.
+    ''' Returns -1 when the activation code was rejected, 0 when building the output path throws
+    ''' or the cabinet could not be written, and 1 otherwise.
     ''' </summary>
     Public Function cab_compressor(ByVal comp_path As String, ByVal save_filename As String) As Integer
         If Not OK Then
@@ -51,7 +51,9 @@ Public NotInheritable Class wincab
             End If
             ' This must be set before doFciTest, since setCabParameters copies it into CabPath.
             destinationDirectory = pth
-            doFciTest(lst, cabnamefile.Name)
+            If Not doFciTest(lst, cabnamefile.Name) Then
+                Return 0
+            End If
             Return 1
         Catch
             Return 0
@@ -60,7 +62,7 @@ Public NotInheritable Class wincab
     End Function
     ''' <summary>
     ''' Returns -1 when not activated, -2 when the cabinet file or the target folder does not exist,
-    ''' 0 on an exception, and 1 once extraction has been run.
+    ''' 0 on an exception or a failed extraction, and 1 once the files are extracted.
     ''' </summary>
     Public Function cab_decompressor(ByVal cab_fullname As String, ByVal savepath As String) As Integer
         Try
@@ -80,7 +82,9 @@ Public NotInheritable Class wincab
             If Not destinationDirectory.EndsWith("\") Then
                 destinationDirectory = destinationDirectory & "\"
             End If
-            doFdiTest(cab.FullName)
+            If Not doFdiTest(cab.FullName) Then
+                Return 0
+            End If
             Return 1
         Catch
             Return 0
@@ -109,7 +113,7 @@ Public NotInheritable Class wincab
                 ' Derives the entry's folder relative to the root, lowercased. For example, root
                 ' "C:\Data" and file "C:\Data\Sub\A.txt" give "\sub\", which is trimmed below to
                 ' "sub". Files directly in the root end with an empty pathname.
-                efp.pathname = dp.FullName.ToLower.Replace(sourcepath.ToLower, "").Replace(dp.Name.ToLower, "")
+                efp.pathname = dp.FullName.Substring(0, dp.FullName.Length - dp.Name.Length).ToLower.Replace(sourcepath.ToLower, "")
                 If efp.pathname.StartsWith("\") Then
                     efp.pathname = efp.pathname.Substring(1, efp.pathname.Length - 1)
                 End If
@@ -584,6 +588,8 @@ Public NotInheritable Class wincab
                 e.Result = 0
                 Return
             End If
+            ' An entry stored with its folder ("sub\a.txt") needs that folder under the target.
+            Directory.CreateDirectory(Path.GetDirectoryName(targetPath))
             ' FileMode.Create overwrites an existing file of the same name. The returned handle is
             ' passed back as the result and later arrives in decomp_NotifyCloseFile.
             Dim hFile As IntPtr = CabIO.FileOpen(targetPath, FileAccess.Write, FileShare.ReadWrite, FileMode.Create, fileDescriptor)
