@@ -33,6 +33,23 @@ Public Class ServiceTests
         End Using
     End Sub
 
+    ' CopyFolder copies the whole tree: the files at its top as well as those of its subfolders.
+    <Fact>
+    Public Sub CopyFolderCopiesTheWholeTree()
+        Dim src As String = Path.Combine(Path.GetTempPath(), "copy" & Guid.NewGuid.ToString("N"))
+        Dim dst As String = src & "_to"
+        Directory.CreateDirectory(Path.Combine(src, "x"))
+        File.WriteAllText(Path.Combine(src, "f.txt"), "top")
+        File.WriteAllText(Path.Combine(src, "x", "g.txt"), "sub")
+        Try
+            dortato.lyyfilesystem.CopyFolder(src, dst)
+            Assert.Equal("top sub", File.ReadAllText(Path.Combine(dst, "f.txt")) & " " & File.ReadAllText(Path.Combine(dst, "x", "g.txt")))
+        Finally
+            Directory.Delete(src, True)
+            If Directory.Exists(dst) Then Directory.Delete(dst, True)
+        End Try
+    End Sub
+
     ' At hand-in the logs are copied beside the answers; BackupLog gathers them for an archive
     ' that the licensed cabinet wrapper refuses; isclearlog empties the log folder.
     <Fact>

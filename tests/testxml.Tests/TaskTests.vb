@@ -272,6 +272,22 @@ Public Class TaskTests
         Assert.Equal("127.0.0.1", port.ComPort.getfreeport("none")("box"))
     End Sub
 
+    ' An FTP task server whose port is taken tells its starter so instead of seeming to run.
+    <Fact>
+    Public Sub FtpServerOnATakenPortFailsToStart()
+        port.ComPort.GetAvailablePort("127.0.0.1")
+        Dim p As Integer = port.ComPort.getfreeport("ftp")("port")
+        Dim busy As New TcpListener(IPAddress.Loopback, p)
+        busy.Start()
+        Try
+            Using server As New SharpFtpServer.FtpServer(root, "127.0.0.1", CShort(p))
+                Assert.Throws(Of SocketException)(Sub() server.ThreadStart())
+            End Using
+        Finally
+            busy.Stop()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub RecoverTakesTheTypeByName()
         ' The page calls frmtest's public methods; the form is reached late-bound, as the page does.

@@ -34,10 +34,16 @@ Public Class FtpServer
 
     Dim _listener As TcpListener
     Dim _activeConnections As List(Of ClientConnection)
+    Dim _startError As Exception
 
     Public Sub ThreadStart()
         Dim listeningThread As New Thread(AddressOf Start)
         listeningThread.Start()
+        ' Start returns once the listener is bound or has failed, so a failure reaches the caller.
+        listeningThread.Join()
+        If _startError IsNot Nothing Then
+            Throw _startError
+        End If
     End Sub
 
     Private Sub Start()
@@ -46,7 +52,8 @@ Public Class FtpServer
         Try
             _listener.Start()
         Catch ex As Exception
-            ' If binding fails, Start returns quietly and _listening stays False.
+            ' If binding fails, ThreadStart throws the error and _listening stays False.
+            _startError = ex
             Return
         End Try
 
@@ -73,7 +80,9 @@ Public Class FtpServer
             Dim connection As New ClientConnection(tcpClient, _clientUseranme, _clientPassword)
             connection._currentDirectory = _currentDirectory
             connection._rootdir = _currentDirectory
-            _activeConnections.Add(connection)
+            SyncLock _activeConnections
+                _activeConnections.Add(connection)
+            End SyncLock
             ThreadPool.QueueUserWorkItem(AddressOf connection.HandleClient, tcpClient)
         End If
     End Sub
@@ -92,12 +101,14 @@ Public Class FtpServer
                 End If
                 If _activeConnections IsNot Nothing Then
                     ' An error closing one connection is ignored so the rest are still disposed.
-                    For Each client As ClientConnection In _activeConnections
-                        Try
-                            client.Dispose()
-                        Catch
-                        End Try
-                    Next
+                    SyncLock _activeConnections
+                        For Each client As ClientConnection In _activeConnections
+                            Try
+                                client.Dispose()
+                            Catch
+                            End Try
+                        Next
+                    End SyncLock
                 End If
             End If
         End If

@@ -243,13 +243,13 @@ Public Class lyyfilesystem
     ''' <remarks></remarks>
     Public Shared Sub deletedir(ByVal folder As String)
         Try
-            ' Files in each subfolder first go through deletedfilefromdir, which clears ReadOnly,
-            ' because a recursive Directory.Delete fails on read-only files. Files directly in
-            ' folder are not cleared first.
+            ' Files in folder and each subfolder first go through deletedfilefromdir, which
+            ' clears ReadOnly, because a recursive Directory.Delete fails on read-only files.
             For Each ttt In System.IO.Directory.GetDirectories(folder)
                 deletedfilefromdir(ttt)
                 deletedir(ttt)
             Next
+            deletedfilefromdir(folder)
 
             ' Any failure here is swallowed, so part of the folder may remain.
             System.IO.Directory.Delete(folder, True)
@@ -268,10 +268,9 @@ Public Class lyyfilesystem
     ''' <param name="depth">这个参数不用设置！用来记录递归深度</param>
     ''' <remarks></remarks>
     Public Shared Sub CopyFolder(ByVal direcSource As String, ByVal direcTarget As String, Optional ByVal depth As Short = 0)
-        ' Depth 0 is the top-level call, so the target root is not created and files directly in
-        ' direcSource are not copied. Only subfolders are copied, each with its own files: s\x\f
-        ' goes to t\x\f, but s\f is not copied.
-        If depth > 0 Then
+        ' Every level, the top-level call (depth 0) included, creates its target folder and copies
+        ' its own files: s\f goes to t\f and s\x\f to t\x\f.
+        If depth >= 0 Then
             If Not IO.Directory.Exists(direcTarget) Then
                 IO.Directory.CreateDirectory(direcTarget)
             End If
@@ -280,7 +279,7 @@ Public Class lyyfilesystem
         If IO.Directory.Exists(direcSource) Then
             Dim dir As IO.DirectoryInfo = New IO.DirectoryInfo(direcSource)
             ' 复制文件（子文件夹不复制）
-            If depth > 0 Then
+            If depth >= 0 Then
                 For Each file As IO.FileInfo In dir.GetFiles
                     file.CopyTo(IO.Path.Combine(direcTarget, file.Name), True)
                 Next
