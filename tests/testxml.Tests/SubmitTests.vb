@@ -228,7 +228,7 @@ Public Class SubmitTests
         Assert.Equal("cab4 cab2 cab3", String.Join(" ", {1, 2, 3}.Select(Function(n) File.ReadAllText(Path.Combine(fx.Root, "bak", n & ".rar")))))
     End Sub
 
-    ' checkanswer by model: 1 exact, 2 every chosen option among the right ones, 4 ignoring case,
+    ' checkanswer by model: 1 exact, 2 the chosen options exactly the right ones, 4 ignoring case,
     ' 5 URL-decoded and not scored, 6 per character (+0.1); other models are left alone. A wrong
     ' answer gets the question's explanation. setfs and gettablevalue find a row by type and qid,
     ' or by the question's label.
@@ -256,6 +256,9 @@ Public Class SubmitTests
         Assert.Equal("kept", explain)
         Assert.Equal("4:2 4:3△1 4:paris 0:a b 7.6:ABXD 0:", String.Join(" ", "abcdef".Select(Function(t) score(t)("fsstandard") & ":" & score(t)("stuanswer"))))
         tab.checkanswer("b", "1△4", explain)
+        Assert.Equal(0.0F, score("b")("fsstandard"))
+        ' Only some of the right options chosen: no mark.
+        tab.checkanswer("b", "3", explain)
         Assert.Equal(0.0F, score("b")("fsstandard"))
 
         tab.setfs("3", "6", 3, "key", "done")

@@ -72,8 +72,9 @@ Public Class kaoshitab
         End If
     End Sub
     ''' <summary>
-    ''' True when every △-separated piece of the student answer is also among the standard pieces.
-    ''' Order and repeats do not matter, and the piece counts are never compared.
+    ''' True when the △-separated pieces of the student answer and the standard pieces are the same
+    ''' set: every chosen piece is right and every right piece is chosen. Order and repeats do not
+    ''' matter.
     ''' </summary>
     Private Function checkmutianswer(_standda As String, _studa As String) As Boolean
         Dim _sdarray = _standda.Split("△")
@@ -81,6 +82,9 @@ Public Class kaoshitab
 
         For Each _str In _stuarray
             If Array.IndexOf(_sdarray, _str) < 0 Then Return False
+        Next
+        For Each _str In _sdarray
+            If Array.IndexOf(_stuarray, _str) < 0 Then Return False
         Next
         Return True
     End Function

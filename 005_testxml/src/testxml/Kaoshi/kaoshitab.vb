@@ -44,12 +44,12 @@ Namespace Global.testxml.Kaoshi
             ksDataSet.Tables("shitibase").Rows.Add(student, field1)
         End Sub
         Public Sub add_shiti(ByVal model As Byte, ByVal msub As Byte, ByVal no As Byte, ByVal tino As String, ByVal type_id As Byte, ByVal qid As String, ByVal lin_id As String, ByVal answer As String, ByVal fs As Single)
-            ' Values fill the columns by position. The two trailing columns, 原始分 and 得分, are not
-            ' passed, so they take their default of 0.
-            ksDataSet.Tables("shiti").Rows.Add(model, msub, no, lin_id, type_id, qid, lin_id, answer, "", fs)
+            ' Values fill the columns by position: tino goes in ts_id, lin_id in 题目, 题引用 and 考生答案
+            ' start empty, and the last column, 得分, is not passed, so it takes its default of 0.
+            ksDataSet.Tables("shiti").Rows.Add(model, msub, no, tino, type_id, qid, lin_id, "", answer, "", fs)
         End Sub
         Public Sub setfs(ByVal type_id As String, ByVal qid As String, ByVal rec As Single, ByVal answer As String, ByVal stuanswer As String)
-            Dim sel As String = "type_id=" & type_id & " and qid=" & qid & ""
+            Dim sel As String = "题型=" & type_id & " and qid='" & Replace(qid, "'", "''") & "'"
             Dim adarr() As DataRow
             adarr = ksDataSet.Tables("shiti").Select(sel)
             ' Only the first matching row is updated. No match changes nothing.
@@ -62,8 +62,8 @@ Namespace Global.testxml.Kaoshi
 
         '多选检查
         Private Function checkmutianswer(ByVal _standda As String, ByVal _studa As String) As Boolean
-            ' Every piece the student chose must appear in the standard list, and order does not
-            ' matter. Example: standard "A△B△C" accepts "C△A" but rejects "A△D".
+            ' The pieces the student chose must be the standard pieces, and order does not matter.
+            ' Example: standard "A△B△C" accepts "C△A△B" but rejects "C△A" and "A△B△C△D".
             Dim arrstand() As String = _standda.Split("△"c)
             Dim arrstu() As String = _studa.Split("△"c)
             For Each s As String In arrstu
@@ -73,10 +73,15 @@ Namespace Global.testxml.Kaoshi
                     Return False
                 End If
             Next
+            For Each s As String In arrstand
+                If Array.IndexOf(arrstu, s) < 0 Then
+                    Return False
+                End If
+            Next
             Return True
         End Function
         Public Sub checkanswer(ByVal tino As String, ByVal stuanswer As String, ByRef _str_answer As String)
-            Dim sel As String = "tino=" & tino & ""
+            Dim sel As String = "ts_id='" & Replace(tino, "'", "''") & "'"
             Dim adarr() As DataRow = ksDataSet.Tables("shiti").Select(sel)
             Dim fs As Single
             Dim standfs As Single
@@ -187,7 +192,7 @@ Namespace Global.testxml.Kaoshi
         End Sub
 
         Public Sub gettablevalue(ByVal type_id As String, ByVal qid As String, ByRef rec As Single, ByRef answer As String, ByRef stuanswer As String)
-            Dim sel As String = "type_id=" & type_id & " and qid=" & qid & ""
+            Dim sel As String = "题型=" & type_id & " and qid='" & Replace(qid, "'", "''") & "'"
             Dim adarr() As DataRow
             adarr = ksDataSet.Tables("shiti").Select(sel)
             If adarr.Length > 0 Then
@@ -197,7 +202,7 @@ Namespace Global.testxml.Kaoshi
             End If
         End Sub
         Public Sub gettablevalue(ByVal lin_id As String, ByRef rec As Single, ByRef answer As String, ByRef stuanswer As String)
-            Dim sel As String = "lin_id='" & lin_id & "'"
+            Dim sel As String = "题目='" & Replace(lin_id, "'", "''") & "'"
             Dim adarr() As DataRow
             adarr = ksDataSet.Tables("shiti").Select(sel)
             If adarr.Length > 0 Then
