@@ -26,8 +26,8 @@ Public Class ExamFixture
     Public ReadOnly Folder As String
 
     ''' <summary>
-    ''' Lays out libword.xml, officexml\st1.dat and st2.dat (the question details), test.txt (the
-    ''' practical parts) and office\a.docx; MyApp's folder and drive are under Root.
+    ''' Lays out libword.xml, officexml\st1.dat and st2.dat (the question details) and office\a.docx
+    ''' (the practical parts, as extracted); MyApp's folder and drive are under Root.
     ''' </summary>
     Public Sub New(Optional ByVal libwordxml As String = LibWord)
         encryption.textkey = Key
@@ -49,7 +49,6 @@ Public Class ExamFixture
         WriteXml("libword.xml", libwordxml)
         WriteDat(Path.Combine("officexml", "st1.dat"), "<sj qid='q7' show='15'><user_score>50</user_score></sj>")
         WriteDat(Path.Combine("officexml", "st2.dat"), "<sj qid='q8' show='16'><user_score>0</user_score></sj>")
-        File.WriteAllText(Path.Combine(Folder, "test.txt"), "office.cab")
         File.WriteAllText(Path.Combine(Folder, "office", "a.docx"), "word file")
     End Sub
 
@@ -71,9 +70,11 @@ Public Class ExamFixture
     ''' <summary>
     ''' Runs the load as frmtest_Load does: IniKaoshiENV, then IniKaoshiLoadStFile, with page
     ''' standing for frmtest.showxmltohtml (which needs a browser engine); by default it builds
-    ''' nothing and returns True.
+    ''' nothing and returns True. The practical parts count as extracted (hasoperatest) unless a
+    ''' test writes test.txt: the cabinet wrapper's licence check refuses every package.
     ''' </summary>
     Public Sub Load(Optional ByVal page As kaoshiparamaters.showxmltohtml = Nothing)
+        alsanix.mykaoshi.hasoperatest = True
         alsanix.mykaoshi.sxth = If(page, Function(f, l) True)
         alsanix.mykaoshi.IniKaoshiENV()
         alsanix.mykaoshi.IniKaoshiLoadStFile()

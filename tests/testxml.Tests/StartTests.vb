@@ -49,6 +49,12 @@ Public Class StartTests
         Using fx As New ExamFixture
             Assert.Equal("加载试题文件出错！", Assert.ThrowsAny(Of Exception)(Sub() fx.Load(Function(f, l) False)).Message)
         End Using
+        ' A practical package that does not extract stops the load.
+        Using fx As New ExamFixture
+            File.WriteAllText(Path.Combine(fx.Folder, "office.cab"), "damaged")
+            File.WriteAllText(Path.Combine(fx.Folder, "test.txt"), "office.cab")
+            Assert.Equal("解压缩操作题文件（文件可能损坏）", Assert.ThrowsAny(Of Exception)(Sub() fx.Load()).Message)
+        End Using
         ' An empty test.txt: no practical parts, so the question details are not read.
         Using fx As New ExamFixture
             encryption.sjdetailnode = Nothing

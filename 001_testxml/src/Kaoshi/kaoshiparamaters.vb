@@ -203,9 +203,10 @@ Partial Public Class kaoshiparamaters
         Next
     End Sub
     ''' <summary>
-    ''' test.txt holds package names separated by spaces. An empty file sets hasoperatest False. A
-    ''' missing file leaves hasoperatest unchanged. Once the list is read, hasoperatest becomes True
-    ''' even if every extraction returned False.
+    ''' test.txt holds package names separated by spaces; white space around the list, such as a
+    ''' closing line end, is ignored. An empty file sets hasoperatest False. A missing file leaves
+    ''' hasoperatest unchanged. A package that fails to extract ends the load with the damaged-file
+    ''' error; once every package is extracted, hasoperatest becomes True.
     ''' </summary>
     Public Sub CompressDat()
         Dim operatedir = tempStuSpecialdir
@@ -216,7 +217,7 @@ Partial Public Class kaoshiparamaters
         Dim operatearry() As String
         Try
             If IO.File.Exists(operatename) Then
-                lists = IO.File.ReadAllText(operatename)
+                lists = IO.File.ReadAllText(operatename).Trim()
                 If lists = "" Then
                     hasoperatest = False
                     Return
@@ -226,10 +227,10 @@ Partial Public Class kaoshiparamaters
                     Try
                         onefile = IO.Path.Combine(operatedir, filenames)
                         If CabTools.uncabfile(onefile, operatedir) = False Then
-
+                            Throw New Exception(onefile)
                         End If
                     Catch ex As Exception
-
+                        Throw
                     End Try
                 Next
                 hasoperatest = True
