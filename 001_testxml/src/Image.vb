@@ -8,11 +8,12 @@ Public Class image
     ''' </summary>
     Shared Function isJpg(ByVal filesname As String) As Boolean
         Try
-            Dim img As System.Drawing.Image = System.Drawing.Image.FromFile(filesname)
+            Using img As System.Drawing.Image = System.Drawing.Image.FromFile(filesname)
 
-            If (img.RawFormat.Equals(ImageFormat.Jpeg)) Then
-                Return True
-            End If
+                If (img.RawFormat.Equals(ImageFormat.Jpeg)) Then
+                    Return True
+                End If
+            End Using
 
         Catch ex As Exception
             alsanix.myLog.savelog("无效图片文件:" + filesname, linlog.lintype.file)
@@ -29,6 +30,7 @@ Public Class image
 
             Dim ms As New System.IO.MemoryStream()
             bmp.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
+            bmp.Dispose()
             Dim arr(CType(ms.Length, Integer) - 1) As Byte
             ' Save leaves the stream position at the end, so it must be rewound or Read would copy
             ' no bytes. For a 3000-byte stream the array spans indexes 0 to 2999.
@@ -399,6 +401,7 @@ Public Class RegexTool
     ''' </summary>
     Public Shared Function takelastxieguang(_str As String) As String
 
+        ' For "a/b/c" this gives "b". With no slash it gives "".
         Return takelaststring(_str, "[^\/]+(?=\/)")
     End Function
     '''<summary>
@@ -410,7 +413,7 @@ Public Class RegexTool
         Return takefirststring(_str, "[^\/]+(?=\/)")
     End Function
     Private Shared Function takelaststring(_str As String, patstr As String) As String
-        Return System.Text.RegularExpressions.Regex.Match(_str, String.Format("{0}$", patstr)).Value
+        Return System.Text.RegularExpressions.Regex.Match(_str, patstr, System.Text.RegularExpressions.RegexOptions.RightToLeft).Value
     End Function
     Private Shared Function takefirststring(_str As String, patstr As String) As String
         Return System.Text.RegularExpressions.Regex.Match(_str, String.Format("^{0}", patstr)).Value
@@ -418,6 +421,7 @@ Public Class RegexTool
 
     Public Shared Function notincludelaststr(_sourcestring As String, patstring As String) As String
 
-        Return System.Text.RegularExpressions.Regex.Match(_sourcestring, ".*[^(" + patstring + ")]$").Value
+        ' For "abc" this gives "abc" and for "ab/" with "/" it gives "".
+        Return System.Text.RegularExpressions.Regex.Match(_sourcestring, ".*(?<!" + patstring + ")$").Value
     End Function
 End Class

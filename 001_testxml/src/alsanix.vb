@@ -835,6 +835,8 @@ Module alsanix
                     For e = 0 To reallistx.Count - 1
                         codename = ""
                         codevalue = ""
+                        str = ""
+                        debugarray.Clear()
                         myinfo = reallistx.Item(e)
                         thefs = Val(myinfo(1).ToString)
                         ' This sets the module-level qid, not a local variable.

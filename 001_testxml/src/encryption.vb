@@ -131,6 +131,7 @@ Module encryption
         mfiles.Write(mfile, 10, mfile.Length - 10)
         mfiles.Write(mfile, 0, 10)
         mfiles.Close()
+        Return True
     End Function
     Sub EncryptText(ByVal filename As String, ByVal sdata As String)
         Try

@@ -154,4 +154,24 @@ Public Class ServiceTests
             Assert.Null(image.ImgToBase64String(Path.Combine(f.Root, "none.jpg")))
         End Using
     End Sub
+
+    ' RegexTool: the segment before the last slash, and the string only when it does not end
+    ' with the given text.
+    <Fact>
+    Public Sub RegexToolTakesSegmentsAndTestsTheEnd()
+        Assert.Equal("b", RegexTool.takelastxieguang("a/b/c"))
+        Assert.Equal("abcx", RegexTool.notincludelaststr("abcx", "xy"))
+        Assert.Equal("", RegexTool.notincludelaststr("abcxy", "xy"))
+    End Sub
+
+    ' encrypt moves a file's first ten bytes to its end and reports that it did.
+    <Fact>
+    Public Sub EncryptMovesTheHeadAndReportsIt()
+        Using f As New ExamFixture
+            Dim file As String = Path.Combine(f.Root, "a.bin")
+            IO.File.WriteAllText(file, "0123456789abc")
+            Assert.True(encryption.encrypt(file))
+            Assert.Equal("abc0123456789", IO.File.ReadAllText(file))
+        End Using
+    End Sub
 End Class
