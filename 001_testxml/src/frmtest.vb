@@ -89,7 +89,7 @@ Public Class frmtest
             Else
                 StopTimer()
             End If
-            testxml._chkfen_web.closewebThread(0)
+            If Not e.Cancel Then testxml._chkfen_web.closewebThread(0)
 
         ElseIf windowstatus = 1 Then
             testxml._chkfen_web.closewebThread(0)
@@ -540,7 +540,7 @@ Public Class frmtest
             Dim dss As DataTable = alsanix.mykaoshi.clskstab.ksDataSet.Tables("student")
             If alsanix.mykaoshi.sj_type = 1 Then
                 _datasourcearray.Add("<table ID='Table1' width='1100px'>" & tidatasetname & vbCrLf & filedatasetname & "<TR class='title'><TD colspan='4'><table width='100%'><TR><TD class='title' >{0}</TD><TD class='file'>{1}</TD></TR></table><TD></TR>")
-                _datasourcearray.Add(String.Format("<TR class='all'><TD style='width:200px;' class='title' >{0}</TD><TD style='width:150px;' class='fenshustr'>/{1}</TD><TD style='width:300px;' class='file'>Click to Read</TD></TR></table>", "Total"))
+                _datasourcearray.Add(String.Format("<TR class='all'><TD style='width:200px;' class='title' >{0}</TD><TD style='width:150px;' class='fenshustr'>/{1}</TD><TD style='width:300px;' class='file'>Click to Read</TD></TR></table>", "Total", dss.Compute("Sum(full_mark)", "")))
                 For moduleindex As Integer = 0 To modulesarraylist.Count - 1
                     Dim tmodule As alsanix.modules = modulesarraylist(moduleindex)
                     Dim nodeidx As Integer = tmodule.idx
@@ -648,6 +648,7 @@ Public Class frmtest
 
             setpanel(setpanel_clear)
             Me.Close()
+            Exit Sub
         End Try
 
         Dim copy_date_success As Boolean = True
@@ -716,7 +717,7 @@ Public Class frmtest
                 setpanel(setpanel_clear)
 
             Catch ex As Exception
-
+                CABdone = False
 
             Finally
                 If copy_date_success = True Then

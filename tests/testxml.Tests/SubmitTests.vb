@@ -84,22 +84,45 @@ Public Class SubmitTests
     End Function
 
     ''' <summary>
-    ''' The page's submit: mbp with the answers. It runs on a thread of its own so that a message box
-    ''' reached (one waits forever under Xvfb) fails the test instead of stopping the run.
+    ''' The page's submit: mbp with the answers. The texts of the message boxes it shows, joined by
+    ''' "|", must be boxes; by default the one box that reports the answer archive refused behind
+    ''' the licence gate.
     ''' </summary>
-    Private Shared Sub Submit(ByVal frm As frmtest)
-        Dim err As Exception = Nothing
+    Private Shared Sub Submit(ByVal frm As frmtest, Optional ByVal boxes As String = Nothing)
+        Dim shown As String = Answering(Sub() frm.mbp(Answers, "00:10:00", "0"))
+        Assert.Equal(If(boxes, alsanix.mykaoshi.err("0") & alsanix.mykaoshi.kaoshifile.cabtempfile), shown)
+    End Sub
+
+    ''' <summary>
+    ''' Runs act on a thread of its own, as the page's call runs, and answers each message box it
+    ''' shows (one waits forever under Xvfb) by closing it, which is Cancel where there is one.
+    ''' Returns the boxes' texts joined by "|"; a call that has not returned in 30 s fails the test.
+    ''' </summary>
+    Private Shared Function Answering(ByVal act As Action) As String
+        Dim err As Exception = Nothing, shown As New List(Of Form), texts As New List(Of String)
         Dim t As New Threading.Thread(Sub()
                                           Try
-                                              frm.mbp(Answers, "00:10:00", "0")
+                                              act()
                                           Catch ex As Exception
                                               err = ex
                                           End Try
                                       End Sub) With {.IsBackground = True}
         t.Start()
-        Assert.True(t.Join(30000), "mbp stopped at a message box")
+        Dim deadline As Date = Now.AddSeconds(30)
+        While Not t.Join(100)
+            Assert.True(Now < deadline, "the call did not return")
+            Try
+                For Each box As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType.Name = "MessageBoxForm" AndAlso Not shown.Contains(f)).ToList
+                    shown.Add(box)
+                    texts.Add(CStr(box.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
+                    box.Invoke(New MethodInvoker(AddressOf box.Close))
+                Next
+            Catch ex As InvalidOperationException
+            End Try
+        End While
         If err IsNot Nothing Then Throw err
-    End Sub
+        Return String.Join("|", texts)
+    End Function
 
     ''' <summary>Raises frmtest's FormClosing as closing the window does.</summary>
     Private Shared Function Closing(ByVal frm As frmtest) As Boolean
@@ -110,7 +133,8 @@ Public Class SubmitTests
 
     ' mbp marks the page's answers (checkanswer) and the practical questions (markingbatchpaper,
     ' setfs) into the answer table, and the result page shows the sums per module and sub-module
-    ' from the marked rows; the window then stays open (FormClosing is cancelled).
+    ' from the marked rows; the answer archive is refused behind the licence gate, which the
+    ' hand-in reports, so the window then closes (FormClosing goes through).
     <Fact>
     Public Sub SubmitMarksTheAnswersAndShowsTheSums()
         Using frm As frmtest = Exam(1)
@@ -122,7 +146,32 @@ Public Class SubmitTests
             Assert.Contains("Fill in->1.5/3", page)
             Assert.Contains("Practice->10.0/10", page)
             Assert.Contains("class='title'>8</TD><TD style='width:150px;' class='fenshustr'>10.0</TD>", page)
-            Assert.True(Closing(frm))
+            Assert.False(Closing(frm))
+        End Using
+    End Sub
+
+    ' A paper of type 1 (prerec "60|1") shows only the total line, with the paper's full mark.
+    <Fact>
+    Public Sub ResultPageOfTypeOneShowsTheFullMark()
+        Using frm As frmtest = Exam(1)
+            alsanix.mykaoshi.sj_type = 1
+            Submit(frm)
+            Assert.Contains("class='fenshustr'>/15</TD>", page)
+        End Using
+    End Sub
+
+    ' Closing the window before handing in asks first; Cancel goes back to the exam, whose task
+    ' web server keeps serving.
+    <Fact>
+    Public Sub CancelledCloseKeepsTheTaskServer()
+        Using frm As New frmtest({ExamFixture.KsId, "", "", "", "", "", "", "", "", "", "60|0"}, New Form)
+            Dim port As Integer = FreePort(), cancelled As Boolean
+            _chkfen_web.WServer = New wServer(fx.Root, "127.0.0.1", port)
+            Assert.StartsWith("Please press the submit button", Answering(Sub() cancelled = Closing(frm)))
+            Assert.True(cancelled)
+            Using client As New TcpClient("127.0.0.1", port)
+            End Using
+            _chkfen_web.closewebThread(0)
         End Using
     End Sub
 
