@@ -295,6 +295,8 @@ Module alsanix
                     For tiidx = 0 To tiall.Count - 1
                         Dim errcode As String = ""
                         Dim errmsg As String = ""
+                        _fendebug = ""
+                        _array.Clear()
                         tiinfo = tiall.Item(tiidx)
                         ' tfen starts as the full mark. ch takes it ByRef and hands back the
                         ' earned score.
