@@ -42,8 +42,10 @@ Public Class _chkfen_web
 
     End Sub
     Public Shared Sub startweb(ByVal ks_id As String, ByVal folder As String)
-        ' k stays 1 after the first http-type record, so at most one WServer is created per call.
+        ' k stays 1 after the first http-type record, so at most one WServer is created per call;
+        ' f does the same for the first startwebserver record and the FtpServer.
         Dim k As Byte ' 表示http是否已经检查过了 已经检查过http就不要检查https了  因为监听端口的范围一样 http优先于https
+        Dim f As Byte
         Dim _testname, _id, qid, mname As String
         Try
             If alsanix.mykaoshi.hasoperatest = False Then Exit Sub '没有启用操作题目类型就返回 后面不能使用到强制产生文件的方法
@@ -66,6 +68,8 @@ Public Class _chkfen_web
 
                     Select Case mname
                         Case "startwebserver"
+                            If f = 1 Then Continue Do
+                            f = 1
                             Dim data As String = myxml.getnodevalue("data").ToString
                             Dim newdata() As String
 
@@ -89,9 +93,9 @@ Public Class _chkfen_web
                             Fserver.userName = username
                             Fserver.passWord = password
                             Fserver.ThreadStart()
-                            ' Records after the first startwebserver are not read, so an http
-                            ' record placed after it starts nothing.
-                            Exit Sub
+                            ' The records after it are still read, so an http record placed
+                            ' after it starts the WServer.
+                            Continue Do
                         Case "restartweb", "synwebquestion", "getcopyfile", "getmovefile"
 
                             Try
@@ -147,11 +151,10 @@ Public Class _chkfen_web
                     ' name. _initi and makewinpaper read them only by index 0–5, so this order
                     ' must not change.
                     Dim _string As String = myxml.getAttributes("id").ToString + "▲" + myxml.getnodevalue("data").ToString + "▲" + myxml.getnodevalue("uname").ToString + "▲" + myxml.getnodevalue("upass").ToString + "▲" + myxml.getnodevalue("sid").ToString + "▲" + myxml.getnodevalue("name").ToString
-                    ' The whole record is lowercased, user name and password fields included, and
-                    ' every "c:" is then redirected under driverpath\回退目录. Lowercasing first means
-                    ' "C:" is caught too, so question paths land inside the same fallback root
-                    ' that rootstring uses.
-                    encryption.webarray.Add(_string.ToLower.Replace("c:", alsanix.MyApp.driverpath & "\回退目录"))
+                    ' Every "c:" is redirected under driverpath\回退目录, in any letter case, so
+                    ' "C:" is caught too and question paths land inside the same fallback root
+                    ' that rootstring uses. The rest keeps its case, for the content checks.
+                    encryption.webarray.Add(Replace(_string, "c:", alsanix.MyApp.driverpath & "\回退目录", 1, -1, CompareMethod.Text))
 
                     If myxml.getnodevalue("name").ToString = "startwebserver" Then
                         haschk1 = True '表示检查过http的开始检查
@@ -278,8 +281,8 @@ Public Class _chkfen_web
                     singlefen = oldfen * (rf / itemcount)
                 Case "restartweb"
                     ' Only content is checked here, against the sid field, in
-                    ' tempspecialdir\<qid>.txt.
-                    Dim rf As Integer = checkfilecontextandlength(alsanix.mykaoshi.tempspecialdir, "", _qid & ".txt", strarr(4), -1, itemcount)
+                    ' tempspecialdir\<entry id>.txt.
+                    Dim rf As Integer = checkfilecontextandlength(alsanix.mykaoshi.tempspecialdir, "", webquesid & ".txt", strarr(4), -1, itemcount)
                     singlefen = oldfen * (rf / itemcount)
                 Case "getcopyfile", "getmovefile"
                     Dim rf As Integer = checkfilecontextandlength(strarr(1), "", strarr(2), strarr(3), _
@@ -577,10 +580,9 @@ Public Class _chkfen_web
             Dim tempdir As String = tempftpdir & "\" & _keyname
 
             Try
-                ' The file holds the first filesize characters of lostext, or all of it if
-                ' filesize is larger. The byte size depends on the system default code page, not
-                ' on the character count.
-                File.WriteAllText(System.IO.Path.Combine(tempdir, _filename), Mid(lostext, 1, filesize), System.Text.Encoding.Default)
+                ' The file holds the first filesize bytes of lostext in the system default code
+                ' page, or all of it if filesize is larger.
+                File.WriteAllBytes(System.IO.Path.Combine(tempdir, _filename), System.Text.Encoding.Default.GetBytes(lostext).Take(filesize).ToArray())
             Catch ex As Exception
 
             End Try

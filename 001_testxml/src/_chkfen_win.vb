@@ -30,9 +30,10 @@ Public Class _chkfen_win
                 Try
                     ' Field order is fixed and read by index everywhere: 0 pid, 1 ks_id, 2
                     ' threelevel, 3 checkisupdate, 4 operatefile, 5 isfwhm, 6 type. No field may
-                    ' contain the ▲ separator.
-                    Dim cc As String = kk.getAttributes("pid").ToString() & "▲" & kk.getnodevalue("ks_id").ToString() & "▲" & kk.getnodevalue("threelevel").ToString() & "▲" & kk.getnodevalue("checkisupdate").ToString() & "▲" & kk.getnodevalue("operatefile").ToString() & "▲" & kk.getnodevalue("isfwhm").ToString() & "▲" & kk.getAttributes("type").ToString()
-                    winarray.Add(cc.ToLower.Replace("$root/", alsanix.MyApp.driverpath & "\winpage\"))
+                    ' contain the ▲ separator. The type keeps its case, since dirCreate and
+                    ' dircreate are two tasks.
+                    Dim cc As String = kk.getAttributes("pid").ToString() & "▲" & kk.getnodevalue("ks_id").ToString() & "▲" & kk.getnodevalue("threelevel").ToString() & "▲" & kk.getnodevalue("checkisupdate").ToString() & "▲" & kk.getnodevalue("operatefile").ToString() & "▲" & kk.getnodevalue("isfwhm").ToString()
+                    winarray.Add(cc.ToLower.Replace("$root/", alsanix.MyApp.driverpath & "\winpage\") & "▲" & kk.getAttributes("type").ToString())
                 Catch ex As Exception
 
                 End Try
@@ -43,6 +44,7 @@ Public Class _chkfen_win
             If isini = True Then
                 y._initi("")
             End If
+            Return True
 
         Catch ex As Exception
 
@@ -65,8 +67,9 @@ Public Class _chkfen_win
             If _qid <> "" And thisid <> _qid Then
                 Continue For
             End If
-            ' Option Compare Text makes these Case labels match regardless of case, so the lowered
-            ' type stored in winarray still matches mixed-case labels.
+            ' Option Compare Text makes these Case labels match regardless of case. dircreate
+            ' (create and write a file) and dirCreate (remove a folder) differ in case alone, so
+            ' dircreate's label takes the exact name only (vbNullChar is never a type).
             Select Case scmd
                 Case "dirupdates"
                     createfile(mm(1), mm(2))
@@ -74,7 +77,7 @@ Public Class _chkfen_win
                     deletedfileindir(mm(3))
                 Case "fileupdate"
                     createfile(mm(1), mm(2))
-                Case "dircreate"
+                Case If(scmd.Equals("dircreate"), "dircreate", vbNullChar)
 
                     createdir(mm(5))
 
@@ -137,7 +140,8 @@ Public Class _chkfen_win
                 Case "Rdir"
                     totle = 2
                     thisfen = f * (checkrenamefolder(mm(1), mm(3)) / totle)
-                Case "dirCreate"
+                Case If(scmd.Equals("dircreate"), vbNullChar, "dirCreate")
+                    ' As in _initi, the create-and-write type dircreate goes on to its own label.
                     totle = 1
                     thisfen = f * (checkremovefolder(mm(1)) / totle)
                 Case "Mfile"

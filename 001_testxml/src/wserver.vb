@@ -123,6 +123,7 @@ Public Class wServer
                     Return
                 End If
                 Dim mySocket As Socket = Me.myListener.AcceptSocket()
+                Try
                 Console.WriteLine("Socket Type " + [Convert].ToString(CInt(mySocket.SocketType)))
                 mySocket.ReceiveTimeout = 2000
                 If mySocket.Connected Then
@@ -238,6 +239,10 @@ Public Class wServer
 
                     End If
                 End If
+                Catch exrequest As Exception
+                    ' A request that cannot be read or answered closes its connection only.
+                    mySocket.Close()
+                End Try
 
             End While
         Catch ex As Exception

@@ -140,6 +140,23 @@ Public Class TaskTests
     End Sub
 
     <Fact>
+    Public Sub WindowsFolderTasksDifferingInCase()
+        ' dirCreate: remove the folder; dircreate: write a file whose first line is given.
+        setdetail("<kaoshi pid='k1'><tones><sjdetail>" &
+                  winrec("w1", "dirCreate", "$root/t1") &
+                  winrec("w2", "dircreate", "$root/t2", "w.txt", "Score 90", "", "$root/t2\out") &
+                  "</sjdetail></tones></kaoshi>")
+        _chkfen_win.iniwin("k1", alsanix.mykaoshi.tempStuSpecialdir)
+        Assert.True(Directory.Exists(win & "t1"))
+        Assert.True(Directory.Exists(win & "t2\out"))
+        Assert.Equal(0.0F, wingrade("w1") + wingrade("w2"))
+        Directory.Delete(win & "t1")
+        File.WriteAllText(win & "t2\out\w.txt", "Score 90" & vbCrLf)
+        Assert.Equal(10.0F, wingrade("w1"))
+        Assert.Equal(10.0F, wingrade("w2"))
+    End Sub
+
+    <Fact>
     Public Sub WindowsTaskBranches()
         setdetail("<kaoshi pid='k1'><tones><sjdetail>" &
                   winrec("w1", "Rdir", "$root/t1\old", "", "new") &
@@ -182,6 +199,7 @@ Public Class TaskTests
 
     Private Shared Function http(ByVal request As String) As String
         Using c As New TcpClient("127.0.0.1", CInt(port.ComPort.getfreeport("http")("port")))
+            c.ReceiveTimeout = 10000
             Dim b() As Byte = Encoding.ASCII.GetBytes(request)
             c.GetStream().Write(b, 0, b.Length)
             Using r As New StreamReader(c.GetStream(), Encoding.ASCII)
@@ -228,14 +246,31 @@ Public Class TaskTests
 
         Assert.Equal(10.0F, webgrade("r1"))
         Assert.Equal(10.0F, webgrade("f2"))
-        ' startwebserver: the file is present, but its size is not near sid (40): it holds 40
-        ' characters, 29 of them Chinese, more than a byte each in any code page. Half the mark.
-        Assert.Equal(5.0F, webgrade("f1"))
+        ' startwebserver: the file is present and its size is sid (40) bytes.
+        Assert.Equal(10.0F, webgrade("f1"))
+    End Sub
+
+    <Fact>
+    Public Sub HttpTaskAfterTheFtpTaskIsServedAndGraded()
+        ' The FTP task comes first, and the confirmation's sid has capitals.
+        setdetail(webrec("f1", "startwebserver", "u1|pw1", "down", "file.txt", "40") &
+                  webrec("r1", "restartweb", "", "n1", "YOUR_PASSWORD", "Sid9"))
+        Directory.CreateDirectory(alsanix.mykaoshi.tempStuSpecialdir & "\webservertemp")
+        File.WriteAllText(alsanix.mykaoshi.tempStuSpecialdir & "\webservertemp\index.html", "<html>confirmed</html>")
+        Assert.True(_chkfen_web.iniweb("k1"))
+        _chkfen_web.startweb("k1", alsanix.mykaoshi.tempStuSpecialdir)
+        Assert.EndsWith("<html>confirmed</html>", http("head name:n1 sid:Sid9 password:YOUR_PASSWORD"))
+        Assert.Equal(10.0F, webgrade("r1"))
+        ' Grading every entry at once finds r1's file by its own id; f1 is not done.
+        Assert.Equal(10.0F, webgrade(""))
     End Sub
 
     <Fact>
     Public Sub HttpServerPathsAndTheRestart()
         startnetwork()
+        ' A connection closed without a request leaves the server answering the next ones.
+        Using c As New TcpClient("127.0.0.1", CInt(port.ComPort.getfreeport("http")("port")))
+        End Using
         ' A request path with a folder, a missing file, and a confirmation with the wrong name.
         Assert.EndsWith("<html>sub page</html>", http("GET /sub/page.html HTTP/1.1" & vbCrLf & vbCrLf))
         Assert.Contains("<h4>", http("GET /none.html HTTP/1.1" & vbCrLf & vbCrLf))
@@ -267,6 +302,16 @@ Public Class TaskTests
             Assert.Equal("127.0.0.1", port.ComPort.getfreeport("ftp")("box"))
         Finally
             busy.Stop()
+        End Try
+        ' A port held over UDP (bound without sharing, as Windows binds) is in use too.
+        Dim udp As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+        udp.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, False)
+        udp.Bind(New IPEndPoint(IPAddress.Loopback, first))
+        Try
+            port.ComPort.GetAvailablePort("127.0.0.1")
+            Assert.NotEqual(first, CInt(port.ComPort.getfreeport("ftp")("port")))
+        Finally
+            udp.Close()
         End Try
         ' A key never stored falls back to this machine.
         Assert.Equal("127.0.0.1", port.ComPort.getfreeport("none")("box"))

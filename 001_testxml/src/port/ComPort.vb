@@ -82,8 +82,8 @@ Public Class ComPort
 
     ''' <summary>
     ''' IPAddress.Parse sits outside the try blocks, so a malformed address throws to the caller.
-    ''' A port that takes a TCP connection is in use (False); otherwise UdpClient.Connect, which
-    ''' only sets a default remote endpoint and sends nothing, makes it free (True).
+    ''' A port that takes a TCP connection is in use (False); otherwise it is free (True) when a
+    ''' UdpClient can be bound to it, and in use (False) when UDP already holds it.
     ''' </summary>
     Private Shared Function getport(ByVal IpAddress As String, port As Long) As Boolean
 
@@ -108,7 +108,7 @@ Public Class ComPort
 
         Try
 
-            Dim udp As New UdpClient()
+            Dim udp As New UdpClient(point)
             udp.Connect(point)
             isudpopen = True
             udp.Close()
