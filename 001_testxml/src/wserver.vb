@@ -124,121 +124,121 @@ Public Class wServer
                 End If
                 Dim mySocket As Socket = Me.myListener.AcceptSocket()
                 Try
-                Console.WriteLine("Socket Type " + [Convert].ToString(CInt(mySocket.SocketType)))
-                mySocket.ReceiveTimeout = 2000
-                If mySocket.Connected Then
-                    Console.WriteLine(vbCrLf + "Client Connected!!" + vbCrLf + "==================" + vbCrLf + ", Ip {0}" + vbCrLf, mySocket.RemoteEndPoint)
-                    Dim bReceive As [Byte]() = New [Byte](1023) {}
-                    mySocket.Blocking = True
-                    Try
-                        iRecCount = mySocket.Receive(bReceive, bReceive.Length, 0)
-                    Catch ee As Exception
-                        mySocket.Close()
-                        Continue While
-                    End Try
-                    ''''取用户名和密码
-                    sReceive = Encoding.ASCII.GetString(bReceive)
-                    Dim lsheader As String = sReceive.Substring(0, 4)  ''''''头
-                    If (lsheader = "head") Then
+                    Console.WriteLine("Socket Type " + [Convert].ToString(CInt(mySocket.SocketType)))
+                    mySocket.ReceiveTimeout = 2000
+                    If mySocket.Connected Then
+                        Console.WriteLine(vbCrLf + "Client Connected!!" + vbCrLf + "==================" + vbCrLf + ", Ip {0}" + vbCrLf, mySocket.RemoteEndPoint)
+                        Dim bReceive As [Byte]() = New [Byte](1023) {}
+                        mySocket.Blocking = True
                         Try
-                            If ((sReceive.IndexOf("password:" + _password)) > -1 And sReceive.IndexOf("name:" + _name) > -1 And sReceive.IndexOf("sid:" + _sid) > -1) Then
-                                ''''写文件
-                                alsanix.myLog.savelog("done邮箱确认成功....", linlog.lintype.web)
-                                System.IO.File.WriteAllText(IO.Path.Combine(_confrimfilepath, _tiqid + ".txt"), _sid, System.Text.Encoding.Default)
-                                _checkeamil = True
-                                sReceive = sReceive.Replace("password:YOUR_PASSWORD", "GET /index.html HTTP/1.1")
-
-                            ElseIf sReceive.IndexOf("password:YOUR_PASSWORD") > -1 Then
-                                alsanix.myLog.savelog(sReceive.ToString(), linlog.lintype.web)
-                                sReceive = sReceive.Replace("password:YOUR_PASSWORD", "GET /errotorefresh.html HTTP/1.1")
-                            End If
-                        Catch exindex As Exception
-
+                            iRecCount = mySocket.Receive(bReceive, bReceive.Length, 0)
+                        Catch ee As Exception
+                            mySocket.Close()
+                            Continue While
                         End Try
-                    End If
+                        ''''取用户名和密码
+                        sReceive = Encoding.ASCII.GetString(bReceive)
+                        Dim lsheader As String = sReceive.Substring(0, 4)  ''''''头
+                        If (lsheader = "head") Then
+                            Try
+                                If ((sReceive.IndexOf("password:" + _password)) > -1 And sReceive.IndexOf("name:" + _name) > -1 And sReceive.IndexOf("sid:" + _sid) > -1) Then
+                                    ''''写文件
+                                    alsanix.myLog.savelog("done邮箱确认成功....", linlog.lintype.web)
+                                    System.IO.File.WriteAllText(IO.Path.Combine(_confrimfilepath, _tiqid + ".txt"), _sid, System.Text.Encoding.Default)
+                                    _checkeamil = True
+                                    sReceive = sReceive.Replace("password:YOUR_PASSWORD", "GET /index.html HTTP/1.1")
 
-                    ''''''''解析出html请求文件 /abch3/chu.hetm http/1.1
+                                ElseIf sReceive.IndexOf("password:YOUR_PASSWORD") > -1 Then
+                                    alsanix.myLog.savelog(sReceive.ToString(), linlog.lintype.web)
+                                    sReceive = sReceive.Replace("password:YOUR_PASSWORD", "GET /errotorefresh.html HTTP/1.1")
+                                End If
+                            Catch exindex As Exception
 
-                    iRecCount = sReceive.IndexOf("HTTP", 1)
-                    Dim sPhysicalFilePath2 As String = sReceive.Substring(iRecCount, 8)
-                    sHttpVersion = sReceive.Substring(0, iRecCount - 1)
-                    sHttpVersion = sHttpVersion.Replace("\", "/")
-
-
-                    If (sHttpVersion.IndexOf("/") < 1) Then
-                        If (Not sHttpVersion.EndsWith("/")) Then
-                            sHttpVersion += "/"
+                            End Try
                         End If
 
+                        ''''''''解析出html请求文件 /abch3/chu.hetm http/1.1
 
-                    End If
+                        iRecCount = sReceive.IndexOf("HTTP", 1)
+                        Dim sPhysicalFilePath2 As String = sReceive.Substring(iRecCount, 8)
+                        sHttpVersion = sReceive.Substring(0, iRecCount - 1)
+                        sHttpVersion = sHttpVersion.Replace("\", "/")
 
-                    iRecCount = sHttpVersion.LastIndexOf("/") + 1
-                    ' ''获取filename
-                    Dim sfilename As String = sHttpVersion.Substring(iRecCount)
 
-                    ''''获取lspath
-                    Dim lspath As String
-                    If (sHttpVersion.IndexOf("/") < sHttpVersion.LastIndexOf("/")) Then
-                        lspath = sHttpVersion.Substring(sHttpVersion.IndexOf("/") + 1, sHttpVersion.LastIndexOf("/") - sHttpVersion.IndexOf("/") - 0).Replace("/", "\")
-                    Else
-                        lspath = ""
-                    End If
+                        If (sHttpVersion.IndexOf("/") < 1) Then
+                            If (Not sHttpVersion.EndsWith("/")) Then
+                                sHttpVersion += "/"
+                            End If
 
-                    sMimeType = webseverroot
-                    Console.WriteLine("虚拟文件为：" + sMimeType)
-                    If (sMimeType.Length = 0) Then
-                        sBuffer = "<html><body><h4>没有此文件.</H4><P>"
-                        SendHeader(sPhysicalFilePath2, "", sBuffer.Length, " 200 OK", mySocket)
-                        SendToBrowser(sBuffer, mySocket)
-                        mySocket.Close()
 
-                    Else
-
-                        ''''http请求中根目录情况
-                        If (sfilename.Length = 0) Then
-                            sfilename = "index.html"
                         End If
 
-                        Dim lshtmlinfo As String = "text/html"
-                        ''''获取全部主机目录
-                        '''''''/abc/def/index.htm
+                        iRecCount = sHttpVersion.LastIndexOf("/") + 1
+                        ' ''获取filename
+                        Dim sfilename As String = sHttpVersion.Substring(iRecCount)
 
-                        Dim lspath2 As String = Path.Combine(sMimeType, lspath + sfilename)
-                        alsanix.myLog.savelog("filename" + lspath2, linlog.lintype.web)
-                        If (Not IsUnderRoot(sMimeType, lspath2) OrElse System.IO.File.Exists(lspath2) = False) Then
-                            ''''''不存在
+                        ''''获取lspath
+                        Dim lspath As String
+                        If (sHttpVersion.IndexOf("/") < sHttpVersion.LastIndexOf("/")) Then
+                            lspath = sHttpVersion.Substring(sHttpVersion.IndexOf("/") + 1, sHttpVersion.LastIndexOf("/") - sHttpVersion.IndexOf("/") - 0).Replace("/", "\")
+                        Else
+                            lspath = ""
+                        End If
+
+                        sMimeType = webseverroot
+                        Console.WriteLine("虚拟文件为：" + sMimeType)
+                        If (sMimeType.Length = 0) Then
                             sBuffer = "<html><body><h4>没有此文件.</H4><P>"
                             SendHeader(sPhysicalFilePath2, "", sBuffer.Length, " 200 OK", mySocket)
                             SendToBrowser(sBuffer, mySocket)
-                            System.Console.WriteLine(sRequest)
+                            mySocket.Close()
+
                         Else
-                            ''''存在
-                            Dim ifilesize As Integer = 0
-                            istr = ""
-                            Dim fs As FileStream = New FileStream(lspath2, FileMode.Open, FileAccess.Read, FileShare.Read)
-                            Dim reader As BinaryReader = New BinaryReader(fs)
-                            Dim tlbuffer As [Byte]() = New [Byte](fs.Length - 1) {}
 
-                            Dim iread As Integer
-                            While InlineAssignHelper(iread, reader.Read(tlbuffer, 0, tlbuffer.Length)) <> 0
-                                istr += Encoding.ASCII.GetString(tlbuffer, 0, iread)
-                                ifilesize += iread
-                            End While
-                            reader.Close()
-                            fs.Close()
+                            ''''http请求中根目录情况
+                            If (sfilename.Length = 0) Then
+                                sfilename = "index.html"
+                            End If
+
+                            Dim lshtmlinfo As String = "text/html"
+                            ''''获取全部主机目录
+                            '''''''/abc/def/index.htm
+
+                            Dim lspath2 As String = Path.Combine(sMimeType, lspath + sfilename)
+                            alsanix.myLog.savelog("filename" + lspath2, linlog.lintype.web)
+                            If (Not IsUnderRoot(sMimeType, lspath2) OrElse System.IO.File.Exists(lspath2) = False) Then
+                                ''''''不存在
+                                sBuffer = "<html><body><h4>没有此文件.</H4><P>"
+                                SendHeader(sPhysicalFilePath2, "", sBuffer.Length, " 200 OK", mySocket)
+                                SendToBrowser(sBuffer, mySocket)
+                                System.Console.WriteLine(sRequest)
+                            Else
+                                ''''存在
+                                Dim ifilesize As Integer = 0
+                                istr = ""
+                                Dim fs As FileStream = New FileStream(lspath2, FileMode.Open, FileAccess.Read, FileShare.Read)
+                                Dim reader As BinaryReader = New BinaryReader(fs)
+                                Dim tlbuffer As [Byte]() = New [Byte](fs.Length - 1) {}
+
+                                Dim iread As Integer
+                                While InlineAssignHelper(iread, reader.Read(tlbuffer, 0, tlbuffer.Length)) <> 0
+                                    istr += Encoding.ASCII.GetString(tlbuffer, 0, iread)
+                                    ifilesize += iread
+                                End While
+                                reader.Close()
+                                fs.Close()
 
 
-                            SendHeader(sPhysicalFilePath2, lshtmlinfo, ifilesize, " 200 OK", mySocket)
+                                SendHeader(sPhysicalFilePath2, lshtmlinfo, ifilesize, " 200 OK", mySocket)
 
 
-                            SendToBrowser(tlbuffer, mySocket)
+                                SendToBrowser(tlbuffer, mySocket)
+
+                            End If
+                            mySocket.Close()
 
                         End If
-                        mySocket.Close()
-
                     End If
-                End If
                 Catch exrequest As Exception
                     ' A request that cannot be read or answered closes its connection only.
                     mySocket.Close()
