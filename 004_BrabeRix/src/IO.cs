@@ -685,7 +685,7 @@ namespace BrabeRix
                 int num = 0;
                 try
                 {
-                    num = Convert.ToInt32(item.Name.ToLower().Replace(head, "").Replace(ext, ""));
+                    num = Convert.ToInt32(item.Name.ToLower().Replace(head.ToLower(), "").Replace(ext.ToLower(), ""));
                 }
                 catch
                 {
@@ -709,7 +709,7 @@ namespace BrabeRix
             const string chars = "0,1,2,3,4,5,6,7,8,9";
             string[] stuff = chars.Split(new char[] { ',' });
             String code = "";
-            /// 除了随机数递归生成以外另加保证不会生成重复的号段
+            /// 除了随机数逐位生成以外另加保证不会生成重复的号段
             int Rnum = -1;
             Random rad = new Random();
 
@@ -720,9 +720,9 @@ namespace BrabeRix
                     rad = new Random((i * Rnum * unchecked((int)DateTime.Now.Ticks)));// 保证生成的快速随机数的有效性 
                 }
                 int t = rad.Next(10);
-                if (Rnum != -1 && Rnum == t)
+                while (Rnum != -1 && Rnum == t)
                 {
-                    return RandomNum(n);// 如果生成同用重复，重新生成，这样可以保证不会有重复的随机数 
+                    t = rad.Next(10);// 如果生成同用重复，重新抽取这一位，这样可以保证不会有重复的随机数 
                 }
                 Rnum = t;
                 code += stuff[t];

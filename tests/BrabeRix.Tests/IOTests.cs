@@ -153,6 +153,9 @@ namespace BrabeRix.Tests
                 foreach (var n in new[] { "r1.txt", "r7.txt", "r9.log", "x.txt" })
                     File.WriteAllText(d.F("new", n), "");
                 Assert.Equal("r8.txt", IO.max_filename(d.F("new"), "r", ".txt"));
+                foreach (var n in new[] { "Rec2.txt", "Rec5.txt" })
+                    File.WriteAllText(d.F("new", n), "");
+                Assert.Equal("Rec6.txt", IO.max_filename(d.F("new"), "Rec", ".txt"));
                 foreach (var n in new[] { "up_3.jpg", "up_12.jpg", "other.jpg", "up_20.png" })
                     File.WriteAllText(d.F(n), "");
                 Assert.Equal(12, IO.DeleteOldFile(d.Path, "up", ".jpg"));
@@ -168,9 +171,9 @@ namespace BrabeRix.Tests
                 Assert.Equal(5, IO.DeleteFiles(d.Path, "img_*.png"));
                 Assert.False(File.Exists(d.F("img_2.png")));
                 Assert.Equal(0, IO.DeleteFiles(d.F("nope"), "*"));
-                string num = IO.RandomNum(6);
-                Assert.Matches(@"^\d{6}$", num);
-                for (int i = 1; i < 6; i++) Assert.NotEqual(num[i - 1], num[i]);
+                string num = IO.RandomNum(300);
+                Assert.Matches(@"^\d{300}$", num);
+                for (int i = 1; i < num.Length; i++) Assert.NotEqual(num[i - 1], num[i]);
             }
         }
     }
