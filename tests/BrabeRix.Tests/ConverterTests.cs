@@ -22,6 +22,9 @@ namespace BrabeRix.Tests
             Assert.Equal(-1, Converter.to_int("x"));
             Assert.Equal(-1, Converter.to_int_1(null));
             Assert.Equal(0, Converter.to_int_0(""));
+            Assert.Equal(40000, Converter.to_int("40000"));
+            Assert.Equal(40000, Converter.to_int_0("40000"));
+            Assert.Equal(40000, Converter.to_int_1("40000"));
             Assert.Equal(5000000000L, Converter.to_long_0("5000000000"));
             Assert.Equal(-1L, Converter.to_long(""));
             Assert.Equal(0L, Converter.to_long_0("bad"));
@@ -200,6 +203,16 @@ namespace BrabeRix.Tests
             Assert.Equal(9, Funs.get_max_dt(dt, "t"));
             int r = Funs.getRandomNum(1, 5);
             Assert.InRange(r, 1, 4);
+        }
+
+        [Fact]
+        public void Several_random_numbers_from_a_range_are_distinct()
+        {
+            for (int n = 0; n < 20; n++)
+            {
+                Assert.Equal(new[] { 1, 2, 3, 4, 5, 6, 7, 8, 9 }, Funs.getRandomNum(9, 1, 10).OrderBy(v => v));
+                Assert.Equal(new[] { 0, 1, 2, 3, 4 }, Funs.getRandomNum(5, 0, 5).OrderBy(v => v));
+            }
         }
     }
 }

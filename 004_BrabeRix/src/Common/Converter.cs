@@ -1132,7 +1132,7 @@ namespace BrabeRix.Common
                     return -1;
                 if (obj.ToString() == "")
                     return -1;
-                return Convert.ToInt16(obj);
+                return Convert.ToInt32(obj);
             }
             catch
             {
@@ -1151,7 +1151,7 @@ namespace BrabeRix.Common
                     return 0;
                 if (obj.ToString() == "")
                     return 0;
-                return Convert.ToInt16(obj);
+                return Convert.ToInt32(obj);
             }
             catch
             {
@@ -1166,7 +1166,7 @@ namespace BrabeRix.Common
                     return -1;
                 if (obj.ToString() == "")
                     return -1;
-                return Convert.ToInt16(obj);
+                return Convert.ToInt32(obj);
             }
             catch
             {

@@ -240,7 +240,7 @@ namespace BrabeRix.Common
                     // Random.Next excludes maxValue, so the largest possible result is maxValue -
                     // 1.
                     tmp = ra.Next(minValue, maxValue);
-                    getNum(arrNum, tmp, minValue, maxValue, ra);
+                    tmp = getNum(arrNum, tmp, minValue, maxValue, ra);
                     break;
                 }
                 k++;
@@ -256,9 +256,9 @@ namespace BrabeRix.Common
             // same sequence.
             Random ra = new Random((int)DateTime.Now.Ticks);
 
-            // The array starts filled with zeros, so a draw of 0 is counted as a repeat until that
-            // slot is set.
-            int[] arrNum = new int[num];
+            // The array starts filled with a value below the range, so no draw counts as a repeat of
+            // a slot not yet set.
+            int[] arrNum = Enumerable.Repeat(minValue - 1, num).ToArray();
 
             int tmp = 0;
 
