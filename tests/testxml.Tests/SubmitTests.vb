@@ -85,7 +85,7 @@ Public Class SubmitTests
 
     ''' <summary>
     ''' The page's submit: mbp with the answers. The texts of the message boxes it shows, joined by
-    ''' "|", must be boxes; by default the one box that reports the answer archive refused behind
+    ''' "|", must equal boxes; by default the one box that reports the answer archive refused behind
     ''' the licence gate.
     ''' </summary>
     Private Shared Sub Submit(ByVal frm As frmtest, Optional ByVal boxes As String = Nothing)
