@@ -1,4 +1,4 @@
-// Stands in for the hidden string table that 002's wincab.cs reads. Its text is not shipped: no
+// Stands in for the hidden string table that BeldaviaCabDotNet's wincab.cs reads. Its text is not shipped: no
 // string is decoded or written in its place, and Get returns null for every id. So nothing throws
 // while wincab loads (its static field reads id 3274), and no encoded code equals id 2014.
 namespace TextResources {
