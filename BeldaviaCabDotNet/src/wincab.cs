@@ -103,10 +103,8 @@ namespace Beldavia.CabDotNet {
         public void get_filelist(string sourcepath, string com_path, ref List<cabfileclass> filelist) {
             DirectoryInfo directory = new DirectoryInfo(com_path);
             if (directory.Exists) {
-                FileInfo[] files = directory.GetFiles();
-                cabfileclass entry;
-                foreach (FileInfo file in files) {
-                    entry = new cabfileclass();
+                foreach (FileInfo file in directory.GetFiles()) {
+                    cabfileclass entry = new cabfileclass();
                     entry.filename = file.FullName;
                     entry.pathname = file.FullName.Substring(0, file.FullName.Length - file.Name.Length).ToLower().Replace(sourcepath.ToLower(), "");
                     if (entry.pathname.StartsWith(StringTable.Get(2322))) {
@@ -117,8 +115,7 @@ namespace Beldavia.CabDotNet {
                     }
                     filelist.Add(entry);
                 }
-                DirectoryInfo[] subDirectories = directory.GetDirectories();
-                foreach (DirectoryInfo subDirectory in subDirectories) {
+                foreach (DirectoryInfo subDirectory in directory.GetDirectories()) {
                     get_filelist(sourcepath, subDirectory.FullName, ref filelist);
                 }
             }
@@ -146,12 +143,11 @@ namespace Beldavia.CabDotNet {
                     compressor.FileAdded += new ProgressEventHandler(cabComp_FileAdded);
                     compressor.FolderComplete += new ProgressEventHandler(cabComp_FolderComplete);
                     compressor.CabinetComplete += new ProgressEventHandler(cabComp_CabinetComplete);
-                    string nameInCab;
                     foreach (string file in filelist) {
                         if (file == StringTable.Get(2328)) {
                             compressor.FlushFolder();
                         } else {
-                            nameInCab = Path.GetFileName(file);
+                            string nameInCab = Path.GetFileName(file);
                             compressor.AddFile(file, nameInCab, false, compressionType);
                         }
                     }
@@ -191,12 +187,11 @@ namespace Beldavia.CabDotNet {
                     compressor.FileAdded += new ProgressEventHandler(cabComp_FileAdded);
                     compressor.FolderComplete += new ProgressEventHandler(cabComp_FolderComplete);
                     compressor.CabinetComplete += new ProgressEventHandler(cabComp_CabinetComplete);
-                    string nameInCab;
                     foreach (string file in filelist) {
                         if (file == StringTable.Get(2328)) {
                             compressor.FlushFolder();
                         } else {
-                            nameInCab = Path.GetFileName(file);
+                            string nameInCab = Path.GetFileName(file);
                             if (pathname.Length > 0) {
                                 nameInCab = pathname + StringTable.Get(2322) + nameInCab;
                             }
@@ -236,12 +231,11 @@ namespace Beldavia.CabDotNet {
                     compressor.FileAdded += new ProgressEventHandler(cabComp_FileAdded);
                     compressor.FolderComplete += new ProgressEventHandler(cabComp_FolderComplete);
                     compressor.CabinetComplete += new ProgressEventHandler(cabComp_CabinetComplete);
-                    string nameInCab;
                     foreach (cabfileclass file in filelist) {
                         if (file.filename == StringTable.Get(2328)) {
                             compressor.FlushFolder();
                         } else {
-                            nameInCab = Path.GetFileName(file.filename);
+                            string nameInCab = Path.GetFileName(file.filename);
                             if (file.pathname.Length > 0) {
                                 nameInCab = file.pathname + StringTable.Get(2322) + nameInCab;
                             }
@@ -299,8 +293,7 @@ namespace Beldavia.CabDotNet {
         /// number.
         /// </summary>
         public static void cabComp_NextCabinet(object sender, NextCabinetEventArgs e) {
-            string cabName = FormatCabName(e.CabInfo.CabinetNumber);
-            e.CabInfo.CabName = cabName;
+            e.CabInfo.CabName = FormatCabName(e.CabInfo.CabinetNumber);
             e.Result = true;
         }
 
@@ -326,8 +319,7 @@ namespace Beldavia.CabDotNet {
         }
 
         public static void cabComp_FolderComplete(object sender, ProgressEventArgs e) {
-            int percent = Percent(e.FolderBytesCopied, e.FolderSize);
-            Console.Write(StringTable.Get(2694), percent);
+            Console.Write(StringTable.Get(2694), Percent(e.FolderBytesCopied, e.FolderSize));
             e.Result = 0;
         }
 
