@@ -13,15 +13,15 @@ namespace BeldaviaCabDotNet.Tests {
                 string source = Path.Combine(dir, "a.txt");
                 File.WriteAllText(source, "answer");
                 string cab = Path.Combine(dir, "answers.cab");
-                wincab cab1 = new wincab("YOUR_WINCAB_CODE");
+                wincab wrapper = new wincab("YOUR_WINCAB_CODE");
 
-                Assert.Equal(-1, cab1.cab_compressor(dir, cab));
-                Assert.False(cab1.doFciTest(new List<cabfileclass> { new cabfileclass { filename = source } }, "answers.cab"));
+                Assert.Equal(-1, wrapper.cab_compressor(dir, cab));
+                Assert.False(wrapper.doFciTest(new List<cabfileclass> { new cabfileclass { filename = source } }, "answers.cab"));
                 Assert.False(File.Exists(cab));
 
                 File.WriteAllText(cab, "not extracted");
-                Assert.Equal(-1, cab1.cab_decompressor(cab, dir));
-                Assert.False(cab1.doFdiTest(cab));
+                Assert.Equal(-1, wrapper.cab_decompressor(cab, dir));
+                Assert.False(wrapper.doFdiTest(cab));
             } finally {
                 Directory.Delete(dir, true);
             }
