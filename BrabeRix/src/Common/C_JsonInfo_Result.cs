@@ -25,13 +25,6 @@ namespace BrabeRix.Common
         /// </summary>
         public C_JsonInfo_Result(int retstate, string msg, string err)
         {
-            RetState = 0;
-            this.msg = "";
-            this.err = "";
-            this.b_err = false;
-
-            // The defaults above are overwritten straight away, so the argument values are what
-            // the object holds.
             RetState = retstate;
             this.msg = msg;
             this.err = err;
@@ -39,11 +32,6 @@ namespace BrabeRix.Common
         }
         public C_JsonInfo_Result(int retstate, string msg, string err,bool b_err)
         {
-            RetState = 0;
-            this.msg = "";
-            this.err = "";
-            this.b_err = false;
-
             RetState = retstate;
             this.msg = msg;
             this.err = err;

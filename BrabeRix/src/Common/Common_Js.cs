@@ -28,7 +28,6 @@ namespace BrabeRix.Common
         public UrlParam()
         {
             itemlst = new List<M_UrlItem>();
-            itemlst = new List<M_UrlItem>();
         }
 
         /// <summary>
@@ -36,7 +35,6 @@ namespace BrabeRix.Common
         /// </summary>
         public UrlParam(string key1, string kval1)
         {
-            itemlst = new List<M_UrlItem>();
             itemlst = new List<M_UrlItem>();
             additem(key1, kval1);
         }
@@ -49,7 +47,6 @@ namespace BrabeRix.Common
                         )
         {
             itemlst = new List<M_UrlItem>();
-            itemlst = new List<M_UrlItem>();
             additem(key1, kval1, key2, kval2, key3, kval3, key4, kval4, key5, kval5);
         }
 
@@ -59,7 +56,6 @@ namespace BrabeRix.Common
                         string key4, string kval4
                         )
         {
-            itemlst = new List<M_UrlItem>();
             itemlst = new List<M_UrlItem>();
             additem(key1, kval1, key2, kval2, key3, kval3, key4, kval4);
         }
@@ -71,14 +67,12 @@ namespace BrabeRix.Common
                         )
         {
             itemlst = new List<M_UrlItem>();
-            itemlst = new List<M_UrlItem>();
             additem(key1, kval1, key2, kval2, key3, kval3);
         }
         public UrlParam(string key1, string kval1,
                         string key2, string kval2
                         )
         {
-            itemlst = new List<M_UrlItem>();
             itemlst = new List<M_UrlItem>();
             additem(key1, kval1, key2, kval2);
         }
@@ -251,8 +245,7 @@ namespace BrabeRix.Common
                 }
                 else
                 {
-                    string s = itemlst[i].keyvalue;
-                    return s;
+                    return itemlst[i].keyvalue;
                 }
             }
         }

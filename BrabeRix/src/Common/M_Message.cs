@@ -55,17 +55,10 @@ namespace BrabeRix.Common
             success = false;
             msg = "";
             Extra = "";
-            data1 = "";
-            data2 = "";
         }
 
         public M_MessageDataStr(bool success, string msg, string bkpa = "",string data1 = "" ,string data2="")
         {
-           // The empty strings here are overwritten below by the arguments, which themselves
-           // default to "".
-           this.data1 = "";
-            this.data2 = "";
-
             this.success = success;
             this.msg = msg;
             this.Extra = bkpa;
