@@ -274,7 +274,6 @@ namespace BrabeRix
         /// <param name="txt">文本</param>
         public static void write_file(string filename, string txt)
         {
-            string a = txt;
             if (File.Exists(filename))
             {
                 try
@@ -290,7 +289,7 @@ namespace BrabeRix
                 FileStream fs = new FileStream(filename, FileMode.OpenOrCreate, FileAccess.Write);
                 StreamWriter sw = new StreamWriter(fs, Encoding.GetEncoding("GB2312"));
                 sw.Flush();
-                sw.Write(a);
+                sw.Write(txt);
                 sw.Flush();
                 sw.Close();
             }
@@ -307,7 +306,6 @@ namespace BrabeRix
         /// <param name="txt">文本</param>
         public static void write_file_utf8(string filename, string txt)
         {
-            string a = txt;
             if (File.Exists(filename))
             {
                 try
@@ -323,7 +321,7 @@ namespace BrabeRix
                 FileStream fs = new FileStream(filename, FileMode.OpenOrCreate, FileAccess.Write);
                 StreamWriter sw = new StreamWriter(fs, Encoding.UTF8);
                 sw.Flush();
-                sw.Write(a);
+                sw.Write(txt);
                 sw.Flush();
                 sw.Close();
             }
@@ -340,7 +338,6 @@ namespace BrabeRix
         /// <param name="encoding">编码</param>
         public static void write_file(string filename, string msg, Encoding encoding)
         {
-            string a = msg;
             if (File.Exists(filename))
             {
                 try
@@ -356,7 +353,7 @@ namespace BrabeRix
                 FileStream fs = new FileStream(filename, FileMode.OpenOrCreate, FileAccess.Write);
                 StreamWriter sw = new StreamWriter(fs, encoding);
                 sw.Flush();
-                sw.Write(a);
+                sw.Write(msg);
                 sw.Flush();
                 sw.Close();
             }
@@ -374,13 +371,12 @@ namespace BrabeRix
         /// <param name="msg">文本</param>
         public static void write_fileappen(string filename, string msg)
         {
-            string a = msg;
             try
             {
                 FileStream fs = new FileStream(filename, FileMode.Append, FileAccess.Write);
                 StreamWriter sw = new StreamWriter(fs, Encoding.GetEncoding("GB2312"));
                 sw.Flush();
-                sw.WriteLine(a);
+                sw.WriteLine(msg);
                 sw.Flush();
                 sw.Close();
             }
@@ -399,13 +395,13 @@ namespace BrabeRix
         {
             if (File.Exists(filename))
             {
-                string treeview_jsonlist = "";
+                string content = "";
                 FileStream fs = new FileStream(filename, FileMode.OpenOrCreate, FileAccess.Read);
                 StreamReader sr = new StreamReader(fs, encoding);
-                treeview_jsonlist = sr.ReadToEnd();
+                content = sr.ReadToEnd();
                 sr.Close();
                 fs.Close();
-                return treeview_jsonlist;
+                return content;
             }
             else
             {
@@ -422,13 +418,13 @@ namespace BrabeRix
         {
             if (File.Exists(filename))
             {
-                string treeview_jsonlist = "";
+                string content = "";
                 FileStream fs = new FileStream(filename, FileMode.OpenOrCreate, FileAccess.Read);
                 StreamReader sr = new StreamReader(fs, Encoding.GetEncoding("GB2312"));
-                treeview_jsonlist = sr.ReadToEnd();
+                content = sr.ReadToEnd();
                 sr.Close();
                 fs.Close();
-                return treeview_jsonlist;
+                return content;
             }
             else
             {
@@ -445,13 +441,13 @@ namespace BrabeRix
         {
             if (File.Exists(filename))
             {
-                string treeview_jsonlist = "";
+                string content = "";
                 FileStream fs = new FileStream(filename, FileMode.OpenOrCreate, FileAccess.Read);
                 StreamReader sr = new StreamReader(fs, Encoding.UTF8);
-                treeview_jsonlist = sr.ReadToEnd();
+                content = sr.ReadToEnd();
                 sr.Close();
                 fs.Close();
-                return treeview_jsonlist;
+                return content;
             }
             else
             {
@@ -747,9 +743,9 @@ namespace BrabeRix
 
                 //打开文件
                 FileStream fs = File.OpenRead(filePath);
-                byte[] fileLength = new byte[fs.Length];
+                byte[] fileBytes = new byte[fs.Length];
                 //读取文件
-                fs.Read(fileLength, 0, (int)fs.Length);
+                fs.Read(fileBytes, 0, (int)fs.Length);
                 fs.Close();
 
                 //设置Key和IV
@@ -767,7 +763,7 @@ namespace BrabeRix
                 MemoryStream memStream = new MemoryStream();
                 CryptoStream encrStream = new CryptoStream(memStream, desCrypt.CreateEncryptor(), CryptoStreamMode.Write);
 
-                encrStream.Write(fileLength, 0, fileLength.Length);
+                encrStream.Write(fileBytes, 0, fileBytes.Length);
                 encrStream.FlushFinalBlock();
 
                 //重新写入加密后的文件
@@ -815,9 +811,9 @@ namespace BrabeRix
 
                 //打开文件
                 FileStream fs = File.OpenRead(filefullname);
-                byte[] fileLength = new byte[fs.Length];
+                byte[] fileBytes = new byte[fs.Length];
                 //读取文件
-                fs.Read(fileLength, 0, (int)fs.Length);
+                fs.Read(fileBytes, 0, (int)fs.Length);
                 fs.Close();
 
                 //设置Key和IV
@@ -835,7 +831,7 @@ namespace BrabeRix
                 MemoryStream memStream = new MemoryStream();
                 CryptoStream encrStream = new CryptoStream(memStream, desCrypt.CreateDecryptor(), CryptoStreamMode.Write);
 
-                encrStream.Write(fileLength, 0, fileLength.Length);
+                encrStream.Write(fileBytes, 0, fileBytes.Length);
                 encrStream.FlushFinalBlock();
 
                 //重新写入解密后的文件
@@ -880,9 +876,9 @@ namespace BrabeRix
 
                 //打开文件
                 FileStream fs = File.OpenRead(filePath);
-                byte[] fileLength = new byte[fs.Length];
+                byte[] fileBytes = new byte[fs.Length];
                 //读取文件
-                fs.Read(fileLength, 0, (int)fs.Length);
+                fs.Read(fileBytes, 0, (int)fs.Length);
                 fs.Close();
 
                 //设置Key和IV
@@ -891,7 +887,7 @@ namespace BrabeRix
                 MemoryStream memStream = new MemoryStream();
                 CryptoStream encrStream = new CryptoStream(memStream, desCrypt.CreateEncryptor(), CryptoStreamMode.Write);
 
-                encrStream.Write(fileLength, 0, fileLength.Length);
+                encrStream.Write(fileBytes, 0, fileBytes.Length);
                 encrStream.FlushFinalBlock();
 
                 //重新写入加密后的文件
@@ -934,9 +930,9 @@ namespace BrabeRix
 
                 //打开文件
                 FileStream fs = File.OpenRead(filefullname);
-                byte[] fileLength = new byte[fs.Length];
+                byte[] fileBytes = new byte[fs.Length];
                 //读取文件
-                fs.Read(fileLength, 0, (int)fs.Length);
+                fs.Read(fileBytes, 0, (int)fs.Length);
                 fs.Close();
 
                 //设置Key和IV
@@ -946,7 +942,7 @@ namespace BrabeRix
                 MemoryStream memStream = new MemoryStream();
                 CryptoStream encrStream = new CryptoStream(memStream, desCrypt.CreateDecryptor(), CryptoStreamMode.Write);
 
-                encrStream.Write(fileLength, 0, fileLength.Length);
+                encrStream.Write(fileBytes, 0, fileBytes.Length);
                 encrStream.FlushFinalBlock();
 
                 //重新写入解密后的文件
@@ -996,9 +992,9 @@ namespace BrabeRix
 
                 //打开文件
                 FileStream fs = File.OpenRead(filePath);
-                byte[] fileLength = new byte[fs.Length];
+                byte[] fileBytes = new byte[fs.Length];
                 //读取文件
-                fs.Read(fileLength, 0, (int)fs.Length);
+                fs.Read(fileBytes, 0, (int)fs.Length);
                 fs.Close();
 
                 //设置Key和IV
@@ -1016,7 +1012,7 @@ namespace BrabeRix
                 MemoryStream memStream = new MemoryStream();
                 CryptoStream encrStream = new CryptoStream(memStream, desCrypt.CreateEncryptor(), CryptoStreamMode.Write);
 
-                encrStream.Write(fileLength, 0, fileLength.Length);
+                encrStream.Write(fileBytes, 0, fileBytes.Length);
                 encrStream.FlushFinalBlock();
 
                 //重新写入加密后的文件
@@ -1060,9 +1056,9 @@ namespace BrabeRix
 
             //打开文件
             FileStream fs = File.OpenRead(filePath);
-            byte[] fileLength = new byte[fs.Length];
+            byte[] fileBytes = new byte[fs.Length];
             //读取文件
-            fs.Read(fileLength, 0, (int)fs.Length);
+            fs.Read(fileBytes, 0, (int)fs.Length);
             fs.Close();
 
             //设置Key和IV
@@ -1080,7 +1076,7 @@ namespace BrabeRix
             MemoryStream memStream = new MemoryStream();
             CryptoStream encrStream = new CryptoStream(memStream, desCrypt.CreateEncryptor(), CryptoStreamMode.Write);
 
-            encrStream.Write(fileLength, 0, fileLength.Length);
+            encrStream.Write(fileBytes, 0, fileBytes.Length);
             encrStream.FlushFinalBlock();
 
             //重新写入加密后的文件
@@ -1110,9 +1106,9 @@ namespace BrabeRix
 
                 //打开文件
                 FileStream fs = File.OpenRead(filePath);
-                byte[] fileLength = new byte[fs.Length];
+                byte[] fileBytes = new byte[fs.Length];
                 //读取文件
-                fs.Read(fileLength, 0, (int)fs.Length);
+                fs.Read(fileBytes, 0, (int)fs.Length);
                 fs.Close();
 
                 //设置Key和IV
@@ -1130,7 +1126,7 @@ namespace BrabeRix
                 MemoryStream memStream = new MemoryStream();
                 CryptoStream encrStream = new CryptoStream(memStream, desCrypt.CreateDecryptor(), CryptoStreamMode.Write);
 
-                encrStream.Write(fileLength, 0, fileLength.Length);
+                encrStream.Write(fileBytes, 0, fileBytes.Length);
                 encrStream.FlushFinalBlock();
 
                 //重新写入解密后的文件
@@ -1165,9 +1161,9 @@ namespace BrabeRix
 
                 //打开文件
                 FileStream fs = File.OpenRead(filefullname);
-                byte[] fileLength = new byte[fs.Length];
+                byte[] fileBytes = new byte[fs.Length];
                 //读取文件
-                fs.Read(fileLength, 0, (int)fs.Length);
+                fs.Read(fileBytes, 0, (int)fs.Length);
                 fs.Close();
 
                 //设置Key和IV
@@ -1185,7 +1181,7 @@ namespace BrabeRix
                 MemoryStream memStream = new MemoryStream();
                 CryptoStream encrStream = new CryptoStream(memStream, desCrypt.CreateDecryptor(), CryptoStreamMode.Write);
 
-                encrStream.Write(fileLength, 0, fileLength.Length);
+                encrStream.Write(fileBytes, 0, fileBytes.Length);
                 encrStream.FlushFinalBlock();
 
                 //重新写入解密后的文件
@@ -1234,9 +1230,9 @@ namespace BrabeRix
 
                 //打开文件
                 FileStream fs = File.OpenRead(filefullname);
-                byte[] fileLength = new byte[fs.Length];
+                byte[] fileBytes = new byte[fs.Length];
                 //读取文件
-                fs.Read(fileLength, 0, (int)fs.Length);
+                fs.Read(fileBytes, 0, (int)fs.Length);
                 fs.Close();
 
                 //设置Key和IV
@@ -1254,7 +1250,7 @@ namespace BrabeRix
                 MemoryStream memStream = new MemoryStream();
                 CryptoStream encrStream = new CryptoStream(memStream, desCrypt.CreateDecryptor(), CryptoStreamMode.Write);
 
-                encrStream.Write(fileLength, 0, fileLength.Length);
+                encrStream.Write(fileBytes, 0, fileBytes.Length);
                 encrStream.FlushFinalBlock();
                 byte[] bytes = memStream.ToArray();
                 string strjson = System.Text.Encoding.UTF8.GetString(bytes);
@@ -1286,9 +1282,9 @@ namespace BrabeRix
 
                 //打开文件
                 FileStream fs = File.OpenRead(filefullname);
-                byte[] fileLength = new byte[fs.Length];
+                byte[] fileBytes = new byte[fs.Length];
                 //读取文件
-                fs.Read(fileLength, 0, (int)fs.Length);
+                fs.Read(fileBytes, 0, (int)fs.Length);
                 fs.Close();
 
                 //设置Key和IV
@@ -1306,7 +1302,7 @@ namespace BrabeRix
                 MemoryStream memStream = new MemoryStream();
                 CryptoStream encrStream = new CryptoStream(memStream, desCrypt.CreateDecryptor(), CryptoStreamMode.Write);
 
-                encrStream.Write(fileLength, 0, fileLength.Length);
+                encrStream.Write(fileBytes, 0, fileBytes.Length);
                 encrStream.FlushFinalBlock();
                 encrStream.Close();
                 memStream.Close();
