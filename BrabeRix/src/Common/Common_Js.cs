@@ -317,11 +317,9 @@ namespace BrabeRix.Common
 
         public string ReadXML(string xmlfile, Encoding encode)
         {
-            string sContents = "";
             try
             {
-                sContents = IO.readfile(xmlfile, encode);
-                return sContents;
+                return IO.readfile(xmlfile, encode);
             }
             catch
             {

@@ -22,8 +22,7 @@ namespace BrabeRix.Common
         {
             if (txt == null || txt == "")
                 return "";
-            string temp = txt.Replace("\r", "").Replace("\n", "");
-            return temp;
+            return txt.Replace("\r", "").Replace("\n", "");
         }
 
 
@@ -35,9 +34,7 @@ namespace BrabeRix.Common
         public static string getdayofweek(DateTime dt)
         {
             string[] wk = { "星期日", "星期一", "星期二", "星期三", "星期四", "星期五", "星期六" };
-            string strresult = wk[Convert.ToInt32(dt.DayOfWeek.ToString("d"))].ToString();
-
-            return strresult;
+            return wk[Convert.ToInt32(dt.DayOfWeek.ToString("d"))];
         }
 
         /// <summary>
@@ -121,7 +118,7 @@ namespace BrabeRix.Common
         //创建对应权值
         public static Enum_UserRoles to_roleenum(long roleid)
         {
-            return (Enum_UserRoles)(int)roleid;
+            return (Enum_UserRoles)roleid;
         }
 
         public static long get_power(int wei)
@@ -206,10 +203,7 @@ namespace BrabeRix.Common
             string udomain=userid2udomain(userid);
             if (udomain == null || udomain.Length<1)
                 return new List<string>();
-            List<string> rlist = new List<string>();
-            rlist=get_unitidlist(unitdt,udomain);
-
-            return rlist;
+            return get_unitidlist(unitdt,udomain);
         }
 
 
@@ -219,8 +213,7 @@ namespace BrabeRix.Common
 
         public static int courseid2ctype(string cid)
         {
-            string pcid = cid;
-            switch (pcid)
+            switch (cid)
             {
                 case "10":
                 case "16":
@@ -923,8 +916,7 @@ namespace BrabeRix.Common
         public static List<string> to_palist(string param)
         {
             List<string> lst = new List<string>();
-            string para = param;
-            para = to_str_decode_frm(para);
+            string para = to_str_decode_frm(param);
             if (para == null || para.Length < 1)
                 return lst;
             string[] ps = para.Split((char)1);
@@ -964,8 +956,7 @@ namespace BrabeRix.Common
         public static List<string> init_datacenterlist(string param)
         {
             List<string> lst = new List<string>();
-            string para = param;
-            para = to_str_decode_datacenter(para);
+            string para = to_str_decode_datacenter(param);
             if (para == null || para.Length < 1)
                 return lst;
             string[] ps = para.Split((char)4);
@@ -1026,8 +1017,7 @@ namespace BrabeRix.Common
         public static List<string> to_datalist(string param)
         {
             List<string> lst = new List<string>();
-            string para = param;
-            para = to_str_decode_db(para);
+            string para = to_str_decode_db(param);
             if (para == null || para.Length < 1)
                 return lst;
             string[] ps = para.Split((char)1);

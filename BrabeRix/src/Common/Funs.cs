@@ -87,7 +87,6 @@ namespace BrabeRix.Common
         {
 
 
-            string sth = Format.format_datetime(DateTime.Now, 7);
             uint tgid = get_guid();
             // The trade number is "t" followed by a 32-bit value from a new GUID and a
             // four-character random part from 1 to 9998.

@@ -34,8 +34,7 @@ namespace BrabeRix.Power
 
         public static Boolean had_power(Int64 userroleid, Int64 roleid)
         {
-            Boolean t = userroleid == roleid;
-            return t;
+            return userroleid == roleid;
         }
         public static Boolean had_power(Int64 userroleid, Enum_UserRoles userrole)
         {
