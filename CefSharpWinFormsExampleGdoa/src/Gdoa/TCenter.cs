@@ -52,21 +52,21 @@ namespace CefSharp.WinForms.Example.Gdoa
             public void linkclient(){
               try{
                   
-                  string s2=Converter.to_str_decode_lin(linpa);
-                  string s6=Converter.to_str_decode_lin(surl);//xml参数
-                  string[] fields=s6.Split(new char[]{'●'});
-                  s2=s2.Replace("<adr2></adr2>","<adr2>"+string.Format("<![CDATA[{0}]]>",fields[1])+"</adr2>");
-                  s2=s2.Replace("<remoteaddr2></remoteaddr2>","<remoteaddr2>"+string.Format("<![CDATA[{0}]]>",fields[0])+"</remoteaddr2>");         
-                  string s3=Converter.to_str_encode_lin(s2);
+                  string xml=Converter.to_str_decode_lin(linpa);
+                  string addrs=Converter.to_str_decode_lin(surl);//xml参数
+                  string[] fields=addrs.Split(new char[]{'●'});
+                  xml=xml.Replace("<adr2></adr2>","<adr2>"+string.Format("<![CDATA[{0}]]>",fields[1])+"</adr2>");
+                  xml=xml.Replace("<remoteaddr2></remoteaddr2>","<remoteaddr2>"+string.Format("<![CDATA[{0}]]>",fields[0])+"</remoteaddr2>");         
+                  string encoded=Converter.to_str_encode_lin(xml);
                 
                   clstestform test=new clstestform();
                  BrowserForm.myfrm.SetFromState(0);
                   
-                  Program.WriteLog("----tmclassxml.WebClient-----"+s3);
+                  Program.WriteLog("----tmclassxml.WebClient-----"+encoded);
                  
-                  string s4=test.showtestform(s3 ,"getobjectxmlForm");
-                  BrowserForm.myfrm.ShowResult(s4.Replace("^","&"),uspa);
-                  Program.WriteLog("----tmclassxml.__linkclient-----"+s4);
+                  string result=test.showtestform(encoded ,"getobjectxmlForm");
+                  BrowserForm.myfrm.ShowResult(result.Replace("^","&"),uspa);
+                  Program.WriteLog("----tmclassxml.__linkclient-----"+result);
               }catch(Exception e)
               {
                   Program.WriteLog("----tmclassxml.__linkclient-----"+e.Message);
