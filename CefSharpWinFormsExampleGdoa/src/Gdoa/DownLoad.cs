@@ -5,7 +5,7 @@ namespace CefSharp.WinForms.Example.Gdoa
     public class DownLoad
     {
         //下载url到本地文件localFile
-        public static void DeownloadFile(string localFile, string url)
+        public static void DownloadFile(string localFile, string url)
         {
             using (WebClient client = new WebClient())
             {

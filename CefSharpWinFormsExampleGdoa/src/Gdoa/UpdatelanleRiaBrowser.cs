@@ -33,24 +33,24 @@ namespace CefSharp.WinForms.Example.Gdoa
             {
                 if (!siteurl.EndsWith("/")) siteurl += "/";
                 string urlver = siteurl + "file/lanleRia_v/lanleRia_v.txt";
-                string url2 = siteurl + "file/MyUpdate_v/MyUpdate.exe";
+                string urlupdate = siteurl + "file/MyUpdate_v/MyUpdate.exe";
 
                 //目录setup
-                string dir1=Path.Combine(apppath, "setup");
-                IO.delete_all_file_all(dir1);
-                IO.create_dir(dir1);
+                string dirsetup=Path.Combine(apppath, "setup");
+                IO.delete_all_file_all(dirsetup);
+                IO.create_dir(dirsetup);
                
                
                 //文件:
                 BrowserForm.writelog("0-下载" + urlver);
-                string filever = Path.Combine(dir1, "lanleRia_v.txt");
-                string fileupdate = Path.Combine(dir1, "MyUpdate.exe");
+                string filever = Path.Combine(dirsetup, "lanleRia_v.txt");
+                string fileupdate = Path.Combine(dirsetup, "MyUpdate.exe");
                 IO.delete_file(filever);
                 IO.delete_file(fileupdate);
 
                 try {
                     //下载文件
-                    DownLoad.DeownloadFile(filever, urlver);
+                    DownLoad.DownloadFile(filever, urlver);
                     Application.DoEvents();
                     //验证下载文件是否成功
                     FileInfo f = new FileInfo(filever);
@@ -64,16 +64,16 @@ namespace CefSharp.WinForms.Example.Gdoa
 
                 string curver=Path.Combine(apppath, "lanleRia_v.txt");
                 //比较判断是否要更新
-                string new1 = IO.read_file_utf8(filever);
-                string old2 = IO.read_file_utf8(curver);
-                bool bu=bUpdate(new1,old2);
+                string newver = IO.read_file_utf8(filever);
+                string oldver = IO.read_file_utf8(curver);
+                bool bu=bUpdate(newver,oldver);
                 BrowserForm.writelog("bUpdate"+bu.ToString());
                 if (bu)
                 {
                     //下载文件
                     try
                     {
-                        DownLoad.DeownloadFile(fileupdate, url2);
+                        DownLoad.DownloadFile(fileupdate, urlupdate);
                         Application.DoEvents();
                         //验证下载文件是否成功
                         FileInfo f = new FileInfo(fileupdate);
@@ -88,9 +88,8 @@ namespace CefSharp.WinForms.Example.Gdoa
                     }
                     //加载MyUpdate.exe
                     Thread.Sleep(1000);
-                    string myupdate = Path.Combine(dir1, "MyUpdate.exe");
-                   if(!File.Exists(myupdate)) throw (new Exception("缺少自动更新器MyUpdate.exe,请选菜单：“下载并安装”"));
-                    OpenFile(myupdate, new string[]{apppath,new1});
+                   if(!File.Exists(fileupdate)) throw (new Exception("缺少自动更新器MyUpdate.exe,请选菜单：“下载并安装”"));
+                    OpenFile(fileupdate, new string[]{apppath,newver});
                     return true;
                 }
                 return false;
@@ -102,13 +101,13 @@ namespace CefSharp.WinForms.Example.Gdoa
             }
         }
        //比较是否要更新
-        public bool bUpdate(string new1,string old2)
+        public bool bUpdate(string newver,string oldver)
         {
             try
             {
                 bool ret=false;
-                Version version1 = to_version(new1);
-                Version version2 = to_version(old2);
+                Version version1 = to_version(newver);
+                Version version2 = to_version(oldver);
                 if (B_Comparer.VersionCompare(version2, version1) >= 0)
                 {
                      ret=false;
@@ -125,8 +124,7 @@ namespace CefSharp.WinForms.Example.Gdoa
         {
             try{
                 if(ver==null||ver.Length<1)return new Version();
-                Version ret = new Version(ver);
-                return ret;
+                return new Version(ver);
             }catch{
                 return new Version();
             }
