@@ -137,8 +137,7 @@ namespace CefSharp.WinForms.Example.Gdoa
 	          string filehome=System.IO.Path.Combine(apppath,"lanleRia/file/home/index.html");
                   if(File.Exists(filehome))
                   {
-	                  string filehomeurl=filehome.Replace("\\","/").Replace("/file/","/file_");
-	                  return filehomeurl;
+	                  return filehome.Replace("\\","/").Replace("/file/","/file_");
 	              }
                   else
                   {
@@ -168,8 +167,7 @@ namespace CefSharp.WinForms.Example.Gdoa
          {
               try
               {
-                 string txt = ClassSerializers.Object2String(this,false);
-                  return txt;
+                 return ClassSerializers.Object2String(this,false);
               }catch(Exception)
               {
                  return "";
