@@ -68,8 +68,8 @@ Public Class frmtest
 
 
         Try
-            alsanix.mykaoshi.prerec = CSByte(Split(param(10), separator, -1, CompareMethod.Text)(0).ToString)
-            alsanix.mykaoshi.sj_type = CSByte(Split(param(10), separator, -1, CompareMethod.Text)(1).ToString)
+            alsanix.mykaoshi.prerec = CSByte(Split(param(10), separator, -1, CompareMethod.Text)(0))
+            alsanix.mykaoshi.sj_type = CSByte(Split(param(10), separator, -1, CompareMethod.Text)(1))
 
         Catch ex As Exception
             alsanix.mykaoshi.prerec = -1
@@ -256,12 +256,12 @@ Public Class frmtest
         Try
 
             Try
-                If alsanix.mykaoshi.kaoshititle = "" Then alsanix.mykaoshi.kaoshititle = encryption.kaoshirootnode.Attributes("title").Value.ToString
+                If alsanix.mykaoshi.kaoshititle = "" Then alsanix.mykaoshi.kaoshititle = encryption.kaoshirootnode.Attributes("title").Value
             Catch ex As Exception
 
             End Try
             Dim ksbasertitle As String
-            ksbasertitle = encryption.kaoshirootnode.Attributes("ksbaser").Value.ToString
+            ksbasertitle = encryption.kaoshirootnode.Attributes("ksbaser").Value
 
             WebBrowser1.DocumentText = ""
             Dim d As HtmlDocument = WebBrowser1.Document.OpenNew(False)
@@ -285,14 +285,14 @@ Public Class frmtest
 
 
             While myxml.read
-                Dim idx As Byte = myxml.getAttributes("idx").ToString
-                Dim type As Byte = myxml.getAttributes("show").ToString
+                Dim idx As Byte = myxml.getAttributes("idx")
+                Dim type As Byte = myxml.getAttributes("show")
 
-                Dim title As String = Trim(myxml.getAttributes("title").ToString)
-                Dim amount As String = Trim(myxml.getAttributes("amount").ToString)
+                Dim title As String = Trim(myxml.getAttributes("title"))
+                Dim amount As String = Trim(myxml.getAttributes("amount"))
 
-                Dim mymyxml As New myxml(myxml.getelement, "./msub")
-                Dim msubcount As Short = mymyxml.listcount
+                Dim msubxml As New myxml(myxml.getelement, "./msub")
+                Dim msubcount As Short = msubxml.listcount
 
                 mymodule = New alsanix.modules(idx, type, title, amount, msubcount)
 
@@ -300,20 +300,20 @@ Public Class frmtest
                 moduleshtml = moduleshtml & vbCrLf & _
                     mymodule.getnavstring
 
-                While mymyxml.read
+                While msubxml.read
                     Dim msubidx As Byte
                     Dim msubtitle, msubamount As String
-                    Dim msubrandom As Byte = mymyxml.getAttributes("").ToString
-                    Dim msubtype As Byte = mymyxml.getAttributes("").ToString
-                    Dim msubshow As Byte = mymyxml.getAttributes("").ToString
+                    Dim msubrandom As Byte = msubxml.getAttributes("")
+                    Dim msubtype As Byte = msubxml.getAttributes("")
+                    Dim msubshow As Byte = msubxml.getAttributes("")
                     Dim msubdesc As String
-                    Dim msubscore As Double = Math.Round(CSng(mymyxml.getAttributes("")), 2)
-                    msubdesc = Trim(mymyxml.getAttributes("").ToString)
-                    msubidx = mymyxml.getAttributes("idx").ToString
-                    msubtitle = Trim(mymyxml.getAttributes("title").ToString)
-                    msubamount = Trim(mymyxml.getAttributes("amount").ToString)
+                    Dim msubscore As Double = Math.Round(CSng(msubxml.getAttributes("")), 2)
+                    msubdesc = Trim(msubxml.getAttributes(""))
+                    msubidx = msubxml.getAttributes("idx")
+                    msubtitle = Trim(msubxml.getAttributes("title"))
+                    msubamount = Trim(msubxml.getAttributes("amount"))
 
-                    Dim shitixml As New myxml(mymyxml.getelement, "")
+                    Dim shitixml As New myxml(msubxml.getelement, "")
                     Dim shiticount As Short = shitixml.listcount
                     Dim shitiarraylist As New ArrayList(shiticount)
                     Dim mymsub As New alsanix.msub(msubidx, msubtitle, msubamount, msubrandom, msubtype, msubdesc, msubshow, msubscore, shiticount)
@@ -338,7 +338,7 @@ Public Class frmtest
                         shitiqid = ""
                         shiticontent = ""
                         shitiscore = 0
-                        shitiqid = Trim(shitixml.getAttributes("title_idx").ToString)
+                        shitiqid = Trim(shitixml.getAttributes("title_idx"))
                         Dim detailpath As String = ""
                         detailpath = String.Format("", showtype, shitiqid)
                         Dim shitipath As String
@@ -350,7 +350,7 @@ Public Class frmtest
                                 If detailnode.Attributes("") IsNot Nothing AndAlso detailnode.Attributes("").Value = "" Then shitiselected = 1
                                 If detailnode.Attributes("show") IsNot Nothing Then
                                     Try
-                                        tiType = [Enum].Parse(tiType.GetType, detailnode.Attributes("show").Value.ToString, True)
+                                        tiType = [Enum].Parse(tiType.GetType, detailnode.Attributes("show").Value, True)
                                     Catch ex As Exception
 
                                     End Try
@@ -359,19 +359,19 @@ Public Class frmtest
                         Catch ex As Exception
 
                         End Try
-                        shitiidx = CByte(Val(shitixml.getAttributes("").ToString))
-                        shitishow = CByte(Val(shitixml.getAttributes("").ToString))
+                        shitiidx = CByte(Val(shitixml.getAttributes("")))
+                        shitishow = CByte(Val(shitixml.getAttributes("")))
                         shitiscore = Math.Round(Val(shitixml.getAttributes("")), 2)
                         Try
-                            shitioption = CByte(Val(shitixml.getAttributes("").ToString))
+                            shitioption = CByte(Val(shitixml.getAttributes("")))
                         Catch ex As Exception
                             shitioption = 0
                         End Try
-                        shitiorder = CByte(Val(shitixml.getAttributes("").ToString))
-                        shitifile = Trim(shitixml.getAttributes("").ToString)
+                        shitiorder = CByte(Val(shitixml.getAttributes("")))
+                        shitifile = Trim(shitixml.getAttributes(""))
                         alsanix.mykaoshi.kaoshifile.AddSortedDict(msubtype, shitiqid, shitifile)
                         shitipath = alsanix.getspecalpath(msubtype, alsanix.mykaoshi.studnetfolder, shitiqid)
-                        shiticontent = Trim(encryption.DecryptTextFromtext(shitixml.getnodevalue("").ToString, encryption.textkey).ToString)
+                        shiticontent = Trim(encryption.DecryptTextFromtext(shitixml.getnodevalue(""), encryption.textkey))
                         shiticontent = Replace(shiticontent, "", shitipath, 1, -1, CompareMethod.Text)
                         If showtype = 11 Then
                             shiticontent = Replace(shiticontent, "", String.Format("", port.ComPort.getfreeport("")(""), port.ComPort.getfreeport("")("")), 1, -1, CompareMethod.Text)
@@ -390,10 +390,10 @@ Public Class frmtest
                                     dafile = handinpaper_fail_0
                                     daidx = 0
                                     daflag = 0
-                                    daflag = CByte(Val(daxml.getAttributes("").ToString))
-                                    daidx = CByte(Val(daxml.getAttributes("").ToString))
-                                    dafile = daxml.getAttributes("").ToString
-                                    dacontent = Trim(encryption.DecryptTextFromtext(daxml.getnodevalue(""), encryption.textkey).ToString)
+                                    daflag = CByte(Val(daxml.getAttributes("")))
+                                    daidx = CByte(Val(daxml.getAttributes("")))
+                                    dafile = daxml.getAttributes("")
+                                    dacontent = Trim(encryption.DecryptTextFromtext(daxml.getnodevalue(""), encryption.textkey))
                                     mydaan = New alsanix.Answer(daflag, daidx, dascore, dacontent, dafile)
                                     myshiti.daanarray.Add(mydaan)
                                 End While
@@ -467,7 +467,7 @@ Public Class frmtest
             encryption.EncryptText(alsanix.myLog.MyTimeLogpath, mytime)
 
             If change = 1 Then
-                encryption.EncryptText(alsanix.myLog.DaLogpath, tistring.ToString)
+                encryption.EncryptText(alsanix.myLog.DaLogpath, tistring)
             End If
         Catch ex As Exception
 
@@ -547,7 +547,7 @@ Public Class frmtest
                     Dim zf As Single = dss.Compute("Sum(st_fs)", "module_idx=" & nodeidx)
                     Dim zffs As Single = dss.Compute("Sum(full_mark)", "module_idx=" & nodeidx)
 
-                    allfenshu = allfenshu + CSng(zf)
+                    allfenshu = allfenshu + zf
                     allfullmark = allfullmark + zffs
                 Next
             Else
@@ -560,7 +560,7 @@ Public Class frmtest
                     Dim zf As Single = dss.Compute("Sum(st_fs)", "module_idx=" & nodeidx)
                     Dim zffs As Single = dss.Compute("Sum(full_mark)", "module_idx=" & nodeidx)
 
-                    allfenshu = allfenshu + CSng(zf)
+                    allfenshu = allfenshu + zf
                     allfullmark = allfullmark + zffs
                     If sjdastring = "" Then
 
@@ -657,7 +657,7 @@ Public Class frmtest
 
         If Timer1.Enabled Then Timer1.Enabled = False
 
-        Dim bakupfoldr As String = alsanix.mykaoshi.tempStuSpecialdir & "\aaaaaaaa.xml"
+        Dim backupxml As String = alsanix.mykaoshi.tempStuSpecialdir & "\aaaaaaaa.xml"
 
 
         If (True) Then
@@ -665,18 +665,18 @@ Public Class frmtest
             setpanel("")
             setpanel(setpanel_freeze)
 
-            If alsanix.mykaoshi.clskstab.editxml(bakupfoldr, tifenstring) = False Then Throw New System.Exception("backup file failed")
+            If alsanix.mykaoshi.clskstab.editxml(backupxml, tifenstring) = False Then Throw New System.Exception("backup file failed")
 
             Dim msgstring As String = ""
             Dim xmlstring As String = ""
             Dim msgbody As String = ""
             TranFile.displaymessage = Sub(ByVal message As String) setpanel(message)
-            If alsanix.mykaoshi.clskstab.importxml(bakupfoldr, xmlstring) = False Then Throw New System.Exception("backup file failed")
+            If alsanix.mykaoshi.clskstab.importxml(backupxml, xmlstring) = False Then Throw New System.Exception("backup file failed")
 
             setpanel("Start to upload  file.")
 
-            If System.IO.File.Exists(bakupfoldr & cabpostfix) Then
-                copy_date_success = TranFile.UploadFile(alsanix.mykaoshi.Url, bakupfoldr & cabpostfix, alsanix.OutParam, upload_file, msgbody)
+            If System.IO.File.Exists(backupxml & cabpostfix) Then
+                copy_date_success = TranFile.UploadFile(alsanix.mykaoshi.Url, backupxml & cabpostfix, alsanix.OutParam, upload_file, msgbody)
             End If
             Dim sourcestring As String = ""
             Try
@@ -688,10 +688,10 @@ Public Class frmtest
 
                 packupandbackupcab.Invoke(Sub(ByVal targetpath As String)
                                               setpanel("")
-                                              Dim cabfilepath As String = bakupfoldr & cabpostfix
+                                              Dim cabfilepath As String = backupxml & cabpostfix
                                               encryption.tobase64stringfile(cabfilepath)
                                               alsanix.myLog.CopyLogDirtoTarget(targetpath & "")
-                                              fileoperate.copyfile(System.IO.Path.GetDirectoryName(cabfilepath), targetpath, System.IO.Path.GetFileName(cabfilepath), System.IO.Path.GetFileName(bakupfoldr))
+                                              fileoperate.copyfile(System.IO.Path.GetDirectoryName(cabfilepath), targetpath, System.IO.Path.GetFileName(cabfilepath), System.IO.Path.GetFileName(backupxml))
                                               fileoperate.copydirectories(alsanix.myLog.ToString, targetpath & "", Nothing)
                                               setpanel("")
                                           End Sub)
@@ -756,8 +756,7 @@ Public Class frmtest
         If mymsub.type_id = 12 Then
 
 
-            For Each _shiti As alsanix.shiti In mymsub.starray
-                Dim myshiti As alsanix.shiti = _shiti
+            For Each myshiti As alsanix.shiti In mymsub.starray
                 Dim _qid As String = myshiti.QuestionId
                 Dim _path As String = String.Format("*[@qid='{0}']", _qid)
                 Dim myxml As myxml = New myxml(encryption.sjdetailnode, _path)
@@ -860,9 +859,9 @@ Public Class frmtest
             If File.Exists(alsanix.mykaoshi.tempspecialdir & "\takebreak.temp") Then
                 encryption.DecryptText(alsanix.mykaoshi.tempspecialdir & "\takebreak.temp", tempstring)
                 If Not tempstring Is Nothing Then
-                    Dim myquestionresult As Date = CDate(tempstring)
-                    Dim remaintiems As Integer = myquestionresult.Second + myquestionresult.Minute * 60 + myquestionresult.Hour * 60 * 60
-                    WinDeleGate.WinDG.BrowserInvokeScript.Invoke("setTimelast", New String() {remaintiems.ToString})
+                    Dim timeleft As Date = CDate(tempstring)
+                    Dim secondsleft As Integer = timeleft.Second + timeleft.Minute * 60 + timeleft.Hour * 60 * 60
+                    WinDeleGate.WinDG.BrowserInvokeScript.Invoke("setTimelast", New String() {secondsleft.ToString})
                 End If
             Else
                 Exit Sub
@@ -892,7 +891,7 @@ Public Class frmtest
                                         Dim submoduleidarray() As String = Split(navident1(1), ",", -1, CompareMethod.Text)
                                         For submoduleid = 0 To submoduleidarray.Length - 1
 
-                                            _selecteset = WinDeleGate.WinDG.BrowserGetElementById.Invoke("navmsub" & navident1(0) & "_" & submoduleidarray(submoduleid).ToString)
+                                            _selecteset = WinDeleGate.WinDG.BrowserGetElementById.Invoke("navmsub" & navident1(0) & "_" & submoduleidarray(submoduleid))
                                             _selecteset.SetAttribute("className", "msubtitleavail")
 
                                             Dim _navmoduleset As HtmlElement = WinDeleGate.WinDG.BrowserGetElementById.Invoke("msub" & navident1(0))
@@ -901,7 +900,7 @@ Public Class frmtest
                                             End If
                                         Next
                                     Else
-                                        _selecteset.InnerText = HttpUtility.UrlDecode(navident1(1).ToString)
+                                        _selecteset.InnerText = HttpUtility.UrlDecode(navident1(1))
                                         Dim _navmoduleset As HtmlElement = WinDeleGate.WinDG.BrowserGetElementById.Invoke("msub" & navident1(0))
                                         If Not _navmoduleset Is Nothing Then
                                             _navmoduleset.InnerText = ""
@@ -940,7 +939,7 @@ Public Class frmtest
 
 
             Dim qid As String = modulename(0)
-            Dim tempvalue As String = modulename(1).ToString
+            Dim tempvalue As String = modulename(1)
 
             Dim answer As String = ""
             alsanix.mykaoshi.clskstab.checkanswer(qid, tempvalue, answer)
@@ -991,10 +990,10 @@ Public Class frmtest
         setpanel(setpanel_freeze)
         Try
 
-            Dim mystringarray() As String = Split(string1, alsanix.mykaoshi.odfjgfsecond, -1, CompareMethod.Text)
+            Dim mystringarray() As String = Split(string1, alsanix.mykaoshi.fenseparator, -1, CompareMethod.Text)
 
             Dim _qid As String = mystringarray(0)
-            Dim modulefen As Single = CSng(mystringarray(1).ToString)
+            Dim modulefen As Single = CSng(mystringarray(1))
 
             setpanel("Start  to marking paper of the question above,please wait!")
 
@@ -1014,7 +1013,7 @@ Public Class frmtest
     End Sub
 
     Private Function checkproccess() As Boolean
-        Dim i As MsgBoxResult
+        Dim answer As MsgBoxResult
         Try
             Dim idx As Integer
             Dim textfile() As String = New String(2) {}
@@ -1029,12 +1028,12 @@ Public Class frmtest
             For idx = 0 To allproc.Length - 1
                 For index1 As Integer = 0 To 2
                     If allproc(idx).ProcessName.ToLower.IndexOf(textfile(index1).ToLower) > -1 Then
-                        i = MsgBox(String.Format("You have not exit {1}   will you save  document in process and exited" & vbCrLf & _
+                        answer = MsgBox(String.Format("You have not exit {1}   will you save  document in process and exited" & vbCrLf & _
                                                      "  (You have 5 minutes to turned the document, when it will be uploaded to " & vbCrLf & _
                                                      "  departmental server automatically)", textlint(index1), textfile(index1)), MsgBoxStyle.YesNoCancel)
 
 
-                        If i = MsgBoxResult.Cancel Then
+                        If answer = MsgBoxResult.Cancel Then
                             Return False
                         End If
                     End If
@@ -1042,7 +1041,7 @@ Public Class frmtest
 
                 Next
             Next
-            If i = MsgBoxResult.Yes Then
+            If answer = MsgBoxResult.Yes Then
 
                 officeaplication.closeproccess()
             End If
@@ -1077,13 +1076,13 @@ Public Class frmtest
         End Select
         If TypeNamevalue = "subjective_question" Then
 
-            Dim psw As New _chkfen_win
-            psw._initi(qid)
+            Dim checker As New _chkfen_win
+            checker._initi(qid)
             MessageBox.Show("The submitted file have been revoked")
 
         ElseIf TypeNamevalue = "ex_pic" Then
-            Dim psw As New _chkfen_web
-            psw._initi(qid)
+            Dim checker As New _chkfen_web
+            checker._initi(qid)
             MessageBox.Show("The submitted file have been revoked")
 
         Else

@@ -33,7 +33,7 @@ Partial Public Class kaoshiparamaters
     Public kaoshifile As New kaoshifile
     Private _continuedkaoshi As Boolean
     Public sxth As showxmltohtml
-    Public Const odfjgfsecond As String = "|"
+    Public Const fenseparator As String = "|"
     '和继续考试相关的
     ''' <summary>
     ''' 是否继续考试，修改时候载入答案的时候该设置有效
@@ -160,13 +160,13 @@ Partial Public Class kaoshiparamaters
 
         For Each kaoshioffice In FileIO.FileSystem.GetDirectories(alsanix.mykaoshi.tempStuSpecialdir)
             Dim officedir2 As New IO.DirectoryInfo(kaoshioffice)
-            kaoshidata = officedir2.Name.ToString().ToLower.Trim()
+            kaoshidata = officedir2.Name.ToLower.Trim()
 
             Select Case kaoshidata
                 Case "video", "office", "flash"
                     For Each micstr In FileIO.FileSystem.GetFiles(kaoshioffice)
                         Dim infofile As New System.IO.FileInfo(micstr)
-                        filextention = infofile.Extension.ToString().ToString().Trim
+                        filextention = infofile.Extension.Trim
                         If filextention = "read" & kaoshidata Then
 
                         End If
@@ -326,7 +326,7 @@ Partial Public Class kaoshiparamaters
     ''' </summary>
     Public Sub GetStuFilesChange(ByRef isfiles As Boolean, ByRef _str1 As String)
         _str1 = ""
-        Dim i, i2, i3 As Integer
+        Dim i, i2, tino As Integer
         Dim fname, tmpname, qid As String
         For i = 0 To bqarray.Count - 1
             Dim st As bqti = bqarray(i)
@@ -334,7 +334,7 @@ Partial Public Class kaoshiparamaters
                 isfiles = True
                 fname = st.files(i2).ToString
                 qid = st.qid
-                i3 = st.tino
+                tino = st.tino
                 tmpname = String.Format("{0}\{3}\{1}\{2}", alsanix.mykaoshi.studnetfolder, qid, fname, subjective_question_path)
                 If IO.File.Exists(tmpname) Then
                     Try
@@ -344,24 +344,24 @@ Partial Public Class kaoshiparamaters
                             Select Case objfile.Extension.ToLower.TrimStart(".")
                                 Case "picgif"
                                     If objfile.Length > 2 * 1024 * 1024 Then
-                                        _str1 &= String.Format("第{0}题大于2M图片:{1}，", i3, fname)
+                                        _str1 &= String.Format("第{0}题大于2M图片:{1}，", tino, fname)
                                     End If
                                 Case "mytxt"
                                     If objfile.Length > 5 * 1024 * 1024 Then
-                                        _str1 &= String.Format("第{0}题大于5M文本:{1}，", i3, fname)
+                                        _str1 &= String.Format("第{0}题大于5M文本:{1}，", tino, fname)
                                     End If
                             End Select
 
                         Else
 
-                            _str1 &= String.Format("第{0}题文件（题号:{1}）创建时间过长，可能是非法文件，务必把生成该文件的程序放在““C:\_drivername\student””内！", i3, fname)
+                            _str1 &= String.Format("第{0}题文件（题号:{1}）创建时间过长，可能是非法文件，务必把生成该文件的程序放在““C:\_drivername\student””内！", tino, fname)
 
                         End If
                     Catch ex As Exception
 
                     End Try
                 Else
-                    _str1 &= String.Format("第{0}题文件丢失:{1}，", i3, fname)
+                    _str1 &= String.Format("第{0}题文件丢失:{1}，", tino, fname)
                 End If
 
             Next
@@ -374,22 +374,19 @@ Partial Public Class kaoshiparamaters
     ''' </summary>
     Private Sub collentbqclass()
         Dim xm As myxml = New myxml(kaoshirootnode, "bq")
-        Dim answerstr, bqfilestr As String
         Dim i As Integer
 
 
         While xm.read
             Dim st As New bqti
             Dim hasfiles As Boolean = False
-            answerstr = xm.getAttributes("tihao")
-            st.qid = answerstr
+            st.qid = xm.getAttributes("tihao")
             i += 1
             st.tino = i
             st.newfile()
             Dim xmfile As New myxml(xm.getelement, "postfile")
             While xmfile.read
-                bqfilestr = xmfile.getAttributes("file")
-                st.files.Add(bqfilestr)
+                st.files.Add(xmfile.getAttributes("file"))
                 hasfiles = True
             End While
 
@@ -409,7 +406,7 @@ Partial Public Class kaoshiparamaters
 
         If kscabname.Length < 2 Then Return
 
-        Dim strarray() As String = Split(kscabname(1).ToString, ",")
+        Dim strarray() As String = Split(kscabname(1), ",")
         If strarray.Length > 1 Then
             alsanix.OutParam = strarray(0)
 
@@ -423,19 +420,19 @@ Partial Public Class kaoshiparamaters
                                         ' conversion failure is shown in a MsgBox, and the fields
                                         ' after it keep their old values. The Int16 result is
                                         ' narrowed to SByte, so a value outside -128..127 throws.
-                                        global_pretest = CType(strarray(1).ToString, Int16)
-                                        display_result = CType(strarray(2).ToString, Int16)
+                                        global_pretest = CType(strarray(1), Int16)
+                                        display_result = CType(strarray(2), Int16)
 
                                         ' Cleared first, so a missing fifth field leaves the title
                                         ' empty instead of keeping an earlier one.
                                         kaoshititle = ""
-                                        Dim miccomtest As New M_ComTestUspa(strarray(0).ToString)
+                                        Dim miccomtest As New M_ComTestUspa(strarray(0))
                                         student_name = miccomtest.userid
 
                                         If strarray.Length < 4 Then Return
-                                        isupsj = CType(strarray(3).ToString, Int16)
+                                        isupsj = CType(strarray(3), Int16)
                                         If strarray.Length < 5 Then Return
-                                        kaoshititle = strarray(4).ToString
+                                        kaoshititle = strarray(4)
                                     End Sub
                     iniparams.Invoke(strarray)
                 Catch ex As Exception
@@ -447,7 +444,7 @@ Partial Public Class kaoshiparamaters
             alsanix.OutParam = strarray(0)
         End If
         ' version is read from its own array entry, independent of the comma list.
-        If kscabname.Length >= 3 Then version = kscabname(2).ToString
+        If kscabname.Length >= 3 Then version = kscabname(2)
 
     End Sub
     ''' <summary>
@@ -480,7 +477,7 @@ Partial Public Class kaoshiparamaters
         If IO.Directory.Exists(tempStuSpecialdir) Then
             IO.Directory.Delete(tempStuSpecialdir, True)
         End If
-        Dim ak As Action = Sub()
+        Dim makeexamdir As Action = Sub()
                                If Not IO.Directory.Exists(tempStuSpecialdir) Then
                                    Try
                                        IO.Directory.CreateDirectory(tempStuSpecialdir)
@@ -492,12 +489,12 @@ Partial Public Class kaoshiparamaters
                                End If
                            End Sub
         Dim i As Integer
-        ak.Invoke()
+        makeexamdir.Invoke()
         While Not CabTools.uncabfile(alsanix.mykaoshi.tempcabpath, tempStuSpecialdir)
             i += 1
             ' Suffixed folders still contain ks_id, so IniKaoshiENV does not delete them.
             tempStuSpecialdir = tempspecialdir & "\" & ks_id & "-" & CType(i, String)
-            ak.Invoke()
+            makeexamdir.Invoke()
             writelog("解压缩考试文件出错！重试第几次", New String() {alsanix.mykaoshi.tempcabpath, tempStuSpecialdir, CType(i, String)})
             If i >= 3 Then
                 Throw New Exception("创建考试目录失败，请把准考证号以外的文件夹或文件拖动到回收站！")
