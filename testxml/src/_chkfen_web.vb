@@ -46,11 +46,11 @@ Public Class _chkfen_web
         ' f does the same for the first startwebserver record and the FtpServer.
         Dim k As Byte ' 表示http是否已经检查过了 已经检查过http就不要检查https了  因为监听端口的范围一样 http优先于https
         Dim f As Byte
-        Dim _testname, _id, qid, mname As String
+        Dim _testname, _id, qid As String
         Try
             If alsanix.mykaoshi.hasoperatest = False Then Exit Sub '没有启用操作题目类型就返回 后面不能使用到强制产生文件的方法
-            Dim sql As String = String.Format("webedit")
-            Dim myxml As New myxml(encryption.sjdetailnode, sql)
+            Dim xpath As String = "webedit"
+            Dim myxml As New myxml(encryption.sjdetailnode, xpath)
 
             If myxml.listcount() = 0 Then Exit Sub
             ComPort.GetAvailablePort("127.0.0.1")
@@ -62,15 +62,14 @@ Public Class _chkfen_web
 
             Do While myxml.read
                 Try
-                    qid = myxml.getAttributes("id").ToString
-                    _testname = myxml.getnodevalue("name").ToString
-                    mname = _testname
+                    qid = myxml.getAttributes("id")
+                    _testname = myxml.getnodevalue("name")
 
-                    Select Case mname
+                    Select Case _testname
                         Case "startwebserver"
                             If f = 1 Then Continue Do
                             f = 1
-                            Dim data As String = myxml.getnodevalue("data").ToString
+                            Dim data As String = myxml.getnodevalue("data")
                             Dim newdata() As String
 
                             Dim username, password As String
@@ -89,7 +88,7 @@ Public Class _chkfen_web
                             Dim ftppath As String = alsanix.mykaoshi.tempspecialdir & "\FtpDirtemp\" & qid
 
 
-                            Fserver = New SharpFtpServer.FtpServer(ftppath, ComPort.getfreeport("ftp")("box"), ComPort.getfreeport("ftp")("port"))
+                            Fserver = New SharpFtpServer.FtpServer(ftppath, ComPort.getfreeport(HzConfig.remoteport)(HzConfig.sysip), ComPort.getfreeport(HzConfig.remoteport)(HzConfig.sysport))
                             Fserver.userName = username
                             Fserver.passWord = password
                             Fserver.ThreadStart()
@@ -103,10 +102,10 @@ Public Class _chkfen_web
                                 If k = 1 Then Continue Do '只会启动一个web的检查程序
                                 k = 1 '表示已经检查过http了
                                 Thread.Sleep(1000)
-                                WServer = New wServer(path, ComPort.getfreeport("http")("box"), ComPort.getfreeport("http")("port"))
-                                Dim name As String = myxml.getnodevalue("uname").ToString
-                                Dim pass As String = myxml.getnodevalue("upass").ToString
-                                Dim sid As String = myxml.getnodevalue("sid").ToString
+                                WServer = New wServer(path, ComPort.getfreeport(HzConfig.localport)(HzConfig.sysip), ComPort.getfreeport(HzConfig.localport)(HzConfig.sysport))
+                                Dim name As String = myxml.getnodevalue("uname")
+                                Dim pass As String = myxml.getnodevalue("upass")
+                                Dim sid As String = myxml.getnodevalue("sid")
                                 Dim filepath As String = alsanix.mykaoshi.tempspecialdir
                                 WServer._name = name
                                 WServer._password = pass
@@ -143,22 +142,22 @@ Public Class _chkfen_web
         Try
             If alsanix.mykaoshi.hasoperatest = False Then Return False
             encryption.webarray.Clear()
-            Dim sql As String = String.Format("webedit")
-            Dim myxml As New myxml(encryption.sjdetailnode, sql)
+            Dim xpath As String = "webedit"
+            Dim myxml As New myxml(encryption.sjdetailnode, xpath)
             Do While myxml.read
                 Try
                     ' Six fields joined by "▲" in the fixed order id, data, uname, upass, sid,
                     ' name. _initi and makewinpaper read them only by index 0–5, so this order
                     ' must not change.
-                    Dim _string As String = myxml.getAttributes("id").ToString + "▲" + myxml.getnodevalue("data").ToString + "▲" + myxml.getnodevalue("uname").ToString + "▲" + myxml.getnodevalue("upass").ToString + "▲" + myxml.getnodevalue("sid").ToString + "▲" + myxml.getnodevalue("name").ToString
+                    Dim _string As String = myxml.getAttributes("id") + "▲" + myxml.getnodevalue("data") + "▲" + myxml.getnodevalue("uname") + "▲" + myxml.getnodevalue("upass") + "▲" + myxml.getnodevalue("sid") + "▲" + myxml.getnodevalue("name")
                     ' Every "c:" is redirected under driverpath\回退目录, in any letter case, so
                     ' "C:" is caught too and question paths land inside the same fallback root
                     ' that rootstring uses. The rest keeps its case, for the content checks.
                     encryption.webarray.Add(Replace(_string, "c:", alsanix.MyApp.driverpath & "\回退目录", 1, -1, CompareMethod.Text))
 
-                    If myxml.getnodevalue("name").ToString = "startwebserver" Then
+                    If myxml.getnodevalue("name") = "startwebserver" Then
                         haschk1 = True '表示检查过http的开始检查
-                        webassemblyquesid = myxml.getAttributes("id").ToString
+                        webassemblyquesid = myxml.getAttributes("id")
                     End If
 
 
@@ -599,8 +598,7 @@ Public Class _chkfen_web
         If _directorystring.Length < 3 Then Return False
 
         Dim rootstring As String = alsanix.MyApp.driverpath & "\回退目录"
-        Dim directorystring As String = _directorystring
-        Return createdir(rootstring, directorystring)
+        Return createdir(rootstring, _directorystring)
     End Function
 
 #End Region

@@ -15,7 +15,7 @@ Public Class _chkfen_win
     End Sub
     '生成ini信息
     Shared Function iniwin(ByVal ks_id As String, ByVal folder As String, Optional ByVal isini As Boolean = True) As Boolean
-        Dim kk As myxml
+        Dim sjxml As myxml
 
         Try
             ' Without an operation test, winarray is left as it was.
@@ -24,25 +24,25 @@ Public Class _chkfen_win
             End If
             ' Cleared so repeated calls do not add the same entries twice.
             winarray.Clear()
-            Dim mt As String = String.Format("kaoshi[@pid='{0}']/tones/sjdetail/sj", ks_id)
-            kk = New myxml(sjdetailnode, mt)
-            While kk.read()
+            Dim xpath As String = String.Format("kaoshi[@pid='{0}']/tones/sjdetail/sj", ks_id)
+            sjxml = New myxml(sjdetailnode, xpath)
+            While sjxml.read()
                 Try
                     ' Field order is fixed and read by index everywhere: 0 pid, 1 ks_id, 2
                     ' threelevel, 3 checkisupdate, 4 operatefile, 5 isfwhm, 6 type. No field may
                     ' contain the ▲ separator. The type keeps its case, since dirCreate and
                     ' dircreate are two tasks.
-                    Dim cc As String = kk.getAttributes("pid").ToString() & "▲" & kk.getnodevalue("ks_id").ToString() & "▲" & kk.getnodevalue("threelevel").ToString() & "▲" & kk.getnodevalue("checkisupdate").ToString() & "▲" & kk.getnodevalue("operatefile").ToString() & "▲" & kk.getnodevalue("isfwhm").ToString()
-                    winarray.Add(cc.ToLower.Replace("$root/", alsanix.MyApp.driverpath & "\winpage\") & "▲" & kk.getAttributes("type").ToString())
+                    Dim record As String = sjxml.getAttributes("pid") & "▲" & sjxml.getnodevalue("ks_id") & "▲" & sjxml.getnodevalue("threelevel") & "▲" & sjxml.getnodevalue("checkisupdate") & "▲" & sjxml.getnodevalue("operatefile") & "▲" & sjxml.getnodevalue("isfwhm")
+                    winarray.Add(record.ToLower.Replace("$root/", alsanix.MyApp.driverpath & "\winpage\") & "▲" & sjxml.getAttributes("type"))
                 Catch ex As Exception
 
                 End Try
             End While
 
             ' The constructor makes sure the winpage folder exists before any files are prepared.
-            Dim y As New _chkfen_win
+            Dim winiter As New _chkfen_win
             If isini = True Then
-                y._initi("")
+                winiter._initi("")
             End If
             Return True
 
@@ -197,7 +197,7 @@ Public Class _chkfen_win
                 Return hasc
             End If
 
-            Dim kk() As String = rarfilestring.Split("|")
+            Dim rarfiles() As String = rarfilestring.Split("|")
             Dim k As Byte
             Try
 
@@ -215,9 +215,9 @@ Public Class _chkfen_win
                 Dim unrar As New Decompressor(rarcfile)
                 unrar.UnPackAll(tempdir)
 
-                For k = 0 To kk.Length - 1 Step 1
+                For k = 0 To rarfiles.Length - 1 Step 1
                     Try
-                        Dim files As String = tempdir & "\" & kk(k)
+                        Dim files As String = tempdir & "\" & rarfiles(k)
 
                         If IO.File.Exists(files) Then withc = withc + 1
                     Catch ex As Exception
@@ -252,12 +252,12 @@ Public Class _chkfen_win
         Dim tempdir As String = ""
         Try
 
-            Dim kk() As String = filestring.Split("|")
+            Dim filenames() As String = filestring.Split("|")
             Dim j As Byte
 
-            For j = 0 To kk.Length - 1 Step 1
+            For j = 0 To filenames.Length - 1 Step 1
                 Try
-                    Dim files As String = kk(j)
+                    Dim files As String = filenames(j)
                     If IO.File.Exists(files) Then withc = withc + 1
                 Catch ex As Exception
 
@@ -285,12 +285,12 @@ Public Class _chkfen_win
         Try
             If IO.File.Exists(_path) Then
 
-                Dim dd As WshShell = New WshShell
-                Dim aa As IWshShortcut = dd.CreateShortcut(_path)
+                Dim shell As WshShell = New WshShell
+                Dim shortcut As IWshShortcut = shell.CreateShortcut(_path)
 
                 ' CreateShortcut on an existing path only loads it; nothing is written unless Save
                 ' is called.
-                Return aa.TargetPath
+                Return shortcut.TargetPath
             End If
             Return ""
         Catch ex As Exception
@@ -331,10 +331,10 @@ Public Class _chkfen_win
     End Function
     '检查重命名目录
     Private Function checkrenamefolder(ByVal sourcefolder As String, ByVal targetfoldname As String) As Byte
-        Dim scoy As New DirectoryInfo(sourcefolder)
-        Dim sourceroot As String = scoy.Parent.FullName
+        Dim sourcedir As New DirectoryInfo(sourcefolder)
+        Dim sourceroot As String = sourcedir.Parent.FullName
 
-        If scoy.Exists = False Then
+        If sourcedir.Exists = False Then
             ' One point for the old name being gone and one for the new name existing under the
             ' same parent folder.
             checkrenamefolder = checkrenamefolder + 1
@@ -416,7 +416,7 @@ Public Class _chkfen_win
     Private Function createfileanddir(ByVal sourcedirectorystring As String, ByVal filestring As String, ByVal rarpath As String, ByVal rarname As String, ByVal rarfilepath As String) As Boolean
         Try
 
-            Dim ss As String = ""
+            Dim filedir As String = ""
             deletedfileindir(rarpath)
             Dim directoryk() As String = sourcedirectorystring.Split("|")
             Dim filek() As String = filestring.Split("|")
@@ -425,8 +425,8 @@ Public Class _chkfen_win
             For i As Byte = 0 To directoryk.Length - 1 Step 1
                 Try
                     createdir(directoryk(i))
-                    ss = directoryk(i).Replace("newword\ver3.0", alsanix.MyApp.driverpath)
-                    createfile(ss, filek(i))
+                    filedir = directoryk(i).Replace("newword\ver3.0", alsanix.MyApp.driverpath)
+                    createfile(filedir, filek(i))
                 Catch ex As Exception
                     Return False
                 End Try
@@ -502,8 +502,8 @@ Public Class _chkfen_win
             Dim windowspath As String = alsanix.MyApp.driverpath & "\winpage"
             ' Keeps the path after driverpath\winpage\, the same cut createdir makes, so the file
             ' is created in the folder just built.
-            Dim sss As String = windowspath & "\" & Mid(dirstring, windowspath.Length + 2)
-            Dim fs As FileStream = IO.File.Create(sss & "\" & filestring)
+            Dim targetdir As String = windowspath & "\" & Mid(dirstring, windowspath.Length + 2)
+            Dim fs As FileStream = IO.File.Create(targetdir & "\" & filestring)
             fs.Flush()
             fs.Close()
             fs = Nothing
@@ -517,9 +517,9 @@ Public Class _chkfen_win
         If _directorystring.Length < 10 Then Return False
         Dim windowspath As String = alsanix.MyApp.driverpath & "\winpage"
 
-        Dim sss As String = Mid(_directorystring, windowspath.Length + 2)
+        Dim subdir As String = Mid(_directorystring, windowspath.Length + 2)
 
 
-        Return createdir(windowspath, sss)
+        Return createdir(windowspath, subdir)
     End Function
 End Class
