@@ -51,13 +51,13 @@ Partial Public Class kaoshifile
     End Sub
     Private Function getwholefile(keyvalue As Long, qid As String) As String
         getwholefile = ""
-        If keyvalue = 8 Or keyvalue = 15 Then
+        If keyvalue = encryption.shititype.word2003 Or keyvalue = encryption.shititype.word2010 Then
             ' Example: type 9 with qid "3" gives "3b.bp". Types other than 8, 9, 10, 15, 16
             ' and 17 give "".
             getwholefile = qid + "a.bp"
-        ElseIf keyvalue = 9 Or keyvalue = 16 Then
+        ElseIf keyvalue = encryption.shititype.excel2003 Or keyvalue = encryption.shititype.excel2010 Then
             getwholefile = qid + "b.bp"
-        ElseIf keyvalue = 10 Or keyvalue = 17 Then
+        ElseIf keyvalue = encryption.shititype.ppt2003 Or keyvalue = encryption.shititype.ppt2010 Then
             getwholefile = qid + "c.bp"
         End If
     End Function
@@ -69,19 +69,19 @@ Partial Public Class kaoshifile
     ''' </summary>
     Private Function getsubdir(ByRef keyvalue As Long) As String
         getsubdir = ""
-        If keyvalue = 8 Or keyvalue = 15 Then
+        If keyvalue = encryption.shititype.word2003 Or keyvalue = encryption.shititype.word2010 Then
             getsubdir = "word2010"
-            keyvalue = 15
-        ElseIf keyvalue = 9 Or keyvalue = 16 Then
+            keyvalue = encryption.shititype.word2010
+        ElseIf keyvalue = encryption.shititype.excel2003 Or keyvalue = encryption.shititype.excel2010 Then
             getsubdir = "excel2010"
-            keyvalue = 16
-        ElseIf keyvalue = 10 Or keyvalue = 17 Then
+            keyvalue = encryption.shititype.excel2010
+        ElseIf keyvalue = encryption.shititype.ppt2003 Or keyvalue = encryption.shititype.ppt2010 Then
             getsubdir = "ppt2010"
-            keyvalue = 17
-        ElseIf keyvalue = 7 Or keyvalue = 11 Then
+            keyvalue = encryption.shititype.ppt2010
+        ElseIf keyvalue = encryption.shititype.windows Or keyvalue = encryption.shititype.internet Then
             getsubdir = "windows"
-            keyvalue = 7
-        ElseIf keyvalue = 12 Or keyvalue = 21 Then
+            keyvalue = encryption.shititype.windows
+        ElseIf keyvalue = encryption.shititype.bq Or keyvalue = encryption.shititype.access2010 Then
             getsubdir = "bq"
         End If
     End Function
@@ -140,20 +140,20 @@ Partial Public Class kaoshifile
         Dim filename As String
         Dim filetype As Integer = KeyValue.Key
         Select Case filetype
-            Case 8, 9, 10, 15, 16, 17
+            Case encryption.shititype.word2003, encryption.shititype.excel2003, encryption.shititype.ppt2003, encryption.shititype.word2010, encryption.shititype.excel2010, encryption.shititype.ppt2010
                 subdir = getsubdir(filetype)
                 sourcenamepath = String.Format("{0}\{1}", mykaoshi.studnetfolder, subdir)
                 For Each kaoshidetail As KeyValuePair(Of String, testxml.kaoshidetail) In KeyValue.Value
                     filename = getwholefile(filetype, kaoshidetail.Value.Qid)
                     fileoperate.copyfile(sourcenamepath, Path.Combine(cabtempfolder, subdir), filename, Nothing)
                 Next
-            Case 7, 11
+            Case encryption.shititype.windows, encryption.shititype.internet
                 subdir = getsubdir(filetype)
                 sourcenamepath = String.Format("{0}\{1}", mykaoshi.studnetfolder, subdir)
                 fileoperate.copydirectories(sourcenamepath, Path.Combine(cabtempfolder, subdir), Nothing)
             ' Entries for 12 and 21 are not copied into the archive.
-            Case 12
-            Case 21
+            Case encryption.shititype.bq
+            Case encryption.shititype.access2010
         End Select
     End Sub
     Private Event onpack(KeyValue As KeyValuePair(Of Integer, Dictionary(Of String, kaoshidetail)), cabtempfolder As String) Implements Inkaoshifile.onpack

@@ -190,14 +190,14 @@ Public Class kaoshitab
                 ' Type is inserted unquoted into the XPath predicate, so it must be a bare number.
                 myxmlnode = New myxml(kaoshirootnode, "OPTION[@Type=" + model + "]")
                 While myxmlnode.read() = True
-                    sb.AppendLine("题目: " + Trim(DecryptTextFromtext(myxmlnode.getnodevalue("C"), textkey).ToString()))
+                    sb.AppendLine("题目: " + Trim(DecryptTextFromtext(myxmlnode.getnodevalue("C"), textkey)))
 
                     Dim optionnode = New myxml(myxmlnode.getelement, "GATI")
                     While optionnode.read()
                         Select Case rows(0).Item("Model")
 
                             Case 1, 2
-                                sb.AppendLine(IIf(Convert.ToSByte(optionnode.getAttributes("C")) = 1, "答案：", "") & Trim(DecryptTextFromtext(optionnode.getnodevalue("A"), textkey).ToString()))
+                                sb.AppendLine(IIf(Convert.ToSByte(optionnode.getAttributes("C")) = 1, "答案：", "") & Trim(DecryptTextFromtext(optionnode.getnodevalue("A"), textkey)))
                             Case 4
                                 sb.AppendLine(String.Format("选项{0}：{1}", "答案：", optionnode.getAttributes("C")))
                             Case 5
@@ -269,11 +269,11 @@ Public Class kaoshitab
             Dim subindex As Integer
             For subindex = 0 To OptionNodeList.Count - 1
 
-                Dim ti_id = OptionNodeList.Item(subindex).Attributes("Type").Value.ToString
+                Dim ti_id = OptionNodeList.Item(subindex).Attributes("Type").Value
 
-                Dim readmodel = OptionNodeList.Item(subindex).Attributes("Model").Value.ToString
+                Dim readmodel = OptionNodeList.Item(subindex).Attributes("Model").Value
                 ' The index attribute with 题 removed must match lin_id in the table.
-                Dim readindex = OptionNodeList.Item(subindex).Attributes("index").Value.ToString.Replace("题", "")
+                Dim readindex = OptionNodeList.Item(subindex).Attributes("index").Value.Replace("题", "")
                 Dim readno = "10.0"
                 Dim stuanswer As String = ""
                 Dim answer As String = ""
@@ -288,7 +288,7 @@ Public Class kaoshitab
                 OptionNodeList.Item(subindex).Attributes("readanswerBase64").Value = tobase64string(stuanswer)
 
             Next
-            Dim outputpath = resourceoutputpath + ".out.xml"
+            Dim outputpath = resourceoutputpath + cabpostfix
 
             outputstring = xmlDoc.OuterXml
             ' Writes next to the source file, not over it, in GB18030.
@@ -314,10 +314,10 @@ Public Class kaoshitab
             Dim subindex As Integer
             For subindex = 0 To OptionNodeList.Count - 1
 
-                Dim ti_id = OptionNodeList.Item(subindex).Attributes("Type").Value.ToString
+                Dim ti_id = OptionNodeList.Item(subindex).Attributes("Type").Value
 
-                Dim readmodel = OptionNodeList.Item(subindex).Attributes("Model").Value.ToString
-                Dim readindex = OptionNodeList.Item(subindex).Attributes("index").Value.ToString.Replace("题", "")
+                Dim readmodel = OptionNodeList.Item(subindex).Attributes("Model").Value
+                Dim readindex = OptionNodeList.Item(subindex).Attributes("index").Value.Replace("题", "")
                 Dim readno = "10.0"
                 Dim stuanswer As String = ""
                 Dim answer As String = ""
