@@ -39,7 +39,7 @@ Public Class AppModel
         Try
             ' Under Option Strict Off the text is compared as a number, so "255" or "255.0" turns
             ' debug on. Non-numeric text throws and leaves isdebug unchanged.
-            isdebug = IIf(encryption.GetINI("debug", "isdebug", "", strpath).ToString = 255, True, False)
+            isdebug = IIf(encryption.GetINI("debug", "isdebug", "", strpath) = 255, True, False)
         Catch ex As Exception
         End Try
 

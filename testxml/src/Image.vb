@@ -362,13 +362,13 @@ Public Class fileoperate
 
             Dim fi As New IO.FileInfo(_filepath)
 
-            Dim stty As String = fi.Extension.ToLower().ToString()
+            Dim extension As String = fi.Extension.ToLower()
 
-            If stty = ".jpg" Then
+            If extension = ".jpg" Then
                 If fi.Length > 1024 * 1024 * 2 Then
                     Return False
                 End If
-            ElseIf stty = ".png" Then
+            ElseIf extension = ".png" Then
                 If fi.Length > 1024 * 1024 * 5 Then
                     Return False
                 End If

@@ -5,22 +5,21 @@ Partial Public Class TranFile
     ''' Uploads the file to url + "/receivefile.ashx" in up to three attempts, reporting each
     ''' through displaymessage. A missing file or any other exception returns False.
     ''' </summary>
-    Public Shared Function UploadFile(url As String, filepath As String, param3 As String,
+    Public Shared Function UploadFile(url As String, filepath As String, outparam As String,
                               TransCode As String, ByRef extendstring As String) As Boolean
 
         Try
             extendstring = ""
             Dim turl As String = url + "/receivefile.ashx"
 
-            Dim fullname As String = filepath
 
-            If Not System.IO.File.Exists(fullname) Then
+            If Not System.IO.File.Exists(filepath) Then
                 Throw New Exception("文件错误,请检查")
             End If
 
 
 
-            Dim s As GdoaWSLin.File.TransFile = New GdoaWSLin.File.TransFile(fullname, param3, "", 5 * 1024 * 1024)
+            Dim uploader As GdoaWSLin.File.TransFile = New GdoaWSLin.File.TransFile(filepath, outparam, "", 5 * 1024 * 1024)
 
             ''  取返回字段，进行转换
             Dim trytimes As Integer = 1
@@ -29,7 +28,7 @@ Partial Public Class TranFile
             For trytimes = 1 To i_max
 
                 Try
-                    res = s.transferringSys(TransCode, turl, "umweb")
+                    res = uploader.transferringSys(TransCode, turl, "umweb")
                     displaymessage(String.Format("上传文件第{0}次成功", trytimes))
 
                     Exit For

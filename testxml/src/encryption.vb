@@ -197,9 +197,7 @@ Module encryption
             cs.Write(inputData, 0, inputData.Length)
             cs.FlushFinalBlock()
             uncry = Encoding.Unicode.GetString(ms.ToArray)
-            Dim decryptFileString As String = Nothing
-            decryptFileString = uncry
-            Return decryptFileString
+            Return uncry
         Catch e As CryptographicException
             Console.WriteLine("A Cryptographic error occurred: {0}", e.Message)
             myLog.savelog(String.Format("file {0} crypt error", FileName), linlog.lintype.debug)
@@ -238,8 +236,7 @@ Module encryption
     End Function
     Public Function frombase64string(ByVal s_string As String) As String
         Dim bytes2 As Byte() = Convert.FromBase64String(Trim(s_string))
-        Dim str As String = System.Text.Encoding.[Default].GetString(bytes2)
-        Return str
+        Return System.Text.Encoding.[Default].GetString(bytes2)
     End Function
     Function EncryptTextFromtext(ByVal encryptString As String, ByVal sKey As String) As String
         Try

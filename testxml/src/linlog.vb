@@ -32,8 +32,7 @@ Public Class kaoshiLinlog
 
             ' The array supplies the {0}, {1}… placeholders; too few items throws and the line is
             ' dropped.
-            Dim _s As String = String.Format(_string, _stringarray)
-            MyBase.savelog(_s, linlog.lintype.debug)
+            MyBase.savelog(String.Format(_string, _stringarray), linlog.lintype.debug)
         Catch ex As Exception
 
         End Try
@@ -89,8 +88,8 @@ Public Class linlog
 
                 If _array.Length > 2 Then
                     
-                    _ks_id = _array(0).ToString
-                    _student_name = _array(1).ToString
+                    _ks_id = _array(0)
+                    _student_name = _array(1)
 
 
                     If _array.Length >= 3 Then

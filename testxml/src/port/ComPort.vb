@@ -90,10 +90,10 @@ Public Class ComPort
         Dim istcpopen As Boolean = False
         Dim isudpopen As Boolean = False
 
-        Dim ipxx As IPAddress
-        ipxx = System.Net.IPAddress.Parse(IpAddress)
+        Dim ip As IPAddress
+        ip = System.Net.IPAddress.Parse(IpAddress)
         Dim point As IPEndPoint
-        point = New IPEndPoint(ipxx, CInt(port))
+        point = New IPEndPoint(ip, CInt(port))
 
         Try
 

@@ -115,20 +115,20 @@ Namespace Global.Beldavia.CabDotNet
             If di.Exists Then
                 Dim fis() As FileInfo = di.GetFiles
                 For Each fi As FileInfo In fis
-                    Dim cflass As cabfileclass = New cabfileclass
-                    cflass.filename = fi.FullName
+                    Dim entry As cabfileclass = New cabfileclass
+                    entry.filename = fi.FullName
                     ' This yields the entry's folder relative to sourcepath, in lower case. For
                     ' example, with source "C:\Data" and file "C:\Data\Sub\A.txt", the value
                     ' becomes "\sub\" and is trimmed below to "sub". A file directly in the root
                     ' gets "".
-                    cflass.pathname = fi.FullName.Substring(0, fi.FullName.Length - fi.Name.Length).ToLower.Replace(sourcepath.ToLower, "")
-                    If cflass.pathname.StartsWith("\") = True Then
-                        cflass.pathname = cflass.pathname.Substring(1, cflass.pathname.Length - 1)
+                    entry.pathname = fi.FullName.Substring(0, fi.FullName.Length - fi.Name.Length).ToLower.Replace(sourcepath.ToLower, "")
+                    If entry.pathname.StartsWith("\") = True Then
+                        entry.pathname = entry.pathname.Substring(1, entry.pathname.Length - 1)
                     End If
-                    If cflass.pathname.EndsWith("\") = True Then
-                        cflass.pathname = cflass.pathname.Substring(0, cflass.pathname.Length - 1)
+                    If entry.pathname.EndsWith("\") = True Then
+                        entry.pathname = entry.pathname.Substring(0, entry.pathname.Length - 1)
                     End If
-                    filelist.Add(cflass)
+                    filelist.Add(entry)
                 Next
                 Dim dirs() As DirectoryInfo = di.GetDirectories
                 For Each dir As DirectoryInfo In dirs
@@ -308,8 +308,7 @@ Namespace Global.Beldavia.CabDotNet
         ''' "htd_cab_2.txt".
         ''' </summary>
         Public Shared Sub cabComp_NextCabinet(ByVal sender As Object, ByVal e As NextCabinetEventArgs)
-            Dim cabinetName As String = storeCabName(e.CabInfo.CabinetNumber)
-            e.CabInfo.CabName = cabinetName
+            e.CabInfo.CabName = storeCabName(e.CabInfo.CabinetNumber)
             e.Result = True
         End Sub
         Public Shared Sub cabComp_FilePlaced(ByVal sender As Object, ByVal e As FilePlacedEventArgs)
@@ -420,14 +419,14 @@ Namespace Global.Beldavia.CabDotNet
             Select Case "htdc"
                 Case "htdc"
                     Dim err As Integer = 0
-                    Dim Fcabname As String = resolveDestination(e.args.str1)
-                    If Fcabname Is Nothing Then
+                    Dim destfile As String = resolveDestination(e.args.str1)
+                    If destfile Is Nothing Then
                         e.Result = 0 ' skip this file.
                         Return
                     End If
                     ' An entry stored with its folder ("sub\A.txt") needs that folder under the target.
-                    IO.Directory.CreateDirectory(Path.GetDirectoryName(Fcabname))
-                    Dim pfileHandle As IntPtr = CabIO.FileOpen(Fcabname, FileAccess.Write, FileShare.ReadWrite, FileMode.Create, err)
+                    IO.Directory.CreateDirectory(Path.GetDirectoryName(destfile))
+                    Dim pfileHandle As IntPtr = CabIO.FileOpen(destfile, FileAccess.Write, FileShare.ReadWrite, FileMode.Create, err)
                     ' A nonzero handle makes the library write this entry into the new file.
                     ' Returning 0 skips the entry.
                     e.Result = CType(pfileHandle, Integer)
@@ -469,7 +468,7 @@ Namespace Global.Beldavia.CabDotNet
                         ByVal e As NotifyEventArgs)
             ' This path is plain concatenation, so destinationDirectory must end with a separator.
             ' cab_decompressor appends one before extracting.
-            Dim Fcabname As String = destinationDirectory & e.args.str1
+            Dim destfile As String = destinationDirectory & e.args.str1
             ' Closing a file.
             Dim errorno As Integer = 0
             ' The handle is closed before the dates are set, so later writes cannot change the
@@ -480,10 +479,10 @@ Namespace Global.Beldavia.CabDotNet
             Dim fileDateTime As DateTime = _
                 FCntl.DateTimeFromDosDateTime(e.args.FileDate, e.args.FileTime)
 
-            IO.File.SetCreationTime(Fcabname, fileDateTime)
-            IO.File.SetLastWriteTime(Fcabname, fileDateTime)
+            IO.File.SetCreationTime(destfile, fileDateTime)
+            IO.File.SetLastWriteTime(destfile, fileDateTime)
             Dim fAttr As FileAttributes = FCntl.FileAttributesFromFAttrs(e.args.FileAttributes)
-            IO.File.SetAttributes(Fcabname, fAttr)
+            IO.File.SetAttributes(destfile, fAttr)
 
             ' Return TRUE.
             e.Result = 1
