@@ -114,8 +114,7 @@ Public Class wServer
         Dim sRequest As String = ""  '''''发送后的信息
         Dim sBuffer As String = ""    '''''发送到浏览器的信息
         Dim istr As String = "" '' 保存中途结果的字符串变量
-        Dim sMimeType As String = ""
-        Dim sHttpVersion As String = ""
+        Dim sRequestLine As String = ""
         Dim webseverroot As String = _publicwebseverroot ''服务器根目录
         Try
             While True
@@ -160,36 +159,35 @@ Public Class wServer
                         ''''''''解析出html请求文件 /abch3/chu.hetm http/1.1
 
                         iRecCount = sReceive.IndexOf("HTTP", 1)
-                        Dim sPhysicalFilePath2 As String = sReceive.Substring(iRecCount, 8)
-                        sHttpVersion = sReceive.Substring(0, iRecCount - 1)
-                        sHttpVersion = sHttpVersion.Replace("\", "/")
+                        Dim sHttpVersion As String = sReceive.Substring(iRecCount, 8)
+                        sRequestLine = sReceive.Substring(0, iRecCount - 1)
+                        sRequestLine = sRequestLine.Replace("\", "/")
 
 
-                        If (sHttpVersion.IndexOf("/") < 1) Then
-                            If (Not sHttpVersion.EndsWith("/")) Then
-                                sHttpVersion += "/"
+                        If (sRequestLine.IndexOf("/") < 1) Then
+                            If (Not sRequestLine.EndsWith("/")) Then
+                                sRequestLine += "/"
                             End If
 
 
                         End If
 
-                        iRecCount = sHttpVersion.LastIndexOf("/") + 1
+                        iRecCount = sRequestLine.LastIndexOf("/") + 1
                         ' ''获取filename
-                        Dim sfilename As String = sHttpVersion.Substring(iRecCount)
+                        Dim sfilename As String = sRequestLine.Substring(iRecCount)
 
                         ''''获取lspath
                         Dim lspath As String
-                        If (sHttpVersion.IndexOf("/") < sHttpVersion.LastIndexOf("/")) Then
-                            lspath = sHttpVersion.Substring(sHttpVersion.IndexOf("/") + 1, sHttpVersion.LastIndexOf("/") - sHttpVersion.IndexOf("/") - 0).Replace("/", "\")
+                        If (sRequestLine.IndexOf("/") < sRequestLine.LastIndexOf("/")) Then
+                            lspath = sRequestLine.Substring(sRequestLine.IndexOf("/") + 1, sRequestLine.LastIndexOf("/") - sRequestLine.IndexOf("/") - 0).Replace("/", "\")
                         Else
                             lspath = ""
                         End If
 
-                        sMimeType = webseverroot
-                        Console.WriteLine("虚拟文件为：" + sMimeType)
-                        If (sMimeType.Length = 0) Then
+                        Console.WriteLine("虚拟文件为：" + webseverroot)
+                        If (webseverroot.Length = 0) Then
                             sBuffer = "<html><body><h4>没有此文件.</H4><P>"
-                            SendHeader(sPhysicalFilePath2, "", sBuffer.Length, " 200 OK", mySocket)
+                            SendHeader(sHttpVersion, "", sBuffer.Length, " 200 OK", mySocket)
                             SendToBrowser(sBuffer, mySocket)
                             mySocket.Close()
 
@@ -204,12 +202,12 @@ Public Class wServer
                             ''''获取全部主机目录
                             '''''''/abc/def/index.htm
 
-                            Dim lspath2 As String = Path.Combine(sMimeType, lspath + sfilename)
+                            Dim lspath2 As String = Path.Combine(webseverroot, lspath + sfilename)
                             alsanix.myLog.savelog("filename" + lspath2, linlog.lintype.web)
-                            If (Not IsUnderRoot(sMimeType, lspath2) OrElse System.IO.File.Exists(lspath2) = False) Then
+                            If (Not IsUnderRoot(webseverroot, lspath2) OrElse System.IO.File.Exists(lspath2) = False) Then
                                 ''''''不存在
                                 sBuffer = "<html><body><h4>没有此文件.</H4><P>"
-                                SendHeader(sPhysicalFilePath2, "", sBuffer.Length, " 200 OK", mySocket)
+                                SendHeader(sHttpVersion, "", sBuffer.Length, " 200 OK", mySocket)
                                 SendToBrowser(sBuffer, mySocket)
                                 System.Console.WriteLine(sRequest)
                             Else
@@ -229,7 +227,7 @@ Public Class wServer
                                 fs.Close()
 
 
-                                SendHeader(sPhysicalFilePath2, lshtmlinfo, ifilesize, " 200 OK", mySocket)
+                                SendHeader(sHttpVersion, lshtmlinfo, ifilesize, " 200 OK", mySocket)
 
 
                                 SendToBrowser(tlbuffer, mySocket)
