@@ -442,7 +442,7 @@ Module alsanix
             Select Case xmltype
                 ' Only these pre_type values reach the Office scorers. Others return "" with fen
                 ' at 0.
-                Case 15, 16, 17, 21, 24, 25, 26 '信息技术试题题库可以归整到一个文件中 ，加上题型编号 获取文件地址的时候刚好可以用题型编号获取
+                Case encryption.shititype.word2010, encryption.shititype.excel2010, encryption.shititype.ppt2010, encryption.shititype.access2010, encryption.shititype.word2016, encryption.shititype.excel2016, encryption.shititype.ppt2016 '信息技术试题题库可以归整到一个文件中 ，加上题型编号 获取文件地址的时候刚好可以用题型编号获取
 
                     ' Batch calls leave displayerr and displayresult at 0, so no score or type
                     ' messages are collected.
@@ -488,14 +488,14 @@ Module alsanix
             ' 15 and 24 are Word, 16 and 25 Excel, 17 and 26 PowerPoint, 21 Access. 24 to 26 go to
             ' the 2016 scorers.
             Select Case type_id
-                Case 15, 24 : filefilter = ".doc"
-                Case 16, 25 : filefilter = ".xls"
-                Case 17, 26 : filefilter = ".ppt"
-                Case 21 : filefilter = ".mdb"
+                Case encryption.shititype.word2010, encryption.shititype.word2016 : filefilter = ".doc"
+                Case encryption.shititype.excel2010, encryption.shititype.excel2016 : filefilter = ".xls"
+                Case encryption.shititype.ppt2010, encryption.shititype.ppt2016 : filefilter = ".ppt"
+                Case encryption.shititype.access2010 : filefilter = ".mdb"
             End Select
             Try
                 Select Case type_id
-                    Case 15, 16, 17, 24, 25, 26
+                    Case encryption.shititype.word2010, encryption.shititype.excel2010, encryption.shititype.ppt2010, encryption.shititype.word2016, encryption.shititype.excel2016, encryption.shititype.ppt2016
                         Dim st_filearray As String()
                         ' With a three-character extension, GetFiles also matches longer
                         ' extensions, so ".doc" picks up ".docx" files too. Copies overwrite
@@ -525,7 +525,7 @@ Module alsanix
 
                             End Try
                         End If
-                    Case 21
+                    Case encryption.shititype.access2010
 
                         Dim sql As String = String.Format("试卷/试题/试题/题库/子节点[@qid='{0}']/得分", s_curqid)
                         Dim shitixmlobj As New myxml(encryption.sjdetailnode, sql)
@@ -567,21 +567,21 @@ Module alsanix
             End Try
             Dim isaccesserr As Boolean = False
             Select Case type_id
-                Case 26
+                Case encryption.shititype.ppt2016
                     fen = testxml.ScoreServiceControls.ScoreServiceControl.GetPPTResult2016(strStuDir, samplepublicdir, s_curqid, tmppath, _fen, Nothing, False)
 
-                Case 25
+                Case encryption.shititype.excel2016
                     fen = testxml.ScoreServiceControls.ScoreServiceControl.GetExcelResult2016(strStuDir, samplepublicdir, s_curqid, tmppath, _fen, Nothing, False)
-                Case 24
+                Case encryption.shititype.word2016
                     fen = testxml.ScoreServiceControls.ScoreServiceControl.GetWordResult2016(strStuDir, samplepublicdir, s_curqid, tmppath, _fen, Nothing, False)
 
-                Case 17
+                Case encryption.shititype.ppt2010
                     fen = testxml.ScoreServiceControls.ScoreServiceControl.GetPPTResult(strStuDir, samplepublicdir, s_curqid, tmppath, _fen, Nothing, False)
-                Case 16
+                Case encryption.shititype.excel2010
                     fen = testxml.ScoreServiceControls.ScoreServiceControl.GetExcelResult(strStuDir, samplepublicdir, s_curqid, tmppath, _fen, Nothing, False)
-                Case 15
+                Case encryption.shititype.word2010
                     fen = testxml.ScoreServiceControls.ScoreServiceControl.GetWordResult(strStuDir, samplepublicdir, s_curqid, tmppath, _fen, Nothing, False)
-                Case 21
+                Case encryption.shititype.access2010
                     Try
                         fen = testxml.ScoreServiceControls.ScoreServiceControl.GetAccessResult(strStuDir, samplepublicdir, s_curqid, tmppath, _fen, Nothing, False)
 
