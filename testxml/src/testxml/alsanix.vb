@@ -300,7 +300,7 @@ Module alsanix
                         tiinfo = tiall.Item(tiidx)
                         ' tfen starts as the full mark. ch takes it ByRef and hands back the
                         ' earned score.
-                        tfen = Val(tiinfo(1).ToString())
+                        tfen = Val(tiinfo(1))
                         qid = tiinfo(0)
                         ' Refresh repaints at once. Without it the label would not show the
                         ' current ID until the loop returns.
@@ -412,16 +412,16 @@ Module alsanix
 
             ' The shown earned score never exceeds the full mark. With full 10, earned 10.46 shows
             ' 10 and earned 7.26 shows 7.3.
-            debugarray.Add((String.Format("理论分:{0} 实得分:{1}", _fen, IIf((_fen < Math.Round(Convert.ToSingle(fen), 1)), _fen, Math.Round(Convert.ToSingle(fen), 1)))))
+            debugarray.Add(String.Format("理论分:{0} 实得分:{1}", _fen, IIf((_fen < Math.Round(Convert.ToSingle(fen), 1)), _fen, Math.Round(Convert.ToSingle(fen), 1))))
             ifen = Nothing
-            Return CType(True, String)
+            Return "True"
         ElseIf type.ToLower = "全" Then
             Dim web As New _chkfen_web
             web.makewinpaper(qid,
                              fen)
-            debugarray.Add((String.Format("理论分:{0} 实得分:{1}", _fen, IIf((_fen < Math.Round(Convert.ToSingle(fen), 1)), _fen, Math.Round(Convert.ToSingle(fen), 1)))))
+            debugarray.Add(String.Format("理论分:{0} 实得分:{1}", _fen, IIf((_fen < Math.Round(Convert.ToSingle(fen), 1)), _fen, Math.Round(Convert.ToSingle(fen), 1))))
             web = Nothing
-            Return CType(True, String)
+            Return "True"
         End If
         Dim tistrsql As String = String.Format("试卷/试题/试题/题库/子节点[@st_pretest='{0}' and @qid='{1}']", filepath_Integrity, qid)
         xmlobj = New myxml(encryption.sjdetailnode, tistrsql)
@@ -432,7 +432,7 @@ Module alsanix
         If xmlobj.read = False Then
             If isbatch = False Then
                 MsgBox("技术错误:" & qid & "该试题未在试题总规则中发现")
-                Return (CType(False, String))
+                Return "False"
             Else
                 Return ""
             End If
@@ -455,7 +455,7 @@ Module alsanix
                         get201Xresult(type_id:=xmltype, s_curqid:=qid, filepath:=filepath, fen:=_fen, debugarray:=debugarray, displayerr:=MyApp._displayerr, displayresult:=1)
                     End If
                     fen = _fen
-                    Return CType(True, String)
+                    Return "True"
             End Select
         Catch ex As Exception
             Return ""
@@ -597,10 +597,10 @@ Module alsanix
                 ' otherwise the full mark rounded to one decimal. With full 10, earned 7.26 shows
                 ' 7.26 and earned 12 shows 10. The route measure part is a percentage of the full
                 ' mark: 40 with full 10 shows 4.
-                debugarray.Add((String.Format("理论分:{0} 实得分:{1}{2}", _fen, IIf((_fen > Math.Round(Convert.ToSingle(fen), 1)), fen, Math.Round(Convert.ToSingle(_fen), 1)), IIf(fen_w_measure > 0, "路线测量得分:" & Math.Round(fen_w_measure * _fen / 100, 1), ""))))
+                debugarray.Add(String.Format("理论分:{0} 实得分:{1}{2}", _fen, IIf((_fen > Math.Round(Convert.ToSingle(fen), 1)), fen, Math.Round(Convert.ToSingle(_fen), 1)), IIf(fen_w_measure > 0, "路线测量得分:" & Math.Round(fen_w_measure * _fen / 100, 1), "")))
                 If isaccesserr Then
 
-                    debugarray.Add((String.Format("数据库文件保存失败 理论分:{0} 实得分:{1}{2}", _fen, IIf((_fen > Math.Round(Convert.ToSingle(fen), 1)), fen, Math.Round(Convert.ToSingle(_fen), 1)), IIf(fen_w_measure > 0, "路线测量得分:" & Math.Round(fen_w_measure * _fen / 100, 1), ""))))
+                    debugarray.Add(String.Format("数据库文件保存失败 理论分:{0} 实得分:{1}{2}", _fen, IIf((_fen > Math.Round(Convert.ToSingle(fen), 1)), fen, Math.Round(Convert.ToSingle(_fen), 1)), IIf(fen_w_measure > 0, "路线测量得分:" & Math.Round(fen_w_measure * _fen / 100, 1), "")))
 
                 End If
             End If
@@ -622,14 +622,14 @@ Module alsanix
                     encryption.sttypenamenode = st2010stdoc.DocumentElement
                     Dim stdettypenode As myxml
                     Dim stlongtype As String = ""
-                    Dim typepath As String = String.Format("分数类型")
+                    Dim typepath As String = "分数类型"
                     stdettypenode = New myxml(encryption.sttypenamenode, typepath)
                     Dim acls_typename As New cls_typename
                     While stdettypenode.read
                         ' The key is type plus two-digit number and two-digit xiao: "A", 3 and 12
                         ' give "A0312". Right keeps only the last two digits, so 123 becomes "23".
                         ' A total above 255 fails the Byte conversion and ends in the catch below.
-                        acls_typename._addtype(_lt:=stdettypenode.getAttributes("type").ToString & Right("00" & stdettypenode.getAttributes("number").ToString, 2) & Right("00" & stdettypenode.getAttributes("xiao").ToString, 2), _total:=stdettypenode.getAttributes("total").ToString, _fs:=0, _totscore:=0)
+                        acls_typename._addtype(_lt:=stdettypenode.getAttributes("type") & Right("00" & stdettypenode.getAttributes("number"), 2) & Right("00" & stdettypenode.getAttributes("xiao"), 2), _total:=stdettypenode.getAttributes("total"), _fs:=0, _totscore:=0)
                     End While
                     stlongtype = stlongtype & acls_typename._gettype
                     acls_typename = Nothing
@@ -746,8 +746,7 @@ Module alsanix
         Public Function getnavstring() As String
             ' {0} is desc, {1} idx, {2} title and {3} isfullwin.
             Dim navformat As String = "<li tp_index='{1}' tp_fld='{0}' onclick='packup_down(this)'  tp_sub_total='0'  finished_count='0' fullscreen='{3}' flag_sort='0'    class='menu_no2' id='1'  idx='{1}'  cur_col='0' cur_row='-1' st_nr='{2}'></li>"
-            Dim navstring As String = String.Format(navformat, desc, idx, title, isfullwin)
-            Return navstring
+            Return String.Format(navformat, desc, idx, title, isfullwin)
         End Function
         Private Shared no As Byte
         Private Function replacestr(ByVal str As String) As String
@@ -983,7 +982,7 @@ Module alsanix
                                     ' once for the life of the process, not once per paper.
                                     Static pptheader As String = ""
                                     If mshiti = 11 And pptheader = "" Then
-                                        pptheader = String.Format("<tr><td></td><td class='ppt_head'></td></tr>")
+                                        pptheader = "<tr><td></td><td class='ppt_head'></td></tr>"
                                         cnttablestring = cnttablestring & pptheader
                                     End If
                                     cnttablestring = cnttablestring & String.Format("<tr><td></td><td><div class='js_ti' flag='8' name='{0}' parentsrc='' pre_type='st_pretest' tp_idx='{1}' defys=''></div></td></tr>",
