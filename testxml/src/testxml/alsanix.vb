@@ -204,7 +204,7 @@ Module alsanix
         If officeFilexmlService.checkofficexmlsize = False Then
             Return ("批量判分暂只支持32位操作系统")
         End If
-        Dim _array As ArrayList = New ArrayList
+        Dim debugarray As ArrayList = New ArrayList
         Dim j, i, tiidx As Long
         Dim tfen As Single
         Dim _fendebug As String = "" '输出操作题错误信息
@@ -296,7 +296,7 @@ Module alsanix
                         Dim errcode As String = ""
                         Dim errmsg As String = ""
                         _fendebug = ""
-                        _array.Clear()
+                        debugarray.Clear()
                         tiinfo = tiall.Item(tiidx)
                         ' tfen starts as the full mark. ch takes it ByRef and hands back the
                         ' earned score.
@@ -310,7 +310,7 @@ Module alsanix
                         Dim myshujuall As String
                         Dim myarray() As String
                         myshujuall = ch(type:=st_tsword, qid:=qid, filepath:=specalfolder, fen:=tfen,
-                                        debugarray:=_array, obj:=currentsdi, isbatch:=True)
+                                        debugarray:=debugarray, obj:=currentsdi, isbatch:=True)
                         ' The ch result is split on "●". Only a result with exactly two parts sets
                         ' errcode and errmsg. A result such as "True" or "" leaves both empty.
                         myarray = myshujuall.Split("●"c)
@@ -320,9 +320,9 @@ Module alsanix
                         End If
                         ' This adds the earned score, since ch has replaced tfen by then.
                         st.stfenoftype += tfen
-                        For i = 0 To _array.Count - 1
-                            If _array(i) Is Nothing Then Continue For
-                            _fendebug += _array(i).ToString & vbCrLf
+                        For i = 0 To debugarray.Count - 1
+                            If debugarray(i) Is Nothing Then Continue For
+                            _fendebug += debugarray(i).ToString & vbCrLf
                         Next
                         ' The marker phrases are stripped. An empty message becomes Nothing
                         ' through Replace.
@@ -343,7 +343,7 @@ Module alsanix
     End Function
 
     Public Function markingpaper(ByVal type As String, ByVal qid As String, ByVal directorypath As String, ByRef fen As Single) As String
-        Dim _array As ArrayList = New ArrayList
+        Dim debugarray As ArrayList = New ArrayList
         Dim i As Long
         Dim _fendebug As String = "" '输出操作题错误信息
         Dim st_folder, st_tesfilename As String
@@ -374,11 +374,11 @@ Module alsanix
                 Return ""
         End Select
         directorypath = directorypath & "\" & st_folder
-        ch(type:=st_tesfilename, qid:=qid, filepath:=directorypath, fen:=fen, debugarray:=_array, obj:=Nothing, isbatch:=False)
+        ch(type:=st_tesfilename, qid:=qid, filepath:=directorypath, fen:=fen, debugarray:=debugarray, obj:=Nothing, isbatch:=False)
 
-        For i = 0 To _array.Count - 1
-            If _array(i) Is Nothing Then Continue For
-            _fendebug = _fendebug + _array(i).ToString & vbCrLf
+        For i = 0 To debugarray.Count - 1
+            If debugarray(i) Is Nothing Then Continue For
+            _fendebug = _fendebug + debugarray(i).ToString & vbCrLf
         Next
         _fendebug = Replace(Replace(_fendebug, "计算题按键", ""), "新守分方式", "")
         ' Strings.Replace returns Nothing when its input is empty. So this test is true exactly
@@ -505,8 +505,8 @@ Module alsanix
                             Dim tmpfile As FileInfo = New FileInfo(_file)
                             IO.File.Copy(_file, IO.Path.Combine(tmppath, tmpfile.Name), True)
                         Next
-                        Dim s_s_path As String = Path.Combine(filepath, s_curqid)
-                        If Directory.Exists(s_s_path) Then
+                        Dim qidfolder As String = Path.Combine(filepath, s_curqid)
+                        If Directory.Exists(qidfolder) Then
 
                             Try
                                 Dim tmpdir As String = Path.Combine(tmppath, s_curqid)
@@ -514,9 +514,9 @@ Module alsanix
                                     Directory.CreateDirectory(tmpdir)
                                 End If
 
-                                Dim the_array() As String
-                                the_array = System.IO.Directory.GetFiles(s_s_path, s_curqid & "*", SearchOption.TopDirectoryOnly)
-                                For Each _file In the_array
+                                Dim qidfiles() As String
+                                qidfiles = System.IO.Directory.GetFiles(qidfolder, s_curqid & "*", SearchOption.TopDirectoryOnly)
+                                For Each _file In qidfiles
                                     Dim tmpfile As FileInfo = New FileInfo(_file)
                                     IO.File.Copy(_file, IO.Path.Combine(tmpdir, tmpfile.Name), True)
                                 Next
@@ -537,17 +537,17 @@ Module alsanix
                         Catch ex As Exception
 
                         End Try
-                        Dim s_s_path As String = Path.Combine(filepath, s_curqid)
-                        If Directory.Exists(s_s_path) Then
+                        Dim qidfolder As String = Path.Combine(filepath, s_curqid)
+                        If Directory.Exists(qidfolder) Then
                             Try
                                 Dim tmpdir As String = Path.Combine(tmppath, s_curqid)
                                 If Directory.Exists(tmpdir) = False Then
                                     Directory.CreateDirectory(tmpdir)
                                 End If
 
-                                Dim the_array() As String
-                                the_array = System.IO.Directory.GetFiles(s_s_path, "*" & filefilter, SearchOption.TopDirectoryOnly)
-                                For Each _file In the_array
+                                Dim qidfiles() As String
+                                qidfiles = System.IO.Directory.GetFiles(qidfolder, "*" & filefilter, SearchOption.TopDirectoryOnly)
+                                For Each _file In qidfiles
                                     Dim tmpfile As FileInfo = New FileInfo(_file)
                                     IO.File.Copy(_file, IO.Path.Combine(tmpdir, tmpfile.Name), True)
                                 Next
@@ -762,7 +762,7 @@ Module alsanix
             End Try
         End Function
         Public Sub getlftstring(ByRef navstring As String, ByRef cnttablestring As String)
-            Dim contfalg As String = String.Format("<a name='tinav{0}' ></a>", idx)
+            Dim navanchor As String = String.Format("<a name='tinav{0}' ></a>", idx)
             Dim st_lin_id As String
             Dim ti_count As Byte = msubarray.Count
             cnttablestring = ""
@@ -1083,7 +1083,7 @@ Module alsanix
 
             Next '子目录下试题循环
             cnttablestring = cnttablestring & "</div></div></div>"
-            navstring = contfalg & st_lin_string & "</test>"
+            navstring = navanchor & st_lin_string & "</test>"
         End Sub
     End Class
     Public Class cls_typename
@@ -1101,12 +1101,12 @@ Module alsanix
             Private _tot As Byte
             Private _fs As Single
             Private _totscore As Single
-            Public Sub New(ByVal _s1 As String, ByVal _t1 As Byte, ByVal _f1 As Single, ByVal _t2 As Single)
-                _StlongType = _s1
+            Public Sub New(ByVal v_stlongtype As String, ByVal v_total As Byte, ByVal v_fs As Single, ByVal v_totscore As Single)
+                _StlongType = v_stlongtype
                 _num = 1
-                _tot = _t1
-                _fs = _f1
-                _totscore = _t2
+                _tot = v_total
+                _fs = v_fs
+                _totscore = v_totscore
             End Sub
             Public Property Count() As Byte
                 Get
