@@ -44,8 +44,8 @@ Public Class lyyfilesystem
         a.AddRange(lyyfilesystem.Getfiletolist(sourcefiledirpath, filename, filetype))
         ' Files of each folder come before its subfolders, depth first. Exceptions here are not
         ' caught, so an unreadable folder ends the whole listing.
-        For Each itemitem In System.IO.Directory.GetDirectories(sourcefiledirpath)
-            a.AddRange(lyyfilesystem.Getdictorytolist(itemitem, filename, filetype))
+        For Each subdir In System.IO.Directory.GetDirectories(sourcefiledirpath)
+            a.AddRange(lyyfilesystem.Getdictorytolist(subdir, filename, filetype))
         Next
         Return a
     End Function
@@ -97,13 +97,13 @@ Public Class lyyfilesystem
         Try
             ' Only subfolders are visited; files directly in folder, and folder itself, are left
             ' in place.
-            For Each ttt In System.IO.Directory.GetDirectories(folder)
-                deletedfilefromdir(ttt)
-                deletedir(ttt)
+            For Each subdir In System.IO.Directory.GetDirectories(folder)
+                deletedfilefromdir(subdir)
+                deletedir(subdir)
                 Try
-                    ' deletedir normally has removed ttt already; this non-recursive delete only
+                    ' deletedir normally has removed subdir already; this non-recursive delete only
                     ' succeeds on an empty folder, and its failure is ignored.
-                    System.IO.Directory.Delete(ttt, False)
+                    System.IO.Directory.Delete(subdir, False)
                 Catch eeee As Exception
 
                 End Try
@@ -158,17 +158,17 @@ Public Class lyyfilesystem
 
             ' fileext is a search pattern such as "*.tmp". A file that cannot be deleted is
             ' skipped and the rest are still tried. Folders are never removed.
-            For Each itt As String In IO.Directory.GetFiles(_dir_info, fileext)
+            For Each filepath As String In IO.Directory.GetFiles(_dir_info, fileext)
 
                 Try
-                    IO.File.Delete(itt)
+                    IO.File.Delete(filepath)
                 Catch eee As Exception
 
                 End Try
             Next
             ' repeat the folder deletion of the sub folder structure   
-            For Each ttt In System.IO.Directory.GetDirectories(_dir_info)
-                deletedfilefromdir(ttt, fileext)
+            For Each subdir In System.IO.Directory.GetDirectories(_dir_info)
+                deletedfilefromdir(subdir, fileext)
 
             Next
         Catch ee As Exception
@@ -180,9 +180,9 @@ Public Class lyyfilesystem
         ' files located in the folder are being deleted  
         Try
             ' Only files directly in _dir_info are removed; subfolders and their files stay.
-            For Each itt As String In IO.Directory.GetFiles(_dir_info)
+            For Each filepath As String In IO.Directory.GetFiles(_dir_info)
                 Try
-                    Dim finfo = New IO.FileInfo(itt)
+                    Dim finfo = New IO.FileInfo(filepath)
 
                     ' 去掉只读属性  
                     If (finfo.Attributes.ToString().IndexOf("ReadOnly") <> -1) Then
@@ -245,9 +245,9 @@ Public Class lyyfilesystem
         Try
             ' Files in folder and each subfolder first go through deletedfilefromdir, which
             ' clears ReadOnly, because a recursive Directory.Delete fails on read-only files.
-            For Each ttt In System.IO.Directory.GetDirectories(folder)
-                deletedfilefromdir(ttt)
-                deletedir(ttt)
+            For Each subdir In System.IO.Directory.GetDirectories(folder)
+                deletedfilefromdir(subdir)
+                deletedir(subdir)
             Next
             deletedfilefromdir(folder)
 
@@ -307,12 +307,12 @@ Public Class lyystring
         Dim a As String = ""
         ' The first number maps with 64 (1 gives "A", 0 gives "@") and later ones with 55 (10
         ' gives "A", 11 gives "B"), so {1, 10, 11} gives "AAB".
-        For Each yyy In s
+        For Each number In s
             If a <> "" Then
-                a += "" & Chr(55 + yyy)
+                a += "" & Chr(55 + number)
 
             Else
-                a = Chr(64 + yyy)
+                a = Chr(64 + number)
             End If
             ' This check runs after every number. When the text so far equals studa, it is
             ' replaced by the next of "@", "A", "BC", "D" in turn, and later numbers append to the
@@ -339,12 +339,12 @@ Public Class lyystring
     ''' <remarks></remarks>
     Public Shared Function dalisttochar(ByVal s As List(Of Int32)) As String
         Dim a As String = ""
-        For Each yyy In s
+        For Each number In s
             If a <> "" Then
-                a += "" & Chr(55 + yyy)
+                a += "" & Chr(55 + number)
 
             Else
-                a = Chr(64 + yyy)
+                a = Chr(64 + number)
             End If
         Next
         Return a
@@ -453,11 +453,10 @@ Public Class lyystring
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function isHanZi(ByVal _string As String) As Boolean
-        Dim count As Integer = 0
         Dim regexHan As New Text.RegularExpressions.Regex("^[\u4e00-\u9fa5]+$")
         ' The + needs at least one character, so an empty string gives False, and any punctuation
         ' mark also gives False.
-        If regexHan.IsMatch(_string.ToString()) Then
+        If regexHan.IsMatch(_string) Then
             Return True
         Else
             Return False
