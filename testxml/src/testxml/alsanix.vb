@@ -777,7 +777,7 @@ Module alsanix
             Dim da_count As Byte
             Dim _idx As Integer
             Dim idx_s As String
-            Dim _lwhich As String
+            Dim questionid As String
             Dim tempnos As String
             Dim extstring As String = ""
 
@@ -797,7 +797,7 @@ Module alsanix
                         For ti_idx = 0 To m_msub.starray.Count - 1
                             tempnos = ""
                             m_shiti = CType(m_msub.starray.Item(ti_idx), shiti)
-                            _lwhich = m_shiti.QuestionId
+                            questionid = m_shiti.QuestionId
                             ' no is Shared, so numbering continues across all modules instances
                             ' until Dispose resets it to 0. As a Byte it cannot go past 255.
                             no = no + 1
@@ -813,7 +813,7 @@ Module alsanix
                                 ' The file is read as GB2312 text and is named after the
                                 ' QuestionId.
                                 ssjcontent = IO.File.ReadAllText(IO.Path.Combine(mykaoshi.tempStuSpecialdir,
-                                                           "时间控件\") & _lwhich & ".txt", Encoding.GetEncoding("GB2312"))
+                                                           "时间控件\") & questionid & ".txt", Encoding.GetEncoding("GB2312"))
                                 Dim ssjsstart As Integer = ssjcontent.IndexOf("[")
                                 Dim ssjend As Integer = ssjcontent.IndexOf("]")
                                 ' Mid is 1-based, so this takes the text from "[" up to but not
