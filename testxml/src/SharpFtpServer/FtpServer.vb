@@ -10,7 +10,7 @@ Public Class FtpServer
     Public _currentDirectory As String
     Dim _disposed As Boolean = False
     Dim _listening As Boolean = False
-    Dim _clientUseranme As String
+    Dim _clientUsername As String
     Dim _clientPassword As String
     Public _port As Int16
     Public _IpAddress As String
@@ -22,7 +22,7 @@ Public Class FtpServer
     End Property
     WriteOnly Property userName As String
         Set(value As String)
-            _clientUseranme = value
+            _clientUsername = value
         End Set
     End Property
 
@@ -77,7 +77,7 @@ Public Class FtpServer
             Dim tcpClient As TcpClient = _listener.EndAcceptTcpClient(result)
             ' Username and password are copied into each new connection, so they must be set
             ' before clients connect.
-            Dim connection As New ClientConnection(tcpClient, _clientUseranme, _clientPassword)
+            Dim connection As New ClientConnection(tcpClient, _clientUsername, _clientPassword)
             connection._currentDirectory = _currentDirectory
             connection._rootdir = _currentDirectory
             SyncLock _activeConnections
