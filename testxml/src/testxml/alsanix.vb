@@ -204,7 +204,7 @@ Module alsanix
         If officeFilexmlService.checkofficexmlsize = False Then
             Return ("批量判分暂只支持32位操作系统")
         End If
-        Dim _array As ArrayList = New ArrayList
+        Dim debugarray As ArrayList = New ArrayList
         Dim j, i, tiidx As Long
         Dim tfen As Single
         Dim _fendebug As String = "" '输出操作题错误信息
@@ -296,11 +296,11 @@ Module alsanix
                         Dim errcode As String = ""
                         Dim errmsg As String = ""
                         _fendebug = ""
-                        _array.Clear()
+                        debugarray.Clear()
                         tiinfo = tiall.Item(tiidx)
                         ' tfen starts as the full mark. ch takes it ByRef and hands back the
                         ' earned score.
-                        tfen = Val(tiinfo(1).ToString())
+                        tfen = Val(tiinfo(1))
                         qid = tiinfo(0)
                         ' Refresh repaints at once. Without it the label would not show the
                         ' current ID until the loop returns.
@@ -310,7 +310,7 @@ Module alsanix
                         Dim myshujuall As String
                         Dim myarray() As String
                         myshujuall = ch(type:=st_tsword, qid:=qid, filepath:=specalfolder, fen:=tfen,
-                                        debugarray:=_array, obj:=currentsdi, isbatch:=True)
+                                        debugarray:=debugarray, obj:=currentsdi, isbatch:=True)
                         ' The ch result is split on "●". Only a result with exactly two parts sets
                         ' errcode and errmsg. A result such as "True" or "" leaves both empty.
                         myarray = myshujuall.Split("●"c)
@@ -320,9 +320,9 @@ Module alsanix
                         End If
                         ' This adds the earned score, since ch has replaced tfen by then.
                         st.stfenoftype += tfen
-                        For i = 0 To _array.Count - 1
-                            If _array(i) Is Nothing Then Continue For
-                            _fendebug += _array(i).ToString & vbCrLf
+                        For i = 0 To debugarray.Count - 1
+                            If debugarray(i) Is Nothing Then Continue For
+                            _fendebug += debugarray(i).ToString & vbCrLf
                         Next
                         ' The marker phrases are stripped. An empty message becomes Nothing
                         ' through Replace.
@@ -343,7 +343,7 @@ Module alsanix
     End Function
 
     Public Function markingpaper(ByVal type As String, ByVal qid As String, ByVal directorypath As String, ByRef fen As Single) As String
-        Dim _array As ArrayList = New ArrayList
+        Dim debugarray As ArrayList = New ArrayList
         Dim i As Long
         Dim _fendebug As String = "" '输出操作题错误信息
         Dim st_folder, st_tesfilename As String
@@ -374,11 +374,11 @@ Module alsanix
                 Return ""
         End Select
         directorypath = directorypath & "\" & st_folder
-        ch(type:=st_tesfilename, qid:=qid, filepath:=directorypath, fen:=fen, debugarray:=_array, obj:=Nothing, isbatch:=False)
+        ch(type:=st_tesfilename, qid:=qid, filepath:=directorypath, fen:=fen, debugarray:=debugarray, obj:=Nothing, isbatch:=False)
 
-        For i = 0 To _array.Count - 1
-            If _array(i) Is Nothing Then Continue For
-            _fendebug = _fendebug + _array(i).ToString & vbCrLf
+        For i = 0 To debugarray.Count - 1
+            If debugarray(i) Is Nothing Then Continue For
+            _fendebug = _fendebug + debugarray(i).ToString & vbCrLf
         Next
         _fendebug = Replace(Replace(_fendebug, "计算题按键", ""), "新守分方式", "")
         ' Strings.Replace returns Nothing when its input is empty. So this test is true exactly
@@ -412,16 +412,16 @@ Module alsanix
 
             ' The shown earned score never exceeds the full mark. With full 10, earned 10.46 shows
             ' 10 and earned 7.26 shows 7.3.
-            debugarray.Add((String.Format("理论分:{0} 实得分:{1}", _fen, IIf((_fen < Math.Round(Convert.ToSingle(fen), 1)), _fen, Math.Round(Convert.ToSingle(fen), 1)))))
+            debugarray.Add(String.Format("理论分:{0} 实得分:{1}", _fen, IIf((_fen < Math.Round(Convert.ToSingle(fen), 1)), _fen, Math.Round(Convert.ToSingle(fen), 1))))
             ifen = Nothing
-            Return CType(True, String)
+            Return "True"
         ElseIf type.ToLower = "全" Then
             Dim web As New _chkfen_web
             web.makewinpaper(qid,
                              fen)
-            debugarray.Add((String.Format("理论分:{0} 实得分:{1}", _fen, IIf((_fen < Math.Round(Convert.ToSingle(fen), 1)), _fen, Math.Round(Convert.ToSingle(fen), 1)))))
+            debugarray.Add(String.Format("理论分:{0} 实得分:{1}", _fen, IIf((_fen < Math.Round(Convert.ToSingle(fen), 1)), _fen, Math.Round(Convert.ToSingle(fen), 1))))
             web = Nothing
-            Return CType(True, String)
+            Return "True"
         End If
         Dim tistrsql As String = String.Format("试卷/试题/试题/题库/子节点[@st_pretest='{0}' and @qid='{1}']", filepath_Integrity, qid)
         xmlobj = New myxml(encryption.sjdetailnode, tistrsql)
@@ -432,7 +432,7 @@ Module alsanix
         If xmlobj.read = False Then
             If isbatch = False Then
                 MsgBox("技术错误:" & qid & "该试题未在试题总规则中发现")
-                Return (CType(False, String))
+                Return "False"
             Else
                 Return ""
             End If
@@ -442,7 +442,7 @@ Module alsanix
             Select Case xmltype
                 ' Only these pre_type values reach the Office scorers. Others return "" with fen
                 ' at 0.
-                Case 15, 16, 17, 21, 24, 25, 26 '信息技术试题题库可以归整到一个文件中 ，加上题型编号 获取文件地址的时候刚好可以用题型编号获取
+                Case encryption.shititype.word2010, encryption.shititype.excel2010, encryption.shititype.ppt2010, encryption.shititype.access2010, encryption.shititype.word2016, encryption.shititype.excel2016, encryption.shititype.ppt2016 '信息技术试题题库可以归整到一个文件中 ，加上题型编号 获取文件地址的时候刚好可以用题型编号获取
 
                     ' Batch calls leave displayerr and displayresult at 0, so no score or type
                     ' messages are collected.
@@ -455,7 +455,7 @@ Module alsanix
                         get201Xresult(type_id:=xmltype, s_curqid:=qid, filepath:=filepath, fen:=_fen, debugarray:=debugarray, displayerr:=MyApp._displayerr, displayresult:=1)
                     End If
                     fen = _fen
-                    Return CType(True, String)
+                    Return "True"
             End Select
         Catch ex As Exception
             Return ""
@@ -488,14 +488,14 @@ Module alsanix
             ' 15 and 24 are Word, 16 and 25 Excel, 17 and 26 PowerPoint, 21 Access. 24 to 26 go to
             ' the 2016 scorers.
             Select Case type_id
-                Case 15, 24 : filefilter = ".doc"
-                Case 16, 25 : filefilter = ".xls"
-                Case 17, 26 : filefilter = ".ppt"
-                Case 21 : filefilter = ".mdb"
+                Case encryption.shititype.word2010, encryption.shititype.word2016 : filefilter = ".doc"
+                Case encryption.shititype.excel2010, encryption.shititype.excel2016 : filefilter = ".xls"
+                Case encryption.shititype.ppt2010, encryption.shititype.ppt2016 : filefilter = ".ppt"
+                Case encryption.shititype.access2010 : filefilter = ".mdb"
             End Select
             Try
                 Select Case type_id
-                    Case 15, 16, 17, 24, 25, 26
+                    Case encryption.shititype.word2010, encryption.shititype.excel2010, encryption.shititype.ppt2010, encryption.shititype.word2016, encryption.shititype.excel2016, encryption.shititype.ppt2016
                         Dim st_filearray As String()
                         ' With a three-character extension, GetFiles also matches longer
                         ' extensions, so ".doc" picks up ".docx" files too. Copies overwrite
@@ -505,8 +505,8 @@ Module alsanix
                             Dim tmpfile As FileInfo = New FileInfo(_file)
                             IO.File.Copy(_file, IO.Path.Combine(tmppath, tmpfile.Name), True)
                         Next
-                        Dim s_s_path As String = Path.Combine(filepath, s_curqid)
-                        If Directory.Exists(s_s_path) Then
+                        Dim qidfolder As String = Path.Combine(filepath, s_curqid)
+                        If Directory.Exists(qidfolder) Then
 
                             Try
                                 Dim tmpdir As String = Path.Combine(tmppath, s_curqid)
@@ -514,9 +514,9 @@ Module alsanix
                                     Directory.CreateDirectory(tmpdir)
                                 End If
 
-                                Dim the_array() As String
-                                the_array = System.IO.Directory.GetFiles(s_s_path, s_curqid & "*", SearchOption.TopDirectoryOnly)
-                                For Each _file In the_array
+                                Dim qidfiles() As String
+                                qidfiles = System.IO.Directory.GetFiles(qidfolder, s_curqid & "*", SearchOption.TopDirectoryOnly)
+                                For Each _file In qidfiles
                                     Dim tmpfile As FileInfo = New FileInfo(_file)
                                     IO.File.Copy(_file, IO.Path.Combine(tmpdir, tmpfile.Name), True)
                                 Next
@@ -525,7 +525,7 @@ Module alsanix
 
                             End Try
                         End If
-                    Case 21
+                    Case encryption.shititype.access2010
 
                         Dim sql As String = String.Format("试卷/试题/试题/题库/子节点[@qid='{0}']/得分", s_curqid)
                         Dim shitixmlobj As New myxml(encryption.sjdetailnode, sql)
@@ -537,17 +537,17 @@ Module alsanix
                         Catch ex As Exception
 
                         End Try
-                        Dim s_s_path As String = Path.Combine(filepath, s_curqid)
-                        If Directory.Exists(s_s_path) Then
+                        Dim qidfolder As String = Path.Combine(filepath, s_curqid)
+                        If Directory.Exists(qidfolder) Then
                             Try
                                 Dim tmpdir As String = Path.Combine(tmppath, s_curqid)
                                 If Directory.Exists(tmpdir) = False Then
                                     Directory.CreateDirectory(tmpdir)
                                 End If
 
-                                Dim the_array() As String
-                                the_array = System.IO.Directory.GetFiles(s_s_path, "*" & filefilter, SearchOption.TopDirectoryOnly)
-                                For Each _file In the_array
+                                Dim qidfiles() As String
+                                qidfiles = System.IO.Directory.GetFiles(qidfolder, "*" & filefilter, SearchOption.TopDirectoryOnly)
+                                For Each _file In qidfiles
                                     Dim tmpfile As FileInfo = New FileInfo(_file)
                                     IO.File.Copy(_file, IO.Path.Combine(tmpdir, tmpfile.Name), True)
                                 Next
@@ -567,21 +567,21 @@ Module alsanix
             End Try
             Dim isaccesserr As Boolean = False
             Select Case type_id
-                Case 26
+                Case encryption.shititype.ppt2016
                     fen = testxml.ScoreServiceControls.ScoreServiceControl.GetPPTResult2016(strStuDir, samplepublicdir, s_curqid, tmppath, _fen, Nothing, False)
 
-                Case 25
+                Case encryption.shititype.excel2016
                     fen = testxml.ScoreServiceControls.ScoreServiceControl.GetExcelResult2016(strStuDir, samplepublicdir, s_curqid, tmppath, _fen, Nothing, False)
-                Case 24
+                Case encryption.shititype.word2016
                     fen = testxml.ScoreServiceControls.ScoreServiceControl.GetWordResult2016(strStuDir, samplepublicdir, s_curqid, tmppath, _fen, Nothing, False)
 
-                Case 17
+                Case encryption.shititype.ppt2010
                     fen = testxml.ScoreServiceControls.ScoreServiceControl.GetPPTResult(strStuDir, samplepublicdir, s_curqid, tmppath, _fen, Nothing, False)
-                Case 16
+                Case encryption.shititype.excel2010
                     fen = testxml.ScoreServiceControls.ScoreServiceControl.GetExcelResult(strStuDir, samplepublicdir, s_curqid, tmppath, _fen, Nothing, False)
-                Case 15
+                Case encryption.shititype.word2010
                     fen = testxml.ScoreServiceControls.ScoreServiceControl.GetWordResult(strStuDir, samplepublicdir, s_curqid, tmppath, _fen, Nothing, False)
-                Case 21
+                Case encryption.shititype.access2010
                     Try
                         fen = testxml.ScoreServiceControls.ScoreServiceControl.GetAccessResult(strStuDir, samplepublicdir, s_curqid, tmppath, _fen, Nothing, False)
 
@@ -597,10 +597,10 @@ Module alsanix
                 ' otherwise the full mark rounded to one decimal. With full 10, earned 7.26 shows
                 ' 7.26 and earned 12 shows 10. The route measure part is a percentage of the full
                 ' mark: 40 with full 10 shows 4.
-                debugarray.Add((String.Format("理论分:{0} 实得分:{1}{2}", _fen, IIf((_fen > Math.Round(Convert.ToSingle(fen), 1)), fen, Math.Round(Convert.ToSingle(_fen), 1)), IIf(fen_w_measure > 0, "路线测量得分:" & Math.Round(fen_w_measure * _fen / 100, 1), ""))))
+                debugarray.Add(String.Format("理论分:{0} 实得分:{1}{2}", _fen, IIf((_fen > Math.Round(Convert.ToSingle(fen), 1)), fen, Math.Round(Convert.ToSingle(_fen), 1)), IIf(fen_w_measure > 0, "路线测量得分:" & Math.Round(fen_w_measure * _fen / 100, 1), "")))
                 If isaccesserr Then
 
-                    debugarray.Add((String.Format("数据库文件保存失败 理论分:{0} 实得分:{1}{2}", _fen, IIf((_fen > Math.Round(Convert.ToSingle(fen), 1)), fen, Math.Round(Convert.ToSingle(_fen), 1)), IIf(fen_w_measure > 0, "路线测量得分:" & Math.Round(fen_w_measure * _fen / 100, 1), ""))))
+                    debugarray.Add(String.Format("数据库文件保存失败 理论分:{0} 实得分:{1}{2}", _fen, IIf((_fen > Math.Round(Convert.ToSingle(fen), 1)), fen, Math.Round(Convert.ToSingle(_fen), 1)), IIf(fen_w_measure > 0, "路线测量得分:" & Math.Round(fen_w_measure * _fen / 100, 1), "")))
 
                 End If
             End If
@@ -622,14 +622,14 @@ Module alsanix
                     encryption.sttypenamenode = st2010stdoc.DocumentElement
                     Dim stdettypenode As myxml
                     Dim stlongtype As String = ""
-                    Dim typepath As String = String.Format("分数类型")
+                    Dim typepath As String = "分数类型"
                     stdettypenode = New myxml(encryption.sttypenamenode, typepath)
                     Dim acls_typename As New cls_typename
                     While stdettypenode.read
                         ' The key is type plus two-digit number and two-digit xiao: "A", 3 and 12
                         ' give "A0312". Right keeps only the last two digits, so 123 becomes "23".
                         ' A total above 255 fails the Byte conversion and ends in the catch below.
-                        acls_typename._addtype(_lt:=stdettypenode.getAttributes("type").ToString & Right("00" & stdettypenode.getAttributes("number").ToString, 2) & Right("00" & stdettypenode.getAttributes("xiao").ToString, 2), _total:=stdettypenode.getAttributes("total").ToString, _fs:=0, _totscore:=0)
+                        acls_typename._addtype(_lt:=stdettypenode.getAttributes("type") & Right("00" & stdettypenode.getAttributes("number"), 2) & Right("00" & stdettypenode.getAttributes("xiao"), 2), _total:=stdettypenode.getAttributes("total"), _fs:=0, _totscore:=0)
                     End While
                     stlongtype = stlongtype & acls_typename._gettype
                     acls_typename = Nothing
@@ -746,8 +746,7 @@ Module alsanix
         Public Function getnavstring() As String
             ' {0} is desc, {1} idx, {2} title and {3} isfullwin.
             Dim navformat As String = "<li tp_index='{1}' tp_fld='{0}' onclick='packup_down(this)'  tp_sub_total='0'  finished_count='0' fullscreen='{3}' flag_sort='0'    class='menu_no2' id='1'  idx='{1}'  cur_col='0' cur_row='-1' st_nr='{2}'></li>"
-            Dim navstring As String = String.Format(navformat, desc, idx, title, isfullwin)
-            Return navstring
+            Return String.Format(navformat, desc, idx, title, isfullwin)
         End Function
         Private Shared no As Byte
         Private Function replacestr(ByVal str As String) As String
@@ -763,7 +762,7 @@ Module alsanix
             End Try
         End Function
         Public Sub getlftstring(ByRef navstring As String, ByRef cnttablestring As String)
-            Dim contfalg As String = String.Format("<a name='tinav{0}' ></a>", idx)
+            Dim navanchor As String = String.Format("<a name='tinav{0}' ></a>", idx)
             Dim st_lin_id As String
             Dim ti_count As Byte = msubarray.Count
             cnttablestring = ""
@@ -778,7 +777,7 @@ Module alsanix
             Dim da_count As Byte
             Dim _idx As Integer
             Dim idx_s As String
-            Dim _lwhich As String
+            Dim questionid As String
             Dim tempnos As String
             Dim extstring As String = ""
 
@@ -798,7 +797,7 @@ Module alsanix
                         For ti_idx = 0 To m_msub.starray.Count - 1
                             tempnos = ""
                             m_shiti = CType(m_msub.starray.Item(ti_idx), shiti)
-                            _lwhich = m_shiti.QuestionId
+                            questionid = m_shiti.QuestionId
                             ' no is Shared, so numbering continues across all modules instances
                             ' until Dispose resets it to 0. As a Byte it cannot go past 255.
                             no = no + 1
@@ -814,7 +813,7 @@ Module alsanix
                                 ' The file is read as GB2312 text and is named after the
                                 ' QuestionId.
                                 ssjcontent = IO.File.ReadAllText(IO.Path.Combine(mykaoshi.tempStuSpecialdir,
-                                                           "时间控件\") & _lwhich & ".txt", Encoding.GetEncoding("GB2312"))
+                                                           "时间控件\") & questionid & ".txt", Encoding.GetEncoding("GB2312"))
                                 Dim ssjsstart As Integer = ssjcontent.IndexOf("[")
                                 Dim ssjend As Integer = ssjcontent.IndexOf("]")
                                 ' Mid is 1-based, so this takes the text from "[" up to but not
@@ -983,7 +982,7 @@ Module alsanix
                                     ' once for the life of the process, not once per paper.
                                     Static pptheader As String = ""
                                     If mshiti = 11 And pptheader = "" Then
-                                        pptheader = String.Format("<tr><td></td><td class='ppt_head'></td></tr>")
+                                        pptheader = "<tr><td></td><td class='ppt_head'></td></tr>"
                                         cnttablestring = cnttablestring & pptheader
                                     End If
                                     cnttablestring = cnttablestring & String.Format("<tr><td></td><td><div class='js_ti' flag='8' name='{0}' parentsrc='' pre_type='st_pretest' tp_idx='{1}' defys=''></div></td></tr>",
@@ -1084,7 +1083,7 @@ Module alsanix
 
             Next '子目录下试题循环
             cnttablestring = cnttablestring & "</div></div></div>"
-            navstring = contfalg & st_lin_string & "</test>"
+            navstring = navanchor & st_lin_string & "</test>"
         End Sub
     End Class
     Public Class cls_typename
@@ -1102,12 +1101,12 @@ Module alsanix
             Private _tot As Byte
             Private _fs As Single
             Private _totscore As Single
-            Public Sub New(ByVal _s1 As String, ByVal _t1 As Byte, ByVal _f1 As Single, ByVal _t2 As Single)
-                _StlongType = _s1
+            Public Sub New(ByVal v_stlongtype As String, ByVal v_total As Byte, ByVal v_fs As Single, ByVal v_totscore As Single)
+                _StlongType = v_stlongtype
                 _num = 1
-                _tot = _t1
-                _fs = _f1
-                _totscore = _t2
+                _tot = v_total
+                _fs = v_fs
+                _totscore = v_totscore
             End Sub
             Public Property Count() As Byte
                 Get
