@@ -278,7 +278,7 @@ Partial Public Class kaoshiparamaters
         Try
             Dim kaoshiDbDocStream As IO.Stream
             Dim d As Xml.XmlDocument = New Xml.XmlDocument
-            Dim s2 As Xml.XmlDocument = New Xml.XmlDocument
+            Dim sjdoc As Xml.XmlDocument = New Xml.XmlDocument
             kaoshiDbDocStream = DecryptxmlEncodingdefault(alsanix.mykaoshi.tempStuSpecialdir & "\libword.xml", textkey)
             d.Load(kaoshiDbDocStream)
             kaoshirootnode = d.DocumentElement
@@ -306,8 +306,8 @@ Partial Public Class kaoshiparamaters
                     ' Each st*.dat file decrypts to an XML fragment, possibly with several
                     ' top-level elements. Wrapping them in one root lets the concatenation load as
                     ' a single document. Fragments are joined in the order GetFiles returns them.
-                    s2.LoadXml("<sj>" & sbf.ToString & "</sj>")
-                    sjdetailnode = s2.DocumentElement
+                    sjdoc.LoadXml("<sj>" & sbf.ToString & "</sj>")
+                    sjdetailnode = sjdoc.DocumentElement
 
                 Catch ex As Exception
                     Throw New Exception(ex.StackTrace)
